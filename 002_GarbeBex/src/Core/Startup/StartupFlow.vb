@@ -1,0 +1,16 @@
+Namespace Core.Startup
+Public Class StartupFlow
+    Private ReadOnly _profileStartup As GarbeBex.Core.Connections.ConnectionProfileStartupService
+
+    Public Sub New(profileStartup As GarbeBex.Core.Connections.ConnectionProfileStartupService)
+        _profileStartup = profileStartup
+    End Sub
+
+    Public Function Run() As GarbeBex.Core.Connections.ConnectionProfile
+        ' Returns whatever ResolveActiveProfile yields, with all three arguments passed as
+        ' Nothing.
+        Dim profile = _profileStartup.ResolveActiveProfile(Nothing, Nothing, Nothing)
+        Return profile
+    End Function
+End Class
+End Namespace

@@ -15,6 +15,7 @@ Partial Class AddItem
     End Sub
 
     'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
 
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -237,4 +238,19 @@ Partial Class AddItem
     End Sub
 
     Friend WithEvents ComponentIDCMB As Global.GarbeBex.Control.TwoColumnComboBox
+    Friend WithEvents CancelCmd As System.Windows.Forms.Button
+    Friend WithEvents CreateCmd As System.Windows.Forms.Button
+    Friend WithEvents GroupBox4 As System.Windows.Forms.GroupBox
+    Friend WithEvents GroupBox3 As System.Windows.Forms.GroupBox
+    Friend WithEvents DocOptionbtn As System.Windows.Forms.RadioButton
+    Friend WithEvents SoftwareOption As System.Windows.Forms.RadioButton
+    Friend WithEvents HardwareOption As System.Windows.Forms.RadioButton
+    Friend WithEvents GroupBox2 As System.Windows.Forms.GroupBox
+    Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
+    Friend WithEvents CmbInstType As System.Windows.Forms.ComboBox
+    Friend WithEvents TxtIndexNum As System.Windows.Forms.Label
+    Friend WithEvents TxtName As System.Windows.Forms.TextBox
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents TxtDesc As System.Windows.Forms.TextBox
+    Friend WithEvents NumericUpDown1 As System.Windows.Forms.NumericUpDown
 End Class

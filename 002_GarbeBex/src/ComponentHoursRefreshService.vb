@@ -319,15 +319,15 @@ Friend Class ComponentHoursRefreshService
 		Catch
 			Return False
 		Finally
-			If usedRange IsNot Nothing Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
-			If worksheet IsNot Nothing Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(worksheet)
+			If usedRange IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(usedRange) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
+			If worksheet IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(worksheet) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(worksheet)
 			' The workbook is closed without saving before its COM reference is released. Quit
 			' comes before the application reference is released, so no Excel process is left
 			' behind.
 			If workbook IsNot Nothing Then workbook.Close(False)
-			If workbook IsNot Nothing Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(workbook)
+			If workbook IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(workbook) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(workbook)
 			If excelApp IsNot Nothing Then excelApp.Quit()
-			If excelApp IsNot Nothing Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(excelApp)
+			If excelApp IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(excelApp) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(excelApp)
 		End Try
 	End Function
 

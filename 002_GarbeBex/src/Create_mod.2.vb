@@ -9,7 +9,7 @@ Public Class Create_mod
         Dim app As MSProject.Application = ctx.App
 
         Try
-            If prj Is Nothing Then CObj(prj).InitializeProject()
+            If prj Is Nothing Then ctx.InitializeProject() : prj = ctx.Project
             Dim CRNum As String
             'Capture Customer Unique Identifier
             Do

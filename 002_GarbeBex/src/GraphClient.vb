@@ -16,7 +16,7 @@ Public Class GraphClient
         _tokenProvider = tokenProvider
         ' The trailing "/" keeps "v1.0" in the path, so "users/x" resolves to ".../v1.0/users/x".
         _http = New HttpClient() With {
-        .BaseAddress = New Uri("https://graph.microsoft.com/v1.0/")
+        .BaseAddress = New Uri(My.Settings.GraphBaseUrl)
     }
     End Sub
 

@@ -15,6 +15,7 @@ Partial Class ItemAddForm
     End Sub
 
     'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
 
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -389,4 +390,30 @@ Partial Class ItemAddForm
 
     Friend WithEvents ItemCMB As GarbeBex.Control.TwoColumnComboBox
     Friend WithEvents OptionCMB As GarbeBex.Control.TwoColumnComboBox
+    Friend WithEvents Button3 As Button
+    Friend WithEvents CreateCmd As Button
+    Friend WithEvents ItemAddTabControl As TabControl
+    Friend WithEvents TabPage1 As TabPage
+    Friend WithEvents TabPage2 As TabPage
+    Friend WithEvents GroupBox4 As GroupBox
+    Friend WithEvents ItemQtyNumericUpDown As NumericUpDown
+    Friend WithEvents ItemTypeGroupBox As GroupBox
+    Friend WithEvents DocOptionbtn As RadioButton
+    Friend WithEvents SoftwareOption As RadioButton
+    Friend WithEvents HardwareOption As RadioButton
+    Friend WithEvents GroupBox2 As GroupBox
+    Friend WithEvents TxtDesc As TextBox
+    Friend WithEvents TxtIndexNum As Label
+    Friend WithEvents TxtName As TextBox
+    Friend WithEvents Label1 As Label
+    Friend WithEvents GroupBox5 As GroupBox
+    Friend WithEvents OptionQtyNumericUpDown As NumericUpDown
+    Friend WithEvents OptionTypeGroupBox As GroupBox
+    Friend WithEvents DocumentationRadioButton As RadioButton
+    Friend WithEvents SoftwareRadioButton As RadioButton
+    Friend WithEvents HardwareRadioButton As RadioButton
+    Friend WithEvents GroupBox7 As GroupBox
+    Friend WithEvents GroupBox8 As GroupBox
+    Friend WithEvents OptionGroupComboBox As ComboBox
+    Friend WithEvents OptionTextBox As TextBox
 End Class

@@ -19,7 +19,7 @@ Public Class PlannerApiClient
 
     Public Function RefreshTask(taskId As String) As PlannerTask
 
-        Dim resp = HttpGet("/planner/tasks/" & taskId)
+        Dim resp = HttpGet("planner/tasks/" & taskId)
 
         Dim dict = Deserialize(resp.Body)
 
@@ -258,7 +258,7 @@ Public Class PlannerApiClient
         Dim body As New Dictionary(Of String, Object)
         body.Add("percentComplete", 100)
         Dim bodyStr = Serialize(body)
-        Dim url = "/planner/tasks/" & plannerTask.Id
+        Dim url = "planner/tasks/" & plannerTask.Id
         Dim headers As New Dictionary(Of String, String)
         headers.Add("If-Match", etag)
         headers.Add("Content-Type", "application/json")
@@ -275,7 +275,7 @@ Public Class PlannerApiClient
         Dim body As New Dictionary(Of String, Object)
         body.Add("percentComplete", pct)
         Dim bodyStr = Serialize(body)
-        Dim url = "/planner/tasks/" & plannerTask.Id
+        Dim url = "planner/tasks/" & plannerTask.Id
         Dim headers As New Dictionary(Of String, String)
         headers.Add("If-Match", etag)
         headers.Add("Content-Type", "application/json")
@@ -314,7 +314,7 @@ Public Class PlannerApiClient
         body.Add("percentComplete", percentComplete)
 
         Dim bodyStr = Serialize(body)
-        Dim url = "/planner/tasks/" & plannerTask.Id
+        Dim url = "planner/tasks/" & plannerTask.Id
 
         Dim headers As New Dictionary(Of String, String)
         headers.Add("If-Match", etag)
@@ -340,7 +340,7 @@ Public Class PlannerApiClient
         body.Add("orderHint", newHint)
 
         Dim bodyStr = Serialize(body)
-        Dim url = "/planner/tasks/" & plannerTask.Id
+        Dim url = "planner/tasks/" & plannerTask.Id
 
         Dim headers As New Dictionary(Of String, String)
         headers.Add("If-Match", etag)

@@ -294,7 +294,7 @@ Partial Public NotInheritable Class ProjectAppContext
                     Exit Sub
                 End If
 
-                Dim selectedSourceProject As Project = sourceProjects.FirstOrDefault(Function(p) p.Name.Equals(dialog.SelectedProjectName, StringComparison.OrdinalIgnoreCase))
+                Dim selectedSourceProject As Project = sourceProjects.FirstOrDefault(Function(p) p.Name.Equals(dialog.SelectedSourceProjectName, StringComparison.OrdinalIgnoreCase))
                 If selectedSourceProject Is Nothing Then
                     MessageBox.Show("Unable to locate the selected source project.", "Transfer Task", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Exit Sub

@@ -150,6 +150,7 @@ Partial Public NotInheritable Class ProjectAppContext
                 Return
             End If
 
+            _timesheetPmIdentity = actor
             Dim queueService As New TimesheetQueueSyncService()
             Dim ingestionService As New TimesheetIngestionService()
 
@@ -157,7 +158,7 @@ Partial Public NotInheritable Class ProjectAppContext
             Dim results = queueService.ProcessQueue(
                 queueRootDirectory,
                 actor,
-                Function(projectIdentity, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, projectIdentity, envelope))
+                Function(workbookPath, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, workbookPath, envelope))
 
             Dim processed As Integer = 0
             Dim failed As Integer = 0
@@ -165,11 +166,11 @@ Partial Public NotInheritable Class ProjectAppContext
 
             For Each item In results
                 Select Case item.Status
-                    ' Archived and Success both count as processed. Any status other than these or
-                    ' Failed is counted as skipped.
-                    Case TimesheetQueueStatus.Archived, TimesheetQueueStatus.Success
+                    ' Ingested and partly ingested both count as processed. Any status other than
+                    ' these or FailedAndArchived is counted as skipped.
+                    Case TimesheetQueueStatus.IngestedAndArchived, TimesheetQueueStatus.PartiallyIngestedAndArchived
                         processed += 1
-                    Case TimesheetQueueStatus.Failed
+                    Case TimesheetQueueStatus.FailedAndArchived
                         failed += 1
                     Case Else
                         skipped += 1

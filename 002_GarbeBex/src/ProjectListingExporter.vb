@@ -93,9 +93,9 @@ Public Class ProjectListingExporter
                 Finally
                     ' The release calls sit in Finally so the Excel process can exit even when
                     ' opening, writing or saving throws.
-                    If worksheet IsNot Nothing Then Marshal.FinalReleaseComObject(worksheet)
-                    If workbook IsNot Nothing Then Marshal.FinalReleaseComObject(workbook)
-                    If excelApp IsNot Nothing Then Marshal.FinalReleaseComObject(excelApp)
+                    If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then Marshal.FinalReleaseComObject(worksheet)
+                    If workbook IsNot Nothing AndAlso Marshal.IsComObject(workbook) Then Marshal.FinalReleaseComObject(workbook)
+                    If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then Marshal.FinalReleaseComObject(excelApp)
                 End Try
             End Using
         Catch ex As IOException

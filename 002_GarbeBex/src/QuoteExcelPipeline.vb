@@ -88,12 +88,12 @@ Public Class QuoteExcelPipeline
         Finally
             ' Release runs child to parent. The workbook closes without saving, so the quote file
             ' stays unchanged, and Quit ends the Excel process started above.
-            If usedRange IsNot Nothing Then Marshal.FinalReleaseComObject(usedRange)
-            If worksheet IsNot Nothing Then Marshal.FinalReleaseComObject(worksheet)
+            If usedRange IsNot Nothing AndAlso Marshal.IsComObject(usedRange) Then Marshal.FinalReleaseComObject(usedRange)
+            If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then Marshal.FinalReleaseComObject(worksheet)
             If workbook IsNot Nothing Then workbook.Close(False)
-            If workbook IsNot Nothing Then Marshal.FinalReleaseComObject(workbook)
+            If workbook IsNot Nothing AndAlso Marshal.IsComObject(workbook) Then Marshal.FinalReleaseComObject(workbook)
             If excelApp IsNot Nothing Then excelApp.Quit()
-            If excelApp IsNot Nothing Then Marshal.FinalReleaseComObject(excelApp)
+            If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then Marshal.FinalReleaseComObject(excelApp)
         End Try
     End Function
 
@@ -190,11 +190,11 @@ Public Class QuoteExcelPipeline
 
             workbook.SaveAs(workbookPath)
         Finally
-            If worksheet IsNot Nothing Then Marshal.FinalReleaseComObject(worksheet)
+            If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then Marshal.FinalReleaseComObject(worksheet)
             If workbook IsNot Nothing Then workbook.Close(False)
-            If workbook IsNot Nothing Then Marshal.FinalReleaseComObject(workbook)
+            If workbook IsNot Nothing AndAlso Marshal.IsComObject(workbook) Then Marshal.FinalReleaseComObject(workbook)
             If excelApp IsNot Nothing Then excelApp.Quit()
-            If excelApp IsNot Nothing Then Marshal.FinalReleaseComObject(excelApp)
+            If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then Marshal.FinalReleaseComObject(excelApp)
         End Try
     End Sub
 

@@ -77,7 +77,7 @@ Public Module QuoteImportWorkflow
             Return selectedPath
         Finally
             If excelApp IsNot Nothing Then excelApp.Quit()
-            If excelApp IsNot Nothing Then Marshal.FinalReleaseComObject(excelApp)
+            If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then Marshal.FinalReleaseComObject(excelApp)
         End Try
     End Function
 

@@ -322,15 +322,15 @@ Public Class ResourceCapacityPlanExporter
             excelApp.Quit()
         Finally
             ' References are released worksheet first, then workbook, then the application.
-            If worksheet IsNot Nothing Then
+            If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then
                 Marshal.FinalReleaseComObject(worksheet)
             End If
 
-            If workbook IsNot Nothing Then
+            If workbook IsNot Nothing AndAlso Marshal.IsComObject(workbook) Then
                 Marshal.FinalReleaseComObject(workbook)
             End If
 
-            If excelApp IsNot Nothing Then
+            If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then
                 Marshal.FinalReleaseComObject(excelApp)
             End If
         End Try

@@ -100,13 +100,13 @@ Public Class RequirementListingExporter
         Finally
           ' Release runs whether or not the export succeeded. Quit is reached only on the success
           ' path.
-          If worksheet IsNot Nothing Then
+          If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then
             Marshal.FinalReleaseComObject(worksheet)
           End If
-          If workbook IsNot Nothing Then
+          If workbook IsNot Nothing AndAlso Marshal.IsComObject(workbook) Then
             Marshal.FinalReleaseComObject(workbook)
           End If
-          If excelApp IsNot Nothing Then
+          If excelApp IsNot Nothing AndAlso Marshal.IsComObject(excelApp) Then
             Marshal.FinalReleaseComObject(excelApp)
           End If
         End Try

@@ -481,7 +481,7 @@ Public Class ResourceCatalogService
         Try
             ' FinalReleaseComObject drops every reference held by the wrapper. Failures are
             ' ignored, so cleanup never hides the original exception.
-            Marshal.FinalReleaseComObject(comObject)
+            If Marshal.IsComObject(comObject) Then Marshal.FinalReleaseComObject(comObject)
         Catch
         End Try
     End Sub

@@ -21,4 +21,31 @@ Partial Public Class Ribbon1
     Friend WithEvents ManageComponentItemsButton As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents ImportCustomSolutionsButton As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents SwapToAiExecutionButton As Microsoft.Office.Tools.Ribbon.RibbonButton
+    'Fields of the controls that InitializeComponent creates, from the older designer (Ribbon1.Designer.vb)
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents Tab1 As Microsoft.Office.Tools.Ribbon.RibbonTab
+    Friend WithEvents VersionButton As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents DebugToggleButton As Microsoft.Office.Tools.Ribbon.RibbonToggleButton
+    Friend WithEvents AddDeliverableButton As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents CreatePWAProject As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Group3 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents ImportMarginButton As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Group4 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents Group1 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents Group2 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents UpdateStatus As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents UpdateProc As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents ChangeResource As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents CheckSchedule As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents ChangeManager As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Group5 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents Archive As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Group7 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents TransferTask As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents CreateTemplate As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Group8 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents SaveTemplate As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents EditTemplate As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents SendUpdates As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents AdminToggleButton As Microsoft.Office.Tools.Ribbon.RibbonToggleButton
 End Class

@@ -21,6 +21,10 @@ Partial Public Class Ribbon1
             _token = token
         End Sub
 
+        Public Function GetAccessToken() As String Implements ITokenProvider.GetAccessToken
+            Return _token
+        End Function
+
         Public Function GetAccessTokenAsync() As Task(Of String) Implements ITokenProvider.GetAccessTokenAsync
             Return Task.FromResult(_token)
         End Function

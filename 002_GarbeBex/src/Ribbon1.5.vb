@@ -146,7 +146,7 @@ Partial Public Class Ribbon1
             Dim plannerGraphClient = New GraphClient(tokenProvider)
 
             Dim graphHttpClient = New HttpClient With {
-                .BaseAddress = New Uri("https://graph.microsoft.com/v1.0")
+                .BaseAddress = New Uri(My.Settings.GraphBaseUrl)
             }
 
             ' The raw HttpClient sends the same bearer token as the Graph client, so both reach

@@ -20,7 +20,7 @@ Partial Public Class Ribbon1
     ''' is stored on the task, or creates a new one, then shows the counts. Missing settings are
     ''' prompted for and saved along the way.
     ''' </summary>
-    Private Async Function PushToAzureDevOpsAsync(profile As ConnectionProfile, manager As ConnectionManager) As Task
+    Private Async Function PushToAzureDevOpsAsync(profile As ConnectionProfile, manager As ConnectionManager) As System.Threading.Tasks.Task
         If _mspProvider Is Nothing Then
             MessageBox.Show("MS Project provider is not available.", "Push to Provider", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return

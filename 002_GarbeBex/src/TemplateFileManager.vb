@@ -15,13 +15,13 @@ Imports System.Threading
 ''' copy in the add-in's WorkingFolder. Every remote step opens its own context inside
 ''' ExecuteWithRetry.
 ''' </summary>
-Module TemplateFileManager
+Public Class TemplateFileManager
 
     ''' <summary>
     ''' Stays empty until IsProjectOnlineConnected copies the project's server URL into it, and
     ''' every ClientContext below is built from it.
     ''' </summary>
-    Private SharePointSiteUrl As String
+    Private Shared SharePointSiteUrl As String
     Private Const SharePointLibraryName As String = "Shared Documents"
     Private Const CustomSolutionsFileName As String = "CustomSolutions.xml"
     Private Const MaxRetryAttempts As Integer = 3
@@ -37,7 +37,7 @@ Module TemplateFileManager
     ''' registry key. Callers run it inside ExecuteWithRetry, so those exceptions count as failed
     ''' attempts and the dialog can appear again.
     ''' </summary>
-    Private Function GetSharePointContext() As ClientContext
+    Private Shared Function GetSharePointContext() As ClientContext
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12
         Dim credentials = RetrieveCredentials()
         Dim UserName As String
@@ -108,7 +108,7 @@ Module TemplateFileManager
     ''' Returns True as soon as a URL is cached. Otherwise it copies the server URL from
     ''' Add_dev_item.MyProject, and any error gives False.
     ''' </summary>
-    Public Function IsProjectOnlineConnected() As Boolean
+    Public Shared Function IsProjectOnlineConnected() As Boolean
         Try
             If Not String.IsNullOrEmpty(TemplateFileManager.SharePointSiteUrl) Then
                 Return True
@@ -146,7 +146,7 @@ Module TemplateFileManager
     ''' Refreshes the local copy if the server is newer, takes the check-out, then polls until the
     ''' local file can be opened for writing.
     ''' </summary>
-    Public Sub CheckOutFile()
+    Public Shared Sub CheckOutFile()
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -227,7 +227,7 @@ Module TemplateFileManager
     ''' FileNotFoundException. Other exceptions leave this function and become a failed attempt in
     ''' the caller's retry loop.
     ''' </summary>
-    Private Function IsFileWritable(filePath As String) As Boolean
+    Private Shared Function IsFileWritable(filePath As String) As Boolean
         Try
             Using stream As New FileStream(filePath, FileMode.Open, FileAccess.ReadWrite)
             End Using
@@ -241,7 +241,7 @@ Module TemplateFileManager
     ''' Uploads the local copy, then checks it in with a comment naming the component and ID, or a
     ''' bulk comment in admin mode.
     ''' </summary>
-    Public Sub CheckInFile(myComponentName As String, myComponentID As Integer)
+    Public Shared Sub CheckInFile(myComponentName As String, myComponentID As Integer)
         If IsProjectOnlineConnected() = False Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -280,7 +280,7 @@ Module TemplateFileManager
     ''' Returns True when there is no local copy or the server copy is newer. No connection, no
     ''' context or exhausted retries give False, the default for Boolean.
     ''' </summary>
-    Public Function IsFileUpdated() As Boolean
+    Public Shared Function IsFileUpdated() As Boolean
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
@@ -316,7 +316,7 @@ Module TemplateFileManager
     ''' A fresh local copy gets the current time as its write time, which is later than the server
     ''' time. IsFileUpdated therefore reports False until the server copy changes again.
     ''' </summary>
-    Public Sub DownloadFile()
+    Public Shared Sub DownloadFile()
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -382,7 +382,7 @@ Module TemplateFileManager
     ''' Replaces the whole server file with the local bytes. A missing local file makes ReadAllBytes
     ''' throw, which counts as a failed attempt.
     ''' </summary>
-    Public Sub UploadFile()
+    Public Shared Sub UploadFile()
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -411,7 +411,7 @@ Module TemplateFileManager
                          End Sub, "UploadFile")
     End Sub
 
-    Public Sub ManageCustomSolutionsFile()
+    Public Shared Sub ManageCustomSolutionsFile()
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Warning", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Sub
@@ -441,7 +441,7 @@ Module TemplateFileManager
     ''' Runs the action up to MaxRetryAttempts times. The last error is shown and swallowed, so
     ''' callers cannot tell success from failure.
     ''' </summary>
-    Private Sub ExecuteWithRetry(action As Action, operationName As String)
+    Private Shared Sub ExecuteWithRetry(action As Action, operationName As String)
         Dim retries As Integer = 0
         While retries < MaxRetryAttempts
             Try
@@ -464,7 +464,7 @@ Module TemplateFileManager
     ''' <summary>
     ''' After the final failure it returns the default of T, for example False for Boolean.
     ''' </summary>
-    Private Function ExecuteWithRetry(Of T)(func As Func(Of T), operationName As String) As T
+    Private Shared Function ExecuteWithRetry(Of T)(func As Func(Of T), operationName As String) As T
         Dim retries As Integer = 0
         While retries < MaxRetryAttempts
             Try
@@ -488,7 +488,7 @@ Module TemplateFileManager
     ''' DPAPI with CurrentUser scope, so only the same Windows user on this machine can decrypt SPU
     ''' and SPP.
     ''' </summary>
-    Public Sub StoreCredentials(username As String, securePassword As SecureString)
+    Public Shared Sub StoreCredentials(username As String, securePassword As SecureString)
         Dim encryptedUsername = Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(username), Nothing, DataProtectionScope.CurrentUser))
         Dim passwordBSTR = Marshal.SecureStringToBSTR(securePassword)
         ' The BSTR holds UTF-16, two bytes per character, so "abc" gives a 6-byte array.
@@ -511,7 +511,7 @@ Module TemplateFileManager
     ''' Returns Nothing when either setting is empty. Data stored by another Windows user makes
     ''' Unprotect throw, and that exception reaches the retry loop through GetSharePointContext.
     ''' </summary>
-    Public Function RetrieveCredentials() As Tuple(Of String, SecureString)
+    Public Shared Function RetrieveCredentials() As Tuple(Of String, SecureString)
         Dim encryptedUsername = My.Settings.SPU
         Dim encryptedPassword = My.Settings.SPP
 
@@ -535,4 +535,4 @@ Module TemplateFileManager
     End Function
 
 
-End Module
+End Class

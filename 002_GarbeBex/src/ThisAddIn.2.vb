@@ -269,7 +269,7 @@ Public NotInheritable Class ThisAddIn
 
     End Sub
 
-    Private Sub Application_ProjectBeforeClose(ByVal pj As Microsoft.Office.Interop.MSProject.Project, ByRef Cancel As Boolean)
+    Private Sub Application_ProjectBeforeClose(ByVal pj As Microsoft.Office.Interop.MSProject.Project, ByRef Cancel As Boolean) Handles Application.ProjectBeforeClose
         _pendingPushOnCloseSave = False
         _pendingCloseProjectIdentity = String.Empty
 
@@ -285,7 +285,7 @@ Public NotInheritable Class ThisAddIn
         _pendingCloseProjectIdentity = GetProjectIdentity(pj)
     End Sub
 
-    Private Sub Application_ProjectBeforeSave(ByVal pj As Microsoft.Office.Interop.MSProject.Project, ByVal SaveAsUi As Boolean, ByRef Cancel As Boolean)
+    Private Sub Application_ProjectBeforeSave(ByVal pj As Microsoft.Office.Interop.MSProject.Project, ByVal SaveAsUi As Boolean, ByRef Cancel As Boolean) Handles Application.ProjectBeforeSave
         If Cancel OrElse Not _pendingPushOnCloseSave Then
             Return
         End If

@@ -1,5 +1,6 @@
 Imports System.Windows.Forms
 Imports System.Drawing
+Namespace Control
 Public Class TwoColumnComboBox
     Inherits ComboBox
     Private dgv As DataGridView
@@ -90,3 +91,4 @@ Public Class TwoColumnComboBox
         dgv.DataSource = dataSource
     End Sub
 End Class
+End Namespace

@@ -47,7 +47,7 @@ Public Class BoxProvider
         Return engine.Unlock(box.FileId)
     End Function
 
-    Public Function Download(docId As String, targetPath As String) As Boolean
+    Public Function Download(docId As String, targetPath As String) As Boolean Implements IDocumentProvider.Download
         Dim box = ResolveRef(docId)
         Return engine.Download(box.FileId, targetPath)
     End Function

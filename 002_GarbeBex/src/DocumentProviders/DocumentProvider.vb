@@ -21,6 +21,7 @@ Namespace DocumentProviders
         ''' instead of returning an empty list.
         ''' </summary>
         Function GetVersions(docId As String) As List(Of DocumentVersion)
+        Function GetFileUrl(fileName As String) As String
 
     End Interface
 

@@ -126,7 +126,7 @@ Namespace DocumentProviders
         ''' A blank fileName returns the base URL, and a blank base returns Nothing. Example: base
         ''' ".../Docs/" with "a.docx" gives ".../Docs/a.docx".
         ''' </summary>
-        Public Function GetFileUrl(fileName As String) As String
+        Public Function GetFileUrl(fileName As String) As String Implements IDocumentProvider.GetFileUrl
             If String.IsNullOrWhiteSpace(fileName) Then
                 Return fileUrl
             End If

@@ -334,13 +334,13 @@ Partial Public Class ConnectionProfileSelectionDialog
             End Try
 
             ' References are released innermost first: worksheet, then workbook, then application.
-            If worksheet IsNot Nothing Then
+            If worksheet IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(worksheet) Then
                 System.Runtime.InteropServices.Marshal.FinalReleaseComObject(worksheet)
             End If
-            If workbook IsNot Nothing Then
+            If workbook IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(workbook) Then
                 System.Runtime.InteropServices.Marshal.FinalReleaseComObject(workbook)
             End If
-            If excelApp IsNot Nothing Then
+            If excelApp IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(excelApp) Then
                 System.Runtime.InteropServices.Marshal.FinalReleaseComObject(excelApp)
             End If
         End Try
@@ -351,7 +351,7 @@ Partial Public Class ConnectionProfileSelectionDialog
     ''' midway returns False, with the files handled so far already at the destination and the rest
     ''' still at the source.
     ''' </summary>
-    Private Shared Function MoveDirectoryContents(sourceRoot As String, destinationRoot As String) As Boolean
+    Friend Shared Function MoveDirectoryContents(sourceRoot As String, destinationRoot As String) As Boolean
         Try
             Directory.CreateDirectory(destinationRoot)
 

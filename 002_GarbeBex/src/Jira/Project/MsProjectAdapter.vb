@@ -133,7 +133,7 @@ Namespace Jira.Project
         ''' <summary>
         ''' The value is in minutes, not hours.
         ''' </summary>
-        Public Sub SetTaskActualWork(task As MSProject.Task, actualWorkMinutes As Integer)
+        Public Sub SetTaskActualWork(task As MSProject.Task, actualWorkMinutes As Integer) Implements IMsProjectAdapter.SetTaskActualWork
             task.ActualWork = actualWorkMinutes
         End Sub
 

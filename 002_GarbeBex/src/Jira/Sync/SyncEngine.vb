@@ -58,7 +58,7 @@ Namespace Jira.Sync
             Return Nothing
         End Function
 
-        Private Function GetProjectSummaryTask(proj As Project) As Task
+        Private Function GetProjectSummaryTask(proj As Microsoft.Office.Interop.MSProject.Project) As Task
             If proj Is Nothing Then Return Nothing
 
             ' Any exception reading ProjectSummaryTask is swallowed, so the scan for the task with
@@ -142,7 +142,7 @@ Namespace Jira.Sync
             Dim spacesDoc = Await _confluenceClient.GetSpacesAsync(200)
             Dim spaceList = New List(Of String)
             Dim spaceKeies = New List(Of String)
-            For Each space In spacesDoc.RootElement.GetProperty("results").EnumerateArray()
+            For Each space As JsonElement In spacesDoc.RootElement.GetProperty("results").EnumerateArray()
                 Dim key = space.GetProperty("key").GetString()
                 Dim name = space.GetProperty("name").GetString()
                 spaceList.Add(String.Format("{0} - {1}", key, name))

@@ -21,9 +21,10 @@ Public Class ACS
             Dim currentDirectory As String
 
             ' Check if the application is deployed via ClickOnce
-            If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
+            Dim deployment = VersionHelper.GetClickOnceDeployment()
+            If deployment IsNot Nothing Then
                 ' Use the ClickOnce deployment directory
-                currentDirectory = New Uri(System.Deployment.Application.ApplicationDeployment.CurrentDeployment.UpdateLocation, ".").LocalPath
+                currentDirectory = New Uri(deployment.UpdateLocation, ".").LocalPath
             Else
                 ' Use the current directory during local development (debug mode)
                 currentDirectory = Directory.GetCurrentDirectory()

@@ -12,8 +12,8 @@ Public Class VersionHelper
     ''' </summary>
     Public Shared Function GetPublishVersion() As String
         ' Click-once version of the app
-        If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
-            Dim cd As System.Deployment.Application.ApplicationDeployment = System.Deployment.Application.ApplicationDeployment.CurrentDeployment
+        Dim cd = GetClickOnceDeployment()
+        If cd IsNot Nothing Then
             Dim version As String = cd.CurrentVersion.ToString()
             Return version
         End If
@@ -29,6 +29,27 @@ Public Class VersionHelper
         End If
         ' Unknown version info
         Return "Version information not available"
+    End Function
+
+    ''' <summary>
+    ''' The ClickOnce deployment, or Nothing when the add-in is not network deployed or ClickOnce
+    ''' (System.Deployment) can't be loaded, as under Mono.
+    ''' </summary>
+    Friend Shared Function GetClickOnceDeployment() As Object
+        Try
+            Return ReadClickOnceDeployment()
+        Catch ex As TypeLoadException
+            Return Nothing
+        End Try
+    End Function
+
+    ' Kept apart so that a missing ClickOnce fails this call only, not the callers' own code.
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function ReadClickOnceDeployment() As Object
+        If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
+            Return System.Deployment.Application.ApplicationDeployment.CurrentDeployment
+        End If
+        Return Nothing
     End Function
 
     Private Shared Function GetProjectApplicationVersion() As String

@@ -8,7 +8,7 @@
 '
 '   mono ProjectHost.exe [project file]
 
-Module ProjectHost
+Public Module ProjectHost
 
     <STAThread>
     Sub Main(args As String())
@@ -17,7 +17,18 @@ Module ProjectHost
         ' continuations of its async handlers come back to the UI thread.
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
 
-        Dim app As New MSProject.Application()
+        Dim app As MSProject.Application = Nothing
+        Dim addIn As GarbeBex.ThisAddIn = Nothing
+        Dim ribbon As GarbeBex.Ribbon1 = Nothing
+        Start(args, app, addIn, ribbon)
+
+        Application.Run(New HostWindow(app, ribbon))
+        addIn.RunShutdown()
+    End Sub
+
+    ''' <summary>Loads the add-in as Project does: the Application with its project, ThisAddIn, Ribbon1, then Startup.</summary>
+    Public Sub Start(args As String(), ByRef app As MSProject.Application, ByRef addIn As GarbeBex.ThisAddIn, ByRef ribbon As GarbeBex.Ribbon1)
+        app = New MSProject.Application()
         If args.Length > 0 Then
             app.FileOpen(Path.GetFullPath(args(0)))
         Else
@@ -26,13 +37,10 @@ Module ProjectHost
 
         Dim services As New ComponentModel.Design.ServiceContainer()
         services.AddService(GetType(MSProject.Application), app)
-        Dim addIn As New GarbeBex.ThisAddIn(New Microsoft.Office.Tools.Factory(), services)
+        addIn = New GarbeBex.ThisAddIn(New Microsoft.Office.Tools.Factory(), services)
         ' As in VSTO, the add-in's ribbons exist before Startup (Startup hands Ribbon1 its provider).
-        Dim ribbon As New GarbeBex.Ribbon1()
+        ribbon = New GarbeBex.Ribbon1()
         addIn.RunInitialization()
-
-        Application.Run(New HostWindow(app, ribbon))
-        addIn.RunShutdown()
     End Sub
 
 End Module

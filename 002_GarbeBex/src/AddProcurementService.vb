@@ -45,8 +45,9 @@ Public NotInheritable Class AddProcurementService
             End If
         Next
 
-        ' A trailing "Deliverables" task is removed here and re-added after the procurement tasks.
-        ' It is re-added after the indent loop because that loop indents every task after the
+        ' A trailing "Deliverables" task is removed here and re-added after the procurement tasks,
+        ' or when the run stops early (cancel, missing column, error). It is re-added after the
+        ' indent loop because that loop indents every task after the
         ' section header. Only its name, outline level and scheduling mode are restored.
         If proj.Tasks.Count > 0 Then
             If Not proj.Tasks.Item(proj.Tasks.Count) Is Nothing Then
@@ -111,22 +112,22 @@ Public NotInheritable Class AddProcurementService
         Do Until rngLoaded.Value Is Nothing
             ' Example: extended costs of 250, 40 and 60 give one task costing 250 and a C item
             ' summary costing 100.
-            If rngLoaded.Off(0, ColECost - 1).Value() > 100 Then
-                tsk = proj.Tasks.Add(rngLoaded.Off(0, ColPN - 1).Text, proj.Tasks.Count + 1)
+            If rngLoaded.Offset(0, ColECost - 1).Value() > 100 Then
+                tsk = proj.Tasks.Add(rngLoaded.Offset(0, ColPN - 1).Text, proj.Tasks.Count + 1)
                 tsk.Manual = False
-                tsk.Start = rngLoaded.Off(0, ColEDate - 1).Value
-                tsk.Finish = rngLoaded.Off(0, ColRDate - 1).Value
-                tsk.Cost = rngLoaded.Off(0, ColECost - 1).Value
+                tsk.Start = rngLoaded.Offset(0, ColEDate - 1).Value
+                tsk.Finish = rngLoaded.Offset(0, ColRDate - 1).Value
+                tsk.Cost = rngLoaded.Offset(0, ColECost - 1).Value
             Else
-                Cost = Cost + rngLoaded.Off(0, ColECost - 1).Value
-                If rngLoaded.Off(0, ColEDate - 1).Value <= MinDt Then
-                    MinDt = CDate(rngLoaded.Off(0, ColEDate - 1).Value)
+                Cost = Cost + rngLoaded.Offset(0, ColECost - 1).Value
+                If rngLoaded.Offset(0, ColEDate - 1).Value <= MinDt Then
+                    MinDt = CDate(rngLoaded.Offset(0, ColEDate - 1).Value)
                 End If
-                If rngLoaded.Off(0, ColRDate - 1).Value > Maxdt Then
-                    Maxdt = CDate(rngLoaded.Off(0, ColRDate - 1).Value)
+                If rngLoaded.Offset(0, ColRDate - 1).Value > Maxdt Then
+                    Maxdt = CDate(rngLoaded.Offset(0, ColRDate - 1).Value)
                 End If
             End If
-            rngLoaded = rngLoaded.Off(1, 0)
+            rngLoaded = rngLoaded.Offset(1, 0)
         Loop
         ' Always added, even with no small items. In that case its cost is 0 and its dates are the
         ' project start.
@@ -145,13 +146,13 @@ Public NotInheritable Class AddProcurementService
                 Exit For
             End If
         Next
+error_handler_exit:
         If Isdlvrb Then
             Dim dlvrb As Task
             dlvrb = proj.Tasks.Add("Deliverables", proj.Tasks.Count + 1)
             dlvrb.OutlineLevel = 1
             dlvrb.Manual = False
         End If
-error_handler_exit:
         If Not ExcelPath = "" Then
             oExcelApplication.Quit()
             oExcelApplication = Nothing
@@ -245,7 +246,7 @@ Error_Handler:
             If headerText <> "" AndAlso Not headers.ContainsKey(headerText) Then
                 headers.Add(headerText, rngHeader.Column)
             End If
-            rngHeader = rngHeader.Off(0, 1)
+            rngHeader = rngHeader.Offset(0, 1)
         Loop
 
         Return headers

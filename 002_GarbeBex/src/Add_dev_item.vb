@@ -104,7 +104,9 @@ Public Module Add_dev_item
 
             Dim created As Boolean
             If OptionType = 1 Then
-                If ThisAddIn.MyForms.AddItemI.ShowDialog() <> DialogResult.OK Then Exit Do
+                ' AddItem's Cancel leaves MYID at 0 and only closes the form, so MYID tells a cancel
+                ' from a choice even where a re-shown form keeps its earlier DialogResult.
+                If ThisAddIn.MyForms.AddItemI.ShowDialog() <> DialogResult.OK OrElse MYID <= 0 Then Exit Do
                 created = Create_item()
             Else
                 NoTopLevel = (OptionType = 3)
@@ -125,7 +127,8 @@ Public Module Add_dev_item
 
     ''' <summary>
     ''' Adds a requirement task at the end of the project: Text1 "Requirement" marks it for the
-    ''' requirement listing, which also reads its name, priority, links and finish.
+    ''' requirement listing, which also reads its name, priority, links and finish. False when no
+    ''' requirement was entered.
     ''' </summary>
     Public Function AddReq() As Boolean
         ProjectAppContext.Instance.InitializeProject()
@@ -136,10 +139,6 @@ Public Module Add_dev_item
         reqTask.Manual = False
         reqTask.OutlineLevel = 1
         reqTask.Text1 = "Requirement"
-
-        ' An empty or non-numeric answer keeps Project's default priority of 500.
-        Dim priority As String = InputBox("Priority of the requirement (0-1000)", "Add Requirement", "500")
-        If IsNumeric(priority) Then reqTask.Priority = CInt(priority)
         Return True
     End Function
 

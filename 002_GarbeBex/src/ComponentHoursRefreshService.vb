@@ -232,9 +232,9 @@ Friend Class ComponentHoursRefreshService
 						If proposal Is Nothing Then Continue For
 						If Not IsCustomTaskMatch(customTask, proposal.TaskName) Then Continue For
 
-						If customTask.TaskWork <> proposal.ProposedHours Then
+						If customTask.TaskWork <> proposal.ProposedHours * 60 Then
 							Dim previousHours As Integer = customTask.TaskWork
-							customTask.TaskWork = proposal.ProposedHours
+							customTask.TaskWork = proposal.ProposedHours * 60
 							modified = True
 							customAppliedCount += 1
 							If auditService IsNot Nothing Then

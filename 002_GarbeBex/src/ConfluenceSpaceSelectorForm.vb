@@ -98,7 +98,9 @@ Public Class ConfluenceSpaceSelectorForm
     End Sub
 
     Public Function IsCreatingNewSpace() As Boolean
-        Return lblNewKey.Visible
+        ' Read after ShowDialog, when the closed form's labels report Visible = False: create mode is
+        ' known by the list it disabled.
+        Return Not cmbSpaces.Enabled
     End Function
 
     Public Function GetNewSpaceName() As String

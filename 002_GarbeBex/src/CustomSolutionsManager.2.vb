@@ -190,6 +190,11 @@ Public Class CustomSolutionsManager
                 newCustomTask.WorkType = workTypeNode.InnerText
             End If
 
+            Dim skillSetNode As XmlNode = taskNode.SelectSingleNode("ns:SkillSet", nsmgr)
+            If skillSetNode IsNot Nothing Then
+                newCustomTask.SkillSet = skillSetNode.InnerText
+            End If
+
             ' Map other properties similarly
             Dim taskWorkNode As XmlNode = taskNode.SelectSingleNode("ns:TaskWork", nsmgr)
             If taskWorkNode IsNot Nothing Then
@@ -571,6 +576,7 @@ Public Class CustomSolutionsManager
                         taskElement.AppendChild(CreateElement(xmlDoc, "TaskName", task.TaskName))
                         taskElement.AppendChild(CreateElement(xmlDoc, "TaskDescription", task.TaskDescription))
                         taskElement.AppendChild(CreateElement(xmlDoc, "WorkType", task.WorkType))
+                        taskElement.AppendChild(CreateElement(xmlDoc, "SkillSet", task.SkillSet))
                         taskElement.AppendChild(CreateElement(xmlDoc, "TaskWork", task.TaskWork.ToString()))
                         taskElement.AppendChild(CreateElement(xmlDoc, "TaskDuration", task.TaskDuration.ToString()))
                         taskElement.AppendChild(CreateElement(xmlDoc, "TaskResource", task.TaskResource))

@@ -48,7 +48,7 @@ Public Class FinishApprovalDialog
         task.Fields("FinishOverrideApproved") = True
         ' The pending key is removed before saving, so the stored task is no longer pending.
         task.Fields.Remove("FinishChangePendingApproval")
-        task.Finish = CType(newFinish, Date?)
+        task.Finish = CDate(newFinish)
 
         ' Save back to MSP
         _mspProvider.UpdateTask(Nothing, task)

@@ -153,8 +153,10 @@ Public Class PlannerApiClient
                 req.Headers.TryAddWithoutValidation(h.Key, h.Value)
             End If
         Next
-        Dim resp = Await _http.SendAsync(req)
-        Dim respBody = Await resp.Content.ReadAsStringAsync()
+        ' Sent and read to the end before returning, as HttpGet does: the Async Sub callers then finish each
+        ' PATCH (and its 412 retry) before the next one starts, so the writes land in the order they are made.
+        Dim resp = _http.SendAsync(req).Result
+        Dim respBody = resp.Content.ReadAsStringAsync().Result
         Return New HttpResponse() With {
             .StatusCode = CInt(resp.StatusCode),
             .Body = respBody,
@@ -237,7 +239,7 @@ Public Class PlannerApiClient
 
 
     Public Async Function LoadPlanContext(groupId As String) As Task(Of PlannerContext)
-        Dim ctx As New PlannerContext()
+        Dim ctx As New PlannerContext() With {.Buckets = New List(Of Microsoft.Graph.Models.PlannerBucket), .Tasks = New List(Of PlannerTask)}
         ctx.Plans = Await GetPlans(groupId)
 
         ' Plans are processed one after another, with one bucket request and one task request

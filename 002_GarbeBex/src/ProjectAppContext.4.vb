@@ -339,6 +339,7 @@ Partial Public NotInheritable Class ProjectAppContext
         Globals.ThisAddIn.CustomSolutionValues.PartNumber = ""
 
 
+        Add_dev_item.MYID = 0
         ThisAddIn.MyForms.CustomSolutionEntryFormI.ShowDialog()
         ' A MYID of -1 after the entry form ends the routine before any tasks are copied.
         If Add_dev_item.MYID = -1 Then

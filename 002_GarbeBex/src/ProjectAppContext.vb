@@ -348,7 +348,6 @@ Partial Public NotInheritable Class ProjectAppContext
                 ' Number10 is cleared afterwards, so running the restore twice does not add the
                 ' work again.
                 If Not tas.Summary AndAlso
-               tas.PercentComplete < 100 AndAlso
                tas.RemainingWork = 0 AndAlso
                tas.Number10 > 0 Then
 

@@ -51,6 +51,8 @@ Public Class RepositoryExportCoordinator
         If Not projectExists AndAlso createIfMissing Then
             Dim createMod As New Create_mod()
             createMod.CreateProject()
+            ' CreateProject saves the project as "CR-nnnnn Customer", the name its repository copy takes.
+            projectPath = Path.Combine(projectsDirectory, Path.GetFileNameWithoutExtension(app.ActiveProject.Name) & ".mpp")
         End If
 
         Dim resourceImportPromptService As New ResourceImportPromptService()
@@ -448,9 +450,9 @@ Public Class ResourceCapacityPlanExporter
         Dim resource As Microsoft.Office.Interop.MSProject.Resource = assignment.Resource
 
         Try
-            ' Email is read late-bound. When it is blank or fails, the Email column falls back to
-            ' initials and then to the resource name, so it may not hold an address.
-            Dim reflectedEmail As String = Convert.ToString(CObj(resource).Email, CultureInfo.InvariantCulture)
+            ' EMailAddress is read late-bound. When it is blank or fails, the Email column falls back
+            ' to initials and then to the resource name, so it may not hold an address.
+            Dim reflectedEmail As String = Convert.ToString(CObj(resource).EMailAddress, CultureInfo.InvariantCulture)
             If Not String.IsNullOrWhiteSpace(reflectedEmail) Then
                 Return reflectedEmail.Trim()
             End If

@@ -318,9 +318,9 @@ Public Class ResourceCatalogService
         Dim value As Object
 
         Try
-            ' The property is looked up late-bound by name. The "EMail" spelling is tried first,
-            ' then "Email". If neither can be read, the email is treated as empty.
-            value = CallByName(resource, "EMail", CallType.Get)
+            ' The property is looked up late-bound by name. "EMailAddress" is tried first, then
+            ' "Email". If neither can be read, the email is treated as empty.
+            value = CallByName(resource, "EMailAddress", CallType.Get)
         Catch
             Try
                 value = CallByName(resource, "Email", CallType.Get)
@@ -336,7 +336,7 @@ Public Class ResourceCatalogService
 
     Private Sub SetResourceEmail(resource As MSProject.Resource, email As String)
         Try
-            CallByName(resource, "EMail", CallType.Let, email)
+            CallByName(resource, "EMailAddress", CallType.Let, email)
         Catch
             Try
                 CallByName(resource, "Email", CallType.Let, email)

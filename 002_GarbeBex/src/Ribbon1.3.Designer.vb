@@ -85,6 +85,7 @@ Partial Class Ribbon1
         Me.Group1.DialogLauncher = RibbonDialogLauncherImpl1
         Me.Group1.Items.Add(Me.AddReqButton)
         Me.Group1.Items.Add(Me.AddDeliverableButton)
+        Me.Group1.Items.Add(Me.CreatePWAProject)
         Me.Group1.Items.Add(Me.EditSkillsButton)
         Me.Group1.Items.Add(Me.EditWorkTypesButton)
         Me.Group1.Label = "Creation Tools"

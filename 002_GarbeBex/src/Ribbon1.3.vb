@@ -129,12 +129,17 @@ Partial Public Class Ribbon1
     End Sub
 
     ''' <summary>
-    ''' Blocks the calling thread until the async push finishes, for close and save paths that
-    ''' cannot await. GetAwaiter().GetResult() rethrows the task's original exception, not an
-    ''' AggregateException.
+    ''' Waits until the async push finishes, for close and save paths that cannot await. The push's
+    ''' continuations come back to this UI thread, so it goes on handling messages while it waits.
+    ''' GetAwaiter().GetResult() rethrows the task's original exception, not an AggregateException.
     ''' </summary>
     Friend Sub PushToPrimaryProviderFromCloseSave()
-        PushToPrimaryProviderAsync().GetAwaiter().GetResult()
+        Dim push = PushToPrimaryProviderAsync()
+        Do Until push.IsCompleted
+            System.Windows.Forms.Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+        push.GetAwaiter().GetResult()
     End Sub
 
     ''' <summary>

@@ -109,10 +109,17 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
 
         ''' <summary>The range moved down RowOffset rows and right ColumnOffset columns.</summary>
-        Public ReadOnly Property Off(RowOffset As Object, ColumnOffset As Object) As Range
+        Public ReadOnly Property Offset(RowOffset As Object, ColumnOffset As Object) As Range
             Get
                 Dim down = CInt(RowOffset), across = CInt(ColumnOffset)
                 Return New Range(Sheet, Row1 + down, Col1 + across, Row2 + down, Col2 + across)
+            End Get
+        End Property
+
+        ''' <summary>Offset, under the name the left-over Add_Procurement and ImportMarginFile modules call.</summary>
+        Public ReadOnly Property Off(RowOffset As Object, ColumnOffset As Object) As Range
+            Get
+                Return Offset(RowOffset, ColumnOffset)
             End Get
         End Property
 

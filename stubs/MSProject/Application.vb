@@ -2,6 +2,7 @@
 ' its open projects, the active project, the selection, custom field names, view and option commands,
 ' the file commands and the ProjectBeforeClose/ProjectBeforeSave events. Projects are kept in memory and
 ' saved as a plain XML file of the stand-in's own (ProjectFile.vb); there is no scheduling engine.
+' A Project Online account is the site URL in env GARBEBEX_PROJECT_SERVER; "<>\Name" saves a project there.
 Namespace Global.Microsoft.Office.Interop.MSProject
 
     ''' <summary>The members the add-in reaches through CType(App, _MSProject).</summary>
@@ -112,11 +113,15 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Return Save(_active, If(Given(Name), CStr(Name), _active.FullName))
         End Function
 
-        ''' <summary>Raises ProjectBeforeSave and, unless cancelled, writes the file (".mpp" is added to a bare name).</summary>
+        ''' <summary>
+        ''' Raises ProjectBeforeSave and, unless cancelled, writes the file (".mpp" is added to a bare name);
+        ''' a name "<>\Name" saves the project to the Project Online account instead.
+        ''' </summary>
         Friend Function Save(project As Project, fileName As String) As Boolean
             Dim cancel As Boolean = False
             RaiseEvent ProjectBeforeSave(project, False, cancel)
             If cancel Then Return False
+            If fileName.StartsWith("<>\") Then Return project.SaveToServer(Profiles.ServerUrl, fileName)
             If Path.GetExtension(fileName) = "" Then fileName &= ".mpp"
             ProjectFile.Save(project, Path.GetFullPath(fileName))
             Return True
@@ -514,13 +519,23 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
     End Class
 
-    ''' <summary>The accounts Project can open projects from; only the local computer here.</summary>
+    ''' <summary>
+    ''' The accounts Project can open projects from: the local computer, and the Project Online site
+    ''' that the environment variable GARBEBEX_PROJECT_SERVER names (its URL), when it is set.
+    ''' </summary>
     Public Class Profiles
         Private ReadOnly _names As New List(Of String) From {"Computer"}
 
         Public ReadOnly Property Count As Integer
             Get
-                Return _names.Count
+                Return _names.Count + If(ServerUrl Is Nothing, 0, 1)
+            End Get
+        End Property
+
+        Friend ReadOnly Property ServerUrl As String
+            Get
+                Dim url = Environment.GetEnvironmentVariable("GARBEBEX_PROJECT_SERVER")
+                Return If(String.IsNullOrEmpty(url), Nothing, url)
             End Get
         End Property
     End Class

@@ -1,5 +1,5 @@
 ' Stand-in for Microsoft Project's object model (Microsoft.Office.Interop.MSProject): a project with its
-' tasks, resources, assignments, custom fields, tables and options, held in memory; ProjectFile.vb saves
+' tasks, resources, assignments, custom fields, tables, options and properties, held in memory; ProjectFile.vb saves
 ' it as a plain XML file of the stand-in's own.
 Namespace Global.Microsoft.Office.Interop.MSProject
 
@@ -11,6 +11,8 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend ReadOnly CustomFields As New Dictionary(Of Integer, CustomField)
         Friend ReadOnly Tables As New Dictionary(Of String, List(Of Column))(StringComparer.OrdinalIgnoreCase)
         Friend ReadOnly Options As New Dictionary(Of String, Object)
+        ''' <summary>The named values kept with the project (Properties), saved in its file.</summary>
+        Friend ReadOnly DocumentProperties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Friend SummaryTask As Task
         Friend NextUid As Integer = 1
         ''' <summary>The project as last saved or opened; Saved compares with it.</summary>
@@ -148,11 +150,40 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             App.Save(Me, Name)
         End Sub
 
+        ''' <summary>Saves the project to its file; a project never saved is saved under its name, as FileSaveAs without a name.</summary>
+        Public Sub Save()
+            App.Save(Me, FullName)
+        End Sub
+
+        ''' <summary>A named value kept with the project and saved in its file; reading a name never set throws.</summary>
+        Public Property Properties(Name As String) As Object
+            Get
+                If Not DocumentProperties.ContainsKey(Name) Then Throw New ArgumentException("The project has no property named """ & Name & """.")
+                Return DocumentProperties(Name)
+            End Get
+            Set(value As Object)
+                DocumentProperties(Name) = value
+            End Set
+        End Property
+
         Friend Sub SetFile(fullPath As String)
             _fullName = fullPath
             _name = Path.GetFileName(fullPath)
             Snapshot = ProjectFile.ToXml(Me)
         End Sub
+
+        ''' <summary>
+        ''' Saved to Project Online as "<>\Name": the project becomes a project of that site (ServerURL), kept
+        ''' in memory; without a Project Online account the save fails, as in Project.
+        ''' </summary>
+        Friend Function SaveToServer(serverUrl As String, fullName As String) As Boolean
+            If serverUrl Is Nothing Then Throw New InvalidOperationException("Project is not connected to Project Online, so " & fullName & " cannot be saved.")
+            _serverUrl = serverUrl
+            _fullName = fullName
+            _name = fullName.Substring(3)
+            Snapshot = ProjectFile.ToXml(Me)
+            Return True
+        End Function
 
         Friend Function Field(id As Integer) As CustomField
             If Not CustomFields.ContainsKey(id) Then CustomFields(id) = New CustomField With {.Id = id}
@@ -190,7 +221,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend Width As Integer = 10
     End Class
 
-    ''' <summary>The tasks in ID order, by ID (1-based) or by name.</summary>
+    ''' <summary>The tasks in ID order, by ID (1-based; an ID with no task gives Nothing) or by name.</summary>
     Public Class Tasks
         Implements IEnumerable
 
@@ -203,6 +234,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Default Public ReadOnly Property Item(Index As Object) As Task
             Get
                 If TypeOf Index Is String Then Return _project.TaskList.First(Function(t) t.Name = CStr(Index))
+                If CInt(Index) < 1 OrElse CInt(Index) > _project.TaskList.Count Then Return Nothing
                 Return _project.TaskList(CInt(Index) - 1)
             End Get
         End Property

@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft Project's project files (Microsoft.Office.Interop.MSProject): a project is saved
 ' as a plain XML file of the stand-in's own, whatever the file's extension. Every plain value of the
 ' project, its tasks, resources, assignments, custom fields and table columns is written as
-' <F name="field" type="TypeCode">value</F>, and the options as <Option key="..." type="...">.
+' <F name="field" type="TypeCode">value</F>, the options as <Option key="..." type="..."> and the
+' properties as <Property name="..." type="...">.
 Namespace Global.Microsoft.Office.Interop.MSProject
 
     Friend Module ProjectFile
@@ -10,6 +11,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend Function ToXml(project As Project) As XElement
             Dim x = Plain("Project", project)
             x.Add(project.Options.Select(Function(o) Value(New XElement("Option", New XAttribute("key", o.Key)), o.Value)))
+            x.Add(project.DocumentProperties.Select(Function(p) Value(New XElement("Property", New XAttribute("name", p.Key)), p.Value)))
             x.Add(project.CustomFields.Values.Select(Function(f) Plain("CustomField", f)))
             x.Add(project.Tables.Select(Function(t) New XElement("Table", New XAttribute("name", t.Key), t.Value.Select(Function(c) Plain("Column", c)))))
             x.Add(Plain("SummaryTask", project.SummaryTask))
@@ -31,6 +33,9 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Dim project = Fill(x, New Project(app, ""))
             For Each e In x.Elements("Option")
                 project.Options(e.@key) = Parse(e)
+            Next
+            For Each e In x.Elements("Property")
+                project.DocumentProperties(e.@name) = Parse(e)
             Next
             For Each e In x.Elements("CustomField")
                 Dim field = Fill(e, New CustomField())

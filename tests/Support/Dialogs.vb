@@ -100,8 +100,17 @@ Public NotInheritable Class Dialogs
                 Continue Do
             End Try
             For Each form In forms
-                If Not form.Modal OrElse Handled.Contains(form) OrElse Not form.IsHandleCreated OrElse Not form.Visible Then Continue For
-                Handled.Add(form)
+                If Not form.Modal OrElse Not form.IsHandleCreated OrElse Not form.Visible Then Continue For
+                SyncLock Handled
+                    If Not Handled.Add(form) Then Continue For
+                End SyncLock
+                ' The add-in shows some dialogs again (ThisAddIn.MyForms): once hidden, a form is answered anew.
+                AddHandler form.VisibleChanged, Sub()
+                                                    If form.Visible Then Return
+                                                    SyncLock Handled
+                                                        Handled.Remove(form)
+                                                    End SyncLock
+                                                End Sub
                 Dim description As String = Nothing
                 form.Invoke(Sub() description = Describe(form))
                 Dim answer As Answer = Nothing

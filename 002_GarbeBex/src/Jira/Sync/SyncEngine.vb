@@ -254,7 +254,7 @@ Namespace Jira.Sync
 
             ' Loop through tasks and validate WorkType before any Jira update
             For Each task In changedTasksProdfile
-                Dim jiraKey = task.ProviderMetadata("JiraKey").ToString()
+                Dim jiraKey = task.JiraKey
                 If String.IsNullOrWhiteSpace(jiraKey) Then Continue For
                 Dim msWorkType = task.WorkType
                 ' Both checks ignore case. If WorkTypes.xml is absent this set stays empty, so

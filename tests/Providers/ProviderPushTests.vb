@@ -153,7 +153,7 @@ Public Class ProviderPushTests
     End Sub
 
     <Fact>
-    Public Sub ClosingAChangedProjectWithSave_PushesBeforeTheSave()
+    Public Sub ClosingAChangedProjectWithSave_WaitsOnTheUiThreadForARemotePush_ThenSaves()
         Using server As New ReplacementServer("{'azureDevOps':{'pats':['ado-pat'],'projects':[{'id':'1','name':'Website'}]}}")
             Dim pj = TestProjects.NewProject("Design")
             Dim file = Path.Combine(AddinSession.Root, "close-" & Guid.NewGuid().ToString("N") & ".mpp")

@@ -10,31 +10,22 @@ Imports System.Xml.Linq
 Public Class AdminTests
     Private Shared ReadOnly CurrentUser As String = Environment.UserName.ToLowerInvariant()
 
-    Private Shared ReadOnly Property RoleFile As String
-        Get
-            Return Path.Combine(AddinSession.Repository, "UserRoles.xml")
-        End Get
-    End Property
+    Private Shared ReadOnly RoleFile As String = RoleFiles.FilePath
 
     ''' <summary>Runs body with UserRoles.xml as given (Nothing: no role file), then restores the file and Admin Mode.</summary>
     Private Shared Sub WithRoles(roles As String, body As Action)
-        AddinSession.Ensure()
-        Dim saved As String = If(File.Exists(RoleFile), File.ReadAllText(RoleFile), Nothing)
-        If roles Is Nothing Then File.Delete(RoleFile) Else File.WriteAllText(RoleFile, roles)
-        Try
-            body()
-        Finally
-            If saved Is Nothing Then File.Delete(RoleFile) Else File.WriteAllText(RoleFile, saved)
-            RibbonControls.Find(Of RibbonToggleButton)("AdminToggleButton").Checked = False
-            AddinSession.AddIn.AdminMode = False
-        End Try
+        RoleFiles.WithRoles(roles, Sub()
+                                       Try
+                                           body()
+                                       Finally
+                                           RibbonControls.Find(Of RibbonToggleButton)("AdminToggleButton").Checked = False
+                                           AddinSession.AddIn.AdminMode = False
+                                       End Try
+                                   End Sub)
     End Sub
 
-    ''' <summary>UserRoles.xml as the role manager writes it.</summary>
     Private Shared Function Roles(admins As String(), Optional quoteUsers As String() = Nothing) As String
-        Return New XElement("UserRoles",
-                            New XElement("Admins", admins.Select(Function(a) New XElement("User", New XAttribute("Identity", a)))),
-                            New XElement("QuoteImportUsers", If(quoteUsers, {}).Select(Function(a) New XElement("User", New XAttribute("Identity", a))))).ToString()
+        Return RoleFiles.Roles(admins, quoteUsers)
     End Function
 
     Private Shared Function ActiveProfile() As ConnectionProfile

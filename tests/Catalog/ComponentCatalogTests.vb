@@ -30,25 +30,9 @@ Public Class ComponentCatalogTests
         xl.Quit()
     End Sub
 
-    Private Shared Function ChooseFile(fileName As String) As Dialogs.Answer
-        Return Dialogs.Use("Select CustomSolutions dataset", Sub(f)
-                                                                 Dialogs.Find(Of ComboBox)(f)(1).Text = fileName
-                                                                 Dialogs.Click(f, "Open")
-                                                             End Sub)
-    End Function
-
-    ''' <summary>The current user in the admins of UserRoles.xml, written as UserRoleManager writes it.</summary>
+    ''' <summary>The current user as the only admin in UserRoles.xml, unless already an admin.</summary>
     Private Shared Sub MakeCurrentUserAdmin()
-        If New UserRoleManager().IsCurrentUserAdmin() Then Return
-        Dim roleFile = Path.Combine(AddinSession.Repository, "UserRoles.xml")
-        Dim user As New System.Xml.Linq.XElement("User", New System.Xml.Linq.XAttribute("Identity", Environment.UserName.ToLowerInvariant()))
-        If File.Exists(roleFile) Then
-            Dim doc = System.Xml.Linq.XDocument.Load(roleFile)
-            doc.Root.Element("Admins").Add(user)
-            doc.Save(roleFile)
-        Else
-            Call New System.Xml.Linq.XElement("UserRoles", New System.Xml.Linq.XElement("Admins", user), New System.Xml.Linq.XElement("QuoteImportUsers")).Save(roleFile)
-        End If
+        If Not New UserRoleManager().IsCurrentUserAdmin() Then File.WriteAllText(RoleFiles.FilePath, RoleFiles.Roles({Environment.UserName.ToLowerInvariant()}))
     End Sub
 
     <Fact>
@@ -187,7 +171,7 @@ Public Class ComponentCatalogTests
             "<LeadTime>1</LeadTime><ModelID>90</ModelID><OptionGroupName></OptionGroupName><PartNumber>IS-90</PartNumber></CustomSolution></CustomSolutions>"))
         Dim records = System.Xml.Linq.XDocument.Load(dataset).Root.Elements().Count()
         Dim backups = Directory.GetFiles(AddinSession.WorkingFolder, "Backup_CustomSolutions_*.xml").Length
-        Dialogs.Expect(ChooseFile(dataset), Dialogs.Press("Imported records: " & records, "Yes"))
+        Dialogs.Expect(FileDialogs.Choose("Select CustomSolutions dataset", dataset), Dialogs.Press("Imported records: " & records, "Yes"))
 
         Assert.True(CustomSolutionsImportWorkflow.ImportFromDataset())
         Assert.Empty(Dialogs.Unexpected)
@@ -203,7 +187,7 @@ Public Class ComponentCatalogTests
         Dim before = File.ReadAllText(LocalSolutions)
         Dim dataset = Path.Combine(AddinSession.Root, "bad-dataset.xml")
         File.WriteAllText(dataset, "<CustomSolutions xmlns=""http://www.example.com/CustomSolutions""><CustomSolution><CS_ComponentID>x</CS_ComponentID></CustomSolution></CustomSolutions>")
-        Dialogs.Expect(ChooseFile(dataset), Dialogs.Press("Dataset failed validation", "OK"))
+        Dialogs.Expect(FileDialogs.Choose("Select CustomSolutions dataset", dataset), Dialogs.Press("Dataset failed validation", "OK"))
         Assert.False(CustomSolutionsImportWorkflow.ImportFromDataset())
         Assert.True(Dialogs.AllUsed)
 

@@ -6,20 +6,11 @@ Imports System.Xml.Linq
 ''' becomes QuoteSales.xml/.xlsx, the project is generated, the margin built and saved, the import audited.
 ''' </summary>
 Public Class MarginTests
-    Private Shared ReadOnly RoleFile As String = Path.Combine(AddinSession.Repository, "UserRoles.xml")
     Private Shared ReadOnly AuditLog As String = Path.Combine(AddinSession.WorkingFolder, "QuoteImportAudit.log")
 
-    ''' <summary>Runs body with UserRoles.xml, as UserRoleManager writes it, naming another admin and these quote-import users; then puts the file back.</summary>
+    ''' <summary>Runs body with UserRoles.xml naming another admin and these quote-import users; then puts the file back.</summary>
     Private Shared Sub WithQuoteImportUsers(users As String(), body As Action)
-        AddinSession.Ensure()
-        Dim saved = If(File.Exists(RoleFile), File.ReadAllText(RoleFile), Nothing)
-        Dim list = Function(name As String, ids As String()) New XElement(name, ids.Select(Function(id) New XElement("User", New XAttribute("Identity", id))))
-        File.WriteAllText(RoleFile, New XElement("UserRoles", list("Admins", {"someone.else"}), list("QuoteImportUsers", users)).ToString())
-        Try
-            body()
-        Finally
-            If saved Is Nothing Then File.Delete(RoleFile) Else File.WriteAllText(RoleFile, saved)
-        End Try
+        RoleFiles.WithRoles(RoleFiles.Roles({"someone.else"}, users), body)
     End Sub
 
     Private Shared Function LastAudit() As String

@@ -98,6 +98,17 @@ Public Class TimesheetQueueTests
     End Sub
 
     <Fact>
+    Public Sub ProcessQueue_SkipsAWorkbookItCannotClaim()
+        ' The claim tag makes the processing name 34 characters longer than the longest name the file system takes.
+        Dim workbook = Submit(New String("w"c, 250) & ".csv", "ProjectName,TaskID", Nothing)
+
+        Dim result = Process().Single()
+
+        Assert.Equal(TimesheetQueueStatus.SkippedAlreadyClaimed, result.Status)
+        Assert.True(File.Exists(workbook))
+    End Sub
+
+    <Fact>
     Public Sub ProcessQueue_MarksPartlyIngestedWorkbooks()
         Submit("a.xlsx", "x", Envelope(Row("1"), Row("2", owner:="other@example.com")))
 

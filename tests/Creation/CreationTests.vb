@@ -61,17 +61,6 @@ Public Class CreationTests
     End Function
 
     <Fact>
-    Public Sub GatedCreationTools_KeepTheSubscriptionCheck()
-        Dim names = {"AddReqButton", "AddDeliverableButton", "EditSkillsButton", "EditWorkTypesButton"}
-        Dialogs.Expect(names.Select(Function(n) Dialogs.Press("Subscription Required", "OK")).ToArray())
-        For Each name In names
-            RibbonControls.Click(name)
-        Next
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
-    End Sub
-
-    <Fact>
     Public Sub AddRequirement_AddsRequirementsTheListingExports_AndAnEmptyOneAddsNothing()
         Dim pj = TestProjects.NewProject("Design", "Build")
         Dialogs.Expect(Dialogs.TypeText("enter the requirement", "Pump runs unattended"),

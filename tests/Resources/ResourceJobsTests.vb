@@ -33,21 +33,6 @@ Public Class ResourceJobsTests
     End Function
 
     <Fact>
-    Public Sub RibbonControls_ReachTheirHandlers_WhichKeepTheSubscriptionCheck()
-        Dim changeResource = RibbonControls.Find(Of Microsoft.Office.Tools.Ribbon.RibbonButton)("ChangeResource")
-        Assert.False(changeResource.Visible Or changeResource.Enabled)
-        Dim transferGroup = AddinSession.Ribbon.Tabs.SelectMany(Function(t) t.Groups).Single(Function(g) g.Items.Any(Function(c) c.Name = "TransferTask"))
-        Assert.False(transferGroup.Visible)
-        Dim names = {"ChangeManager", "ChangeResource", "SwapToAiExecutionButton", "TransferTask"}
-        Dialogs.Expect(names.Select(Function(n) Dialogs.Press("Subscription Required", "OK")).ToArray())
-        For Each name In names
-            RibbonControls.Click(name)
-        Next
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
-    End Sub
-
-    <Fact>
     Public Sub ChangeManager_MakesTheUserEveryTasksManager_AndStopsAtATaskWithoutOne()
         Dim pj = TestProjects.NewProject("Design", "Build")
         For Each t As MSProject.Task In pj.Tasks

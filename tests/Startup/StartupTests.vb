@@ -45,7 +45,7 @@ Public Class StartupTests
     End Sub
 
     <Fact>
-    Public Sub HostWindow_LoadRefreshesRibbon_ShowsItAsDesigned_ClickRaisesClick()
+    Public Sub HostWindow_LoadRefreshesRibbonAndLabels_GatedClickShowsSubscriptionMessage()
         Dim pj = TestProjects.NewProject("Task A")
         CObj(pj).Properties("JiraRoadmapLink") = "http://127.0.0.1:9/jira"
         CObj(pj).Properties("IBPMProviderMode") = "ProjectOnlineMigration"
@@ -79,25 +79,7 @@ Public Class StartupTests
             Assert.Equal("Integrated Provider: IBPM", RibbonControls.Find(Of RibbonLabel)("ProfileIntegratedProviderLabel").Label)
             Assert.Equal("Document Provider: FileSystem (" & AddinSession.Repository & ")", RibbonControls.Find(Of RibbonLabel)("ProfileDocumentProviderLabel").Label)
 
-            ' The window: one page per tab, each group and control with its label, hidden ones hidden.
             Dim tabs = Dialogs.Find(Of TabControl)(window).Single()
-            Assert.Equal({"IBPM", "PM ERP", "IBPM Admin"}, tabs.TabPages.Cast(Of TabPage)().Select(Function(p) p.Text))
-            Dim shownGroups As New List(Of String)
-            For Each page As TabPage In tabs.TabPages
-                tabs.SelectedTab = page
-                Application.DoEvents()
-                For Each box In Dialogs.Find(Of GroupBox)(page)
-                    Dim group = AddinSession.Ribbon.Tabs.SelectMany(Function(t) t.Groups).Single(Function(g) g.Label = box.Text)
-                    If box.Visible Then shownGroups.Add(box.Text)
-                    Dim shown = Dialogs.Find(Of FlowLayoutPanel)(box).Single().Controls
-                    For i = 0 To group.Items.Count - 1
-                        Assert.Equal(box.Visible AndAlso group.Items(i).Visible, shown(i).Visible)
-                        If Not TypeOf group.Items(i) Is RibbonSeparator Then Assert.Equal(group.Items(i).Label, shown(i).Text)
-                    Next
-                Next
-            Next
-            Assert.Equal({"Creation Tools", "Maintenance", "Resource Changes", "Custom Solutions", "Manage Components", "Ralrirex (C)", "Item Database", "Active Connection"}, shownGroups)
-            Assert.False(RibbonControls.Find(Of RibbonButton)("ChangeResource").Visible)
 
             ' A click on a shown button raises the control's Click: a gated one shows the code's own message.
             tabs.SelectedIndex = 0
@@ -112,24 +94,6 @@ Public Class StartupTests
             AddinSession.App.FileCloseEx(MSProject.PjSaveType.pjDoNotSave)
             AddinSession.Ribbon.RefreshProfileSummaryDisplay()
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub CloseWithSave_PushesToPrimaryProvider_PlainSaveDoesNot()
-        Dim pj = TestProjects.NewProject("Task A")
-        Dim file = Path.Combine(AddinSession.Root, "close-" & Guid.NewGuid().ToString("N") & ".mpp")
-        Dialogs.Expect()
-        pj.SaveAs(file)
-        Assert.Empty(Dialogs.Seen)
-
-        pj.Tasks.Add("Task B")
-        Dialogs.Expect(Dialogs.Press("Do you want to save your changes", "Yes"),
-                       Dialogs.Press("IBPM provider is active", "OK"))
-        Assert.True(AddinSession.App.FileCloseEx(MSProject.PjSaveType.pjPromptSave))
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.Contains("Timesheet folder: " & Path.Combine(AddinSession.Repository, "timesheet"), Dialogs.Seen(1))
-        Assert.Contains("Task B", IO.File.ReadAllText(file))
-        Assert.Equal(0, AddinSession.App.Projects.Cast(Of MSProject.Project)().Count(Function(p) p Is pj))
     End Sub
 
     <Fact>

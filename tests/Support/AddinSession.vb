@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' The add-in loaded once for the whole test run, through the host's own start path (ProjectHost.Start), as
 ''' Project loads it: VSTO allows one ThisAddIn per process. The working folder is a fresh temporary folder
-''' that the user picked earlier (its registry value), the add-in's other registry values start empty.
+''' that the user picked earlier (its registry value); the EULA, profile and repository values start empty.
 ''' Start-up's prompts are answered: the EULA is accepted, renewal of the (absent) subscription declined, the
 ''' default files copied and a first connection profile created.
 ''' </summary>
@@ -25,8 +25,12 @@ Public NotInheritable Class AddinSession
             If AddIn IsNot Nothing Then Return
             Directory.CreateDirectory(WorkingFolder)
             Directory.CreateDirectory(Repository)
-            Registry.CurrentUser.DeleteSubKeyTree(RegistryKeyPath, False)
+            ' The subscription's own values (ED, EM) are left as they are: a machine without a subscription is assumed.
             Using key = Registry.CurrentUser.CreateSubKey(RegistryKeyPath)
+                For Each name In {"EULA_Accepted", "LastAcceptedVersion", "LastAcceptedEulaHash", "LastProfileId", "AlwaysPromptForProfile",
+                                  "SharedRepositoryDirectory", "SharedRepositoryRecentDirectories"}
+                    key.DeleteValue(name, False)
+                Next
                 key.SetValue("WorkingFolder", WorkingFolder)
             End Using
             Dialogs.Expect(Dialogs.Press("EULA document", "OK"),

@@ -1,5 +1,4 @@
 Imports System.Text
-Imports Microsoft.Identity.Client
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Text.Json

@@ -1,10 +1,7 @@
 Imports System.Buffers
-Imports Microsoft.Office.Internal.Excel
-Imports Microsoft.Office.Tools.Excel
 Imports System.Reflection.Emit
 Imports System.Security.Principal
 Imports Microsoft.Office.Interop
-Imports Microsoft.Office.Tools.Excel.Primitives
 Imports System.Diagnostics.PerformanceData
 Imports GarbeBex.Control
 

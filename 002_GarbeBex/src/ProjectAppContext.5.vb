@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.MSProject
-Imports Ralrirex.TimeSheetSync.Core
+Imports GarbeBex.TimesheetSync.Core
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports MSProject = Microsoft.Office.Interop.MSProject
 

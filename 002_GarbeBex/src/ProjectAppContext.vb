@@ -7,7 +7,6 @@ Imports System.Net.Http
 Imports System.Xml.Serialization
 Imports Google.OrTools.LinearSolver
 Imports GarbeBex.Core.Connections
-Imports GarbeBex.Core.Repository
 Imports GarbeBex.TimesheetSync.Core
 
 Partial Public NotInheritable Class ProjectAppContext

@@ -1,7 +1,6 @@
 Option Strict Off
 
 Imports System.IO
-Imports GarbeBex.ET
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Tools.Ribbon
 Imports System.Linq

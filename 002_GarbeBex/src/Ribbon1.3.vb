@@ -5,7 +5,6 @@ Imports Microsoft.Office.Interop.MSProject
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Tools.Ribbon
 Imports GarbeBex.Core.Connections
-Imports GarbeBex.Core.Events
 Imports System.Text.Json
 Imports System.Net.Http
 Imports System.Net.Http.Headers

@@ -5,7 +5,6 @@ Imports System.Windows.Forms
 Imports GarbeBex.DocumentProviders
 Imports GarbeBex.Jira.Project
 Imports System.IO
-Imports GarbeBex.Planner
 Partial Public Class Ribbon1
     Inherits RibbonBase
 

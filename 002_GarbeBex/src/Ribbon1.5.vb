@@ -1,7 +1,6 @@
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports Microsoft.Graph
-Imports Microsoft.Identity.Client
 Imports Microsoft.Office.Tools.Ribbon
 Imports GarbeBex.Core
 Imports GarbeBex.Core.Connections

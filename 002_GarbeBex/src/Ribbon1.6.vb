@@ -2,7 +2,6 @@ Imports Microsoft.Office.Core
 Imports System.Windows.Forms
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.MSProject
-Imports GarbeBex.Core.Providers.MicrosoftProject
 
 Imports System.Threading.Tasks
 Imports System.Net

@@ -1,7 +1,6 @@
 Imports Microsoft.Office.Interop.MSProject
 Imports GarbeBex.Jira.Atlassian
 Imports GarbeBex.Jira.Domain
-Imports GarbeBex.Jira.MSProject
 Imports System.Linq
 Imports System.IO
 Imports System.Text.Json

@@ -481,7 +481,7 @@ Public Class ResourceCatalogService
         Try
             ' FinalReleaseComObject drops every reference held by the wrapper. Failures are
             ' ignored, so cleanup never hides the original exception.
-            If Marshal.IsComObject(comObject) Then Marshal.FinalReleaseComObject(comObject)
+            Marshal.FinalReleaseComObject(comObject)
         Catch
         End Try
     End Sub

@@ -53,9 +53,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         Default Public ReadOnly Property Item(Index As Object) As Workbook
             Get
-                If TypeOf Index Is String Then
-                    Return Items.First(Function(book) String.Equals(Path.GetFileName(book.FullName), CStr(Index), StringComparison.OrdinalIgnoreCase))
-                End If
                 Return Items(CInt(Index) - 1)
             End Get
         End Property

@@ -30,23 +30,15 @@ Namespace Global.Microsoft.Office.Interop.Excel
 
         ''' <summary>
         ''' Item(row, column) is a cell counted from this range's top-left cell; Item(n) is the n-th
-        ''' row of Rows, the n-th column of Columns or the n-th cell otherwise; Item("A:J") is an
-        ''' address. Setting it sets the value, as in Cells(r, c) = value.
+        ''' row (the callers index Rows only); Item("A:J") is an address. Setting it sets the value,
+        ''' as in Cells(r, c) = value.
         ''' </summary>
         Default Public Property Item(RowIndex As Object, Optional ColumnIndex As Object = Nothing) As Object
             Get
                 If Not Application.IsOmitted(ColumnIndex) Then Return Cell(Row1 + CInt(RowIndex) - 1, Col1 + CInt(ColumnIndex) - 1)
                 If TypeOf RowIndex Is String Then Return Range(RowIndex)
                 Dim n = CInt(RowIndex) - 1
-                Select Case _kind
-                    Case RangeKind.Rows
-                        Return New Range(Sheet, Row1 + n, Col1, Row1 + n, Col2)
-                    Case RangeKind.Columns
-                        Return New Range(Sheet, Row1, Col1 + n, Row2, Col1 + n)
-                    Case Else
-                        Dim width = Col2 - Col1 + 1
-                        Return Cell(Row1 + n \ width, Col1 + n Mod width)
-                End Select
+                Return New Range(Sheet, Row1 + n, Col1, Row1 + n, Col2)
             End Get
             Set(value As Object)
                 DirectCast(Item(RowIndex, ColumnIndex), Range).Value2 = value
@@ -166,39 +158,24 @@ Namespace Global.Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>As Value, but dates and times come as Double serial numbers. Setting it sets every cell of the range.</summary>
+        ''' <summary>As Value, but dates and times come as Double serial numbers. Setting it sets the top-left cell (the callers set single cells).</summary>
         Public Property Value2 As Object
             Get
                 Return Read(False)
             End Get
             Set(value As Object)
-                Dim content = XLCellValue.FromObject(If(TypeOf value Is DBNull, Nothing, value), CultureInfo.InvariantCulture)
-                For r = Row1 To Row2
-                    For c = Col1 To Col2
-                        Sheet.Cell(r, c).Value = content
-                    Next
-                Next
+                Sheet.Cell(Row1, Col1).Value = XLCellValue.FromObject(If(TypeOf value Is DBNull, Nothing, value), CultureInfo.InvariantCulture)
             End Set
         End Property
 
-        ''' <summary>Best-fit widths for whole columns, else best-fit heights for the rows.</summary>
+        ''' <summary>Best-fit widths for the range's columns (the callers fit whole columns).</summary>
         Public Sub AutoFit()
-            If Row1 = 1 AndAlso Row2 = XLHelper.MaxRowNumber Then
-                Sheet.Columns(Col1, Col2).AdjustToContents()
-            Else
-                Sheet.Rows(Row1, Row2).AdjustToContents()
-            End If
+            Sheet.Columns(Col1, Col2).AdjustToContents()
         End Sub
 
-        ''' <summary>Deletes whole rows or whole columns; other blocks shift the cells below up.</summary>
+        ''' <summary>Deletes the range's rows (the callers delete whole rows).</summary>
         Public Sub Delete()
-            If Col1 = 1 AndAlso Col2 = XLHelper.MaxColumnNumber Then
-                Sheet.Rows(Row1, Row2).Delete()
-            ElseIf Row1 = 1 AndAlso Row2 = XLHelper.MaxRowNumber Then
-                Sheet.Columns(Col1, Col2).Delete()
-            Else
-                Area.Delete(XLShiftDeletedCells.ShiftCellsUp)
-            End If
+            Sheet.Rows(Row1, Row2).Delete()
         End Sub
 
         Private Function Cell(r As Integer, c As Integer) As Range
@@ -245,7 +222,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Function
     End Class
 
-    ''' <summary>What Item(n) and Count count in a range: cells, or the rows or columns of Rows and Columns.</summary>
+    ''' <summary>What Count counts in a range: cells, or the rows or columns of Rows and Columns.</summary>
     Friend Enum RangeKind
         Cells
         Rows

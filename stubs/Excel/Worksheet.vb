@@ -107,10 +107,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
 
         ''' <summary>The table style by name, such as "TableStyleMedium2".</summary>
-        Public Property TableStyle As Object
-            Get
-                Return _table.Theme.Name
-            End Get
+        Public WriteOnly Property TableStyle As Object
             Set(value As Object)
                 _table.Theme = XLTableTheme.FromName(CStr(value))
             End Set

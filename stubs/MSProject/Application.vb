@@ -40,12 +40,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend ReadOnly Selection As New List(Of Task)
         Private _active As Project
         Private _created As Integer
-        Private _column As String
-        Private _view As String = "Gantt Chart"
-        Private _timeline As Boolean
-        Private _minimized As Boolean
-        Private ReadOnly _undoLabels As New List(Of String)
-        Private _undoOpen As Boolean
 
         ''' <summary>Raised by FileCloseEx before the active project closes; Cancel keeps it open.</summary>
         Public Event ProjectBeforeClose(pj As Project, ByRef Cancel As Boolean)
@@ -77,7 +71,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Property
 
         Friend Sub Activate(project As Project)
-            If _active IsNot project Then Selection.Clear() : _column = Nothing
+            If _active IsNot project Then Selection.Clear()
             _active = project
         End Sub
 
@@ -218,14 +212,12 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                 Dim task = _active.Tasks(ID)
                 Selection.Clear()
                 Selection.Add(task)
-                _column = Nothing
             End If
             Return True
         End Function
 
         ''' <summary>Selects the whole row of the selected task (no column is selected any more).</summary>
         Public Function SelectRow() As Boolean
-            _column = Nothing
             Return True
         End Function
 
@@ -234,7 +226,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Dim name = If(Given(Column), CStr(Column), "Name")
             Dim found = _active.Tables(_active.CurrentTable).Find(Function(c) String.Equals(c.Field, name, StringComparison.OrdinalIgnoreCase))
             If found Is Nothing Then Throw New ArgumentException("The column """ & name & """ is not in the table " & _active.CurrentTable & ".")
-            _column = found.Field
             Return True
         End Function
 
@@ -254,10 +245,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
 
         Public Function OutlineOutdent(Optional Levels As Object = Nothing) As Boolean
-            For Each task In Selection
-                task.OutlineLevel = CShort(task.OutlineLevel - If(Given(Levels), CInt(Levels), 1))
-            Next
-            Return True
+            Return OutlineIndent(-If(Given(Levels), CInt(Levels), 1))
         End Function
 
         Public Function OutlineShowAllTasks() As Boolean
@@ -383,7 +371,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         '---------------------------------------------------------------- view, table and window
 
         Public Function ViewApply(Name As String, Optional SinglePane As Object = Nothing, Optional Toggle As Object = Nothing) As Boolean Implements _MSProject.ViewApply
-            _view = Name.Replace("&", "")
             Return True
         End Function
 
@@ -440,7 +427,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
 
         Public Function TimelineViewToggle() As Boolean
-            _timeline = Not _timeline
             Return True
         End Function
 
@@ -449,28 +435,22 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
 
         Public Function AppMinimize() As Boolean
-            _minimized = True
             Return True
         End Function
 
         Public Function AppRestore() As Boolean
-            _minimized = False
             Return True
         End Function
 
-        '---------------------------------------------------------------- undo and server
+        '---------------------------------------------------------------- undo (the stand-in keeps no undo history) and server
 
         Public Sub OpenUndoTransaction(Label As String, Optional GUID As Object = Nothing)
-            _undoLabels.Add(Label)
-            _undoOpen = True
         End Sub
 
         Public Sub CloseUndoTransaction()
-            _undoOpen = False
         End Sub
 
         Public Function UndoClear() As Boolean
-            _undoLabels.Clear()
             Return True
         End Function
 
@@ -483,7 +463,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
 
     End Class
 
-    ''' <summary>The open projects, 1-based or by name.</summary>
+    ''' <summary>The open projects, 1-based.</summary>
     Public Class Projects
         Implements IEnumerable
 
@@ -495,10 +475,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
 
         Default Public ReadOnly Property Item(Index As Object) As Project
             Get
-                If TypeOf Index Is String Then
-                    Return _app.OpenProjects.First(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) OrElse
-                                                               String.Equals(p.FullName, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                End If
                 Return _app.OpenProjects(CInt(Index) - 1)
             End Get
         End Property
@@ -524,11 +500,9 @@ Namespace Global.Microsoft.Office.Interop.MSProject
     ''' that the environment variable GARBEBEX_PROJECT_SERVER names (its URL), when it is set.
     ''' </summary>
     Public Class Profiles
-        Private ReadOnly _names As New List(Of String) From {"Computer"}
-
         Public ReadOnly Property Count As Integer
             Get
-                Return _names.Count + If(ServerUrl Is Nothing, 0, 1)
+                Return If(ServerUrl Is Nothing, 1, 2)
             End Get
         End Property
 

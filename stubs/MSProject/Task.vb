@@ -158,9 +158,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Owner.AssignmentList.RemoveAll(Function(a) a.TaskUid = _uid)
             Owner.TaskList.Remove(Me)
             Owner.App.Selection.Remove(Me)
-            For Each task In Owner.TaskList
-                task._links = String.Join(",", ParseLinks(task._links).Where(Function(l) l.Key <> _uid).Select(Function(l) l.Key & l.Value))
-            Next
+            Successors = ""
         End Sub
 
         '---------------------------------------------------------------- dates and durations

@@ -9,8 +9,7 @@
 ' The seed (see seed.example.json) holds the sections "graph" (tokens, users, plans, buckets, tasks),
 ' "azureDevOps" (pats, projects, workItems) and "jira" (users with email and token, projects, issues, fields,
 ' spaces). A wrong bearer token or Basic credential gets 401; a Planner PATCH whose If-Match differs from the
-' task's current ETag gets 412. The server stops when its standard input closes or on POST /__shutdown, and
-' then writes {"store":..., "requests":[...]} to the --out file.
+' task's current ETag gets 412. The server stops when its standard input closes, and then writes {"store":..., "requests":[...]} to the --out file.
 Module Servers
 
     Private Delegate Function Handler(req As HttpListenerRequest, body As String, m As Match) As Reply
@@ -101,10 +100,6 @@ Module Servers
         Add("GET", "^/rest/api/3/field/([^/]+)/context$", "jira", AddressOf GetFieldValues)
         Add("GET", "^/rest/api/space$", "jira", AddressOf GetSpaces)
         Add("POST", "^/rest/api/space$", "jira", AddressOf CreateSpace)
-        Add("POST", "^/__shutdown$", "", Function(req, body, m)
-                                             _stop.Set()
-                                             Return New Reply With {.Status = 200}
-                                         End Function)
     End Sub
 
     Private Sub Add(method As String, pattern As String, service As String, run As Handler)
@@ -154,13 +149,19 @@ Module Servers
 
     ' ---------------------------------------------------------------- store helpers
 
+    ''' <summary>The object <paramref name="name"/> of <paramref name="parent"/>, created empty when there is none.</summary>
+    Private Function Child(parent As JsonObject, name As String) As JsonObject
+        Dim obj = TryCast(parent(name), JsonObject)
+        If obj Is Nothing Then
+            obj = New JsonObject()
+            parent(name) = obj
+        End If
+        Return obj
+    End Function
+
     ''' <summary>The list <paramref name="name"/> of a store section, created empty when the seed has none.</summary>
     Private Function Items(section As String, name As String) As JsonArray
-        Dim sec = TryCast(_store(section), JsonObject)
-        If sec Is Nothing Then
-            sec = New JsonObject()
-            _store(section) = sec
-        End If
+        Dim sec = Child(_store, section)
         Dim list = TryCast(sec(name), JsonArray)
         If list Is Nothing Then
             list = New JsonArray()
@@ -232,10 +233,9 @@ Module Servers
                 Dim credential = BasicCredential(header)
                 If credential Is Nothing OrElse Not credential.Contains(":") Then Return False
                 Return Items("azureDevOps", "pats").Any(Function(t) TextOf(t) = credential.Substring(credential.IndexOf(":"c) + 1))
-            Case "jira"
+            Case Else ' "jira"
                 Return JiraUser(header) IsNot Nothing
         End Select
-        Return True
     End Function
 
     ' ---------------------------------------------------------------- Microsoft Graph
@@ -269,11 +269,7 @@ Module Servers
         For Each change In changes
             If change.Key = "assignments" AndAlso change.Value IsNot Nothing Then
                 ' Assignments merge per user: an object adds or replaces that user's assignment, null removes it.
-                Dim assignments = TryCast(task("assignments"), JsonObject)
-                If assignments Is Nothing Then
-                    assignments = New JsonObject()
-                    task("assignments") = assignments
-                End If
+                Dim assignments = Child(task, "assignments")
                 For Each a In change.Value.AsObject()
                     If a.Value Is Nothing Then assignments.Remove(a.Key) Else assignments(a.Key) = a.Value.DeepClone()
                 Next
@@ -398,9 +394,9 @@ Module Servers
         If issue Is Nothing Then Return NoIssue()
         Dim changes = TryCast(JsonNode.Parse(body)("fields"), JsonObject)
         If changes IsNot Nothing Then
-            If issue("fields") Is Nothing Then issue("fields") = New JsonObject()
+            Dim fields = Child(issue, "fields")
             For Each change In changes
-                issue("fields")(change.Key) = change.Value?.DeepClone()
+                fields(change.Key) = change.Value?.DeepClone()
             Next
         End If
         Return New Reply With {.Status = 204}
@@ -411,11 +407,11 @@ Module Servers
         If issue Is Nothing Then Return NoIssue()
         ' Remote links are kept, as sent and with an id, in the issue's "issuelinks" field, which is where the
         ' add-in looks for them before linking again.
-        If issue("fields") Is Nothing Then issue("fields") = New JsonObject()
-        Dim links = TryCast(issue("fields")("issuelinks"), JsonArray)
+        Dim fields = Child(issue, "fields")
+        Dim links = TryCast(fields("issuelinks"), JsonArray)
         If links Is Nothing Then
             links = New JsonArray()
-            issue("fields")("issuelinks") = links
+            fields("issuelinks") = links
         End If
         Dim link = JsonNode.Parse(body).AsObject()
         Dim id = NextNumber(links.Select(Function(l) TextOf(l("id"))), 10000)

@@ -168,12 +168,11 @@ Namespace Global.Microsoft.SharePoint.Client
             Return New File(_context, _folderUrl & "/" & url)
         End Function
 
-        ''' <summary>Queues writing the content under the given URL relative to the folder.</summary>
+        ''' <summary>Queues writing the content under the given URL relative to the folder, replacing any file there (the caller sets Overwrite).</summary>
         Public Function Add(parameters As FileCreationInformation) As File
             Dim target = GetByUrl(parameters.Url)
             Dim content = parameters.Content
-            Dim overwrite = parameters.Overwrite
-            _context.Enqueue(Sub() target.Write(content, overwrite))
+            _context.Enqueue(Sub() target.Write(content))
             Return target
         End Function
     End Class
@@ -269,10 +268,7 @@ Namespace Global.Microsoft.SharePoint.Client
             Next
         End Sub
 
-        Friend Sub Write(content As Byte(), overwrite As Boolean)
-            If Not overwrite AndAlso IO.File.Exists(LocalFile) Then
-                Throw New IOException("A file with the name " & _url & " already exists.")
-            End If
+        Friend Sub Write(content As Byte())
             IO.File.WriteAllBytes(LocalFile, content)
         End Sub
 

@@ -10,8 +10,6 @@ Imports System.Xml.Linq
 Public Class AdminTests
     Private Shared ReadOnly CurrentUser As String = Environment.UserName.ToLowerInvariant()
 
-    Private Shared ReadOnly RoleFile As String = RoleFiles.FilePath
-
     ''' <summary>Runs body with UserRoles.xml as given (Nothing: no role file), then restores the file and Admin Mode.</summary>
     Private Shared Sub WithRoles(roles As String, body As Action)
         RoleFiles.WithRoles(roles, Sub()
@@ -23,10 +21,6 @@ Public Class AdminTests
                                        End Try
                                    End Sub)
     End Sub
-
-    Private Shared Function Roles(admins As String(), Optional quoteUsers As String() = Nothing) As String
-        Return RoleFiles.Roles(admins, quoteUsers)
-    End Function
 
     Private Shared Function ActiveProfile() As ConnectionProfile
         Return AddinSession.AddIn.PlatformConnectionManager.ResolveProfile(AddinSession.App.ActiveProject.Name)
@@ -50,24 +44,22 @@ Public Class AdminTests
                                Dialogs.Press("manage component catalog", "Yes"),
                                Dialogs.Press("Component Catalog Management", "Cancel"))
                 RibbonControls.Click("AdminToggleButton")
-                Assert.Empty(Dialogs.Unexpected)
-                Assert.True(Dialogs.AllUsed)
+                Dialogs.AssertAllAnswered()
                 Assert.True(AddinSession.AddIn.AdminMode)
-                Assert.Contains("Identity=""" & CurrentUser & """", File.ReadAllText(RoleFile))
+                Assert.Contains("Identity=""" & CurrentUser & """", File.ReadAllText(RoleFiles.FilePath))
                 Assert.True(File.Exists(catalog))
                 Assert.True(RibbonControls.Find(Of RibbonButton)("SetProvider").Visible)
 
                 Dialogs.Expect(Dialogs.Press("No Project Online connection", "OK"))
                 RibbonControls.Click("AdminToggleButton")
-                Assert.Empty(Dialogs.Unexpected)
-                Assert.True(Dialogs.AllUsed)
+                Dialogs.AssertAllAnswered()
                 Assert.False(AddinSession.AddIn.AdminMode)
             End Sub)
     End Sub
 
     <Fact>
     Public Sub UserRoles_SavedWithComments_NoAdminRefused_LosingAdminHidesAdminControls()
-        WithRoles(Roles({CurrentUser}),
+        WithRoles(RoleFiles.Roles({CurrentUser}),
             Sub()
                 Dim editRoles = Sub(form As Form)
                                     Dim grids = Dialogs.Find(Of DataGridView)(form)
@@ -85,10 +77,9 @@ Public Class AdminTests
                                Dialogs.Press("import Component List.xlsx", "No"),
                                Dialogs.Press("manage component catalog", "No"))
                 RibbonControls.Click("AdminToggleButton")
-                Assert.Empty(Dialogs.Unexpected)
-                Assert.True(Dialogs.AllUsed)
+                Dialogs.AssertAllAnswered()
 
-                Dim saved = XDocument.Load(RoleFile).Root
+                Dim saved = XDocument.Load(RoleFiles.FilePath).Root
                 Assert.Equal({"ann"}, saved.Element("Admins").Elements("User").Select(Function(u) u.@Identity))
                 Assert.Equal({"*", "ann"}, saved.Element("QuoteImportUsers").Elements("User").Select(Function(u) u.@Identity).OrderBy(Function(i) i))
                 Assert.Equal("Team lead", saved.Element("QuoteImportUsers").Elements("User").Single(Function(u) u.@Identity = "ann").@Comment)
@@ -99,7 +90,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub NoAdmin_RefusesAdminModeAndAdminControls()
-        WithRoles(Roles({}, {CurrentUser}),
+        WithRoles(RoleFiles.Roles({}, {CurrentUser}),
             Sub()
                 Dialogs.Expect(Dialogs.Press("not assigned as an admin", "OK"),
                                Dialogs.Press("not assigned as an admin", "OK"),
@@ -107,8 +98,7 @@ Public Class AdminTests
                 RibbonControls.Click("AdminToggleButton")
                 RibbonControls.Click("ManageLocksButton")
                 RibbonControls.Click("SetIntegratedProvider")
-                Assert.Empty(Dialogs.Unexpected)
-                Assert.True(Dialogs.AllUsed)
+                Dialogs.AssertAllAnswered()
                 Assert.False(AddinSession.AddIn.AdminMode)
                 Assert.False(RibbonControls.Find(Of RibbonToggleButton)("AdminToggleButton").Checked)
                 Assert.Equal(PlanningProviderType.IBPM, ActiveProfile().PlanningProviders.Single(Function(p) p.IsPrimary).ProviderType)
@@ -122,7 +112,7 @@ Public Class AdminTests
         Dim stale = Path.Combine(locks, "ProjectListing.xlsx.lock")
         Dim held = Path.Combine(locks, "ResourceCatalog.xlsx.lock")
         File.WriteAllText(stale, "")
-        WithRoles(Roles({CurrentUser}),
+        WithRoles(RoleFiles.Roles({CurrentUser}),
             Sub()
                 Dim savedDirectory As Object
                 Using key = Registry.CurrentUser.CreateSubKey(AddinSession.RegistryKeyPath)
@@ -155,8 +145,7 @@ Public Class AdminTests
                                        Dialogs.Press("Removed stale locks: 1" & vbCrLf & "Active locks skipped: 1", "OK"))
                         RibbonControls.Click("ManageLocksButton")
                     End Using
-                    Assert.Empty(Dialogs.Unexpected)
-                    Assert.True(Dialogs.AllUsed)
+                    Dialogs.AssertAllAnswered()
                     Assert.Equal({"ProjectListing.xlsx=Stale candidate", "ProjectRequirements.xlsx=Not present",
                                   "ResourceCatalog.xlsx=Active lock"}, states.Take(3))
                     Assert.StartsWith("CustomSolutions.xml=", states(3))
@@ -173,7 +162,7 @@ Public Class AdminTests
     <Fact>
     Public Sub DocumentProvider_ShowsLocation_StoresNewOne_TransfersDocuments()
         Dim moved = Path.Combine(AddinSession.Root, "repo-moved")
-        WithRoles(Roles({CurrentUser}),
+        WithRoles(RoleFiles.Roles({CurrentUser}),
             Sub()
                 File.WriteAllText(Path.Combine(AddinSession.Repository, "Note.txt"), "kept")
                 Dim shown As String = Nothing
@@ -188,8 +177,7 @@ Public Class AdminTests
                                    Dialogs.Press("transfer existing documents", "Yes"),
                                    Dialogs.Press("Documents were moved", "OK"))
                     RibbonControls.Click("SetProvider")
-                    Assert.Empty(Dialogs.Unexpected)
-                    Assert.True(Dialogs.AllUsed)
+                    Dialogs.AssertAllAnswered()
                     Assert.Equal(AddinSession.Repository, shown)
                     Assert.Equal(moved, ActiveProfile().Repository.CanonicalLocation)
                     Assert.Equal("kept", File.ReadAllText(Path.Combine(moved, "Note.txt")))
@@ -212,7 +200,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub IntegratedProvider_ChosenByNameThenNumber_StoredWithAccount_EmptyChoiceChangesNothing()
-        WithRoles(Roles({CurrentUser}),
+        WithRoles(RoleFiles.Roles({CurrentUser}),
             Sub()
                 Dim store As New ConnectionProfileStore(AddinSession.AddIn.PlatformConnectionManager.ProfilesFilePath)
                 Dim collection = store.Load()
@@ -231,8 +219,7 @@ Public Class AdminTests
                                    Dialogs.TypeText("Enter login email/user account for Jira", "pm@example.com"),
                                    Dialogs.Press("Integrated provider updated for the active profile", "OK"))
                     RibbonControls.Click("SetIntegratedProvider")
-                    Assert.Empty(Dialogs.Unexpected)
-                    Assert.True(Dialogs.AllUsed)
+                    Dialogs.AssertAllAnswered()
                     Assert.Equal(PlanningProviderType.Jira, primary())
                     Assert.Equal("Integrated Provider: Jira | Account: pm@example.com", LabelText("ProfileIntegratedProviderLabel"))
 

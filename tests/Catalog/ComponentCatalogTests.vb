@@ -66,8 +66,7 @@ Public Class ComponentCatalogTests
             result = dialog.ShowDialog()
         End Using
 
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(DialogResult.OK, result)
         Assert.Equal(ids(0) + 1, ids(1))
         Assert.Equal("Control Valve", CatalogValue(ids(0), "Component_Name"))
@@ -118,8 +117,7 @@ Public Class ComponentCatalogTests
             dialog.ShowDialog()
         End Using
 
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal("Files: 2 | Rows Read: 4 | Proposals: 3 | Updates: 1", summary)
         Assert.Equal("6", CatalogValue(3, "Build"))
         Assert.Equal("1", CatalogValue(3, "Testing"))

@@ -35,13 +35,6 @@ Public Class CreationTests
                                        End Sub)
     End Function
 
-    ''' <summary>The default file from the add-in's resources when the working folder lacks it (declining a new folder).</summary>
-    Private Shared Sub SeedDefault(fileName As String)
-        If File.Exists(Path.Combine(AddinSession.WorkingFolder, fileName)) Then Return
-        Dialogs.Expect(Dialogs.Press("Copying default resource file", "No"))
-        AddinSession.AddIn.CopyResource(fileName)
-    End Sub
-
     ''' <summary>
     ''' Each top-level task as "name ComponentID/CSComponentID xQTY PartNumber:" and its tasks as "name/WorkType work",
     ''' each of which must carry its deliverable's ids and quantity.
@@ -86,8 +79,8 @@ Public Class CreationTests
     Public Sub AddDeliverable_BuildsCatalogComponentsAndCustomSolutionsAtTheNextClins()
         Dim pj = TestProjects.NewProject("Kickoff")
         AddinSession.AddIn.DontAsk = False
-        SeedDefault("WorkTypes.xml")
-        SeedDefault("Skills.xml")
+        AddinSession.SeedDefault("WorkTypes.xml")
+        AddinSession.SeedDefault("Skills.xml")
         Dialogs.Expect(Dialogs.Press("Component Catalog Import", "OK"))
         GarbeBex.ComponentCatalogImportWorkflow.ImportFromRepositoryWorkbook()
         Dim lastClin As String = Nothing
@@ -122,8 +115,7 @@ Public Class CreationTests
         GarbeBex.Add_dev_item.Add_item()
         GarbeBex.Add_dev_item.Add_item()
         GarbeBex.Add_dev_item.Add_item()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
 
         Assert.Equal({"Kickoff 0/0 x0 :",
                       "Flow Meter 2/0 x2 FM-200: Architecture Design/Architecture Design 120 Documentation/Documentation 60 HW Design/HW Design 240" &
@@ -143,7 +135,7 @@ Public Class CreationTests
         Dim files As New GarbeBex.TemplateFileManager()
         Dim localSkills = Path.Combine(AddinSession.WorkingFolder, "Skills.xml")
         Dim sharedSkills = Path.Combine(AddinSession.Repository, "Skills.xml")
-        SeedDefault("Skills.xml")
+        AddinSession.SeedDefault("Skills.xml")
         ' Skills: the repository copy is newer, so it replaces the working one, and the confirmed edit goes back.
         File.WriteAllText(sharedSkills, File.ReadAllText(localSkills).Replace("</Skills>", "<Skill><SkillID>7</SkillID><SkillName>Welder</SkillName><SkillDescription>Welding</SkillDescription></Skill></Skills>"))
         File.SetLastWriteTimeUtc(localSkills, Date.UtcNow.AddHours(-1))
@@ -164,7 +156,7 @@ Public Class CreationTests
         File.Delete(localTypes)
         File.Delete(Path.Combine(AddinSession.Repository, "WorkTypes.xml"))
         files.SyncFileFromRepository("WorkTypes.xml")
-        SeedDefault("WorkTypes.xml")
+        AddinSession.SeedDefault("WorkTypes.xml")
         files.SyncFileToRepository("WorkTypes.xml")
         Assert.Equal(File.ReadAllText(localTypes), File.ReadAllText(Path.Combine(AddinSession.Repository, "WorkTypes.xml")))
         Assert.Contains("<WorkTypeName>Design</WorkTypeName>", File.ReadAllText(localTypes))
@@ -212,8 +204,7 @@ Public Class CreationTests
                          File.ReadAllText(Path.Combine(AddinSession.Repository, "CustomSolutions.xml")))
             Dialogs.Expect(Dialogs.Press("No Project Online", "OK"), Dialogs.Press("Transfer complete", "Yes"))
             button.PerformClick()
-            Assert.Empty(Dialogs.Unexpected)
-            Assert.True(Dialogs.AllUsed)
+            Dialogs.AssertAllAnswered()
             Assert.Equal("Create + Save + Refresh Capacity", button.Label)
             Assert.Contains("Mode: Standard", RibbonControls.Find(Of RibbonLabel)("ProfileSummaryLabel").Label)
         Finally

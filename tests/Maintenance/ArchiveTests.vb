@@ -21,8 +21,7 @@ Public Class ArchiveTests
         Assert.Equal({True, True, True, False, False, False}, pj.Tasks.Cast(Of MSProject.Task)().Select(Function(t) t.Active))
 
         GarbeBex.ProjectAppContext.Instance.RestoreArchive()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.True(pj.Tasks.Cast(Of MSProject.Task)().All(Function(t) t.Active))
         Assert.Equal(480.0, CDbl(pj.Tasks(3).RemainingWork))
         Assert.Equal(0.0, pj.Tasks(3).Number10)
@@ -33,7 +32,6 @@ Public Class ArchiveTests
         TestProjects.NewProject()
         Dialogs.Expect(Dialogs.Press("No tasks needed to be changed", "OK"))
         GarbeBex.ProjectAppContext.Instance.Archive()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
     End Sub
 End Class

@@ -22,8 +22,7 @@ Public Class FinishTests
             Dialogs.Click(dialog, "Reject Selected")
             Dialogs.Click(dialog, "Close")
         End Using
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(proposed, CDate(pj.Tasks(1).Finish))
         Assert.True(pj.Tasks(1).Flag20)
         Assert.Equal(Today.AddHours(17), CDate(pj.Tasks(3).Finish))

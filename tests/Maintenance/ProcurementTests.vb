@@ -33,8 +33,7 @@ Public Class ProcurementTests
         Dialogs.Expect(FileDialogs.Choose(FileDialogTitle, file), Dialogs.TypeText("Extended Cost", "H"))
         GarbeBex.AddProcurementService.AddProcurement()
 
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal({"1 Design 0", "1 Project Procurement 850", "2 P-100 250", "2 P-400 500", "2 C item Summary 100", "1 Deliverables 0"}, Outline(pj))
         Dim small = pj.Tasks("C item Summary")
         Assert.Equal(d.AddDays(-2), CDate(small.Start).Date)

@@ -20,8 +20,7 @@ Public Class ScheduleTests
                        Dialogs.Press("leveling and optimization complete", "OK"),
                        Dialogs.Press("The schedule has been checked", "OK"))
         GarbeBex.ProjectAppContext.Instance.CheckSchedule()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(0, pj.Tasks(1).Assignments.Count)
         Assert.Equal("Ann", pj.Tasks(2).ResourceNames)
         Assert.True(CDate(pj.Tasks(2).Start) >= monday)

@@ -18,8 +18,7 @@ Public Class StatusTests
                        Dialogs.Press("updated To the current week", "OK"))
         GarbeBex.ProjectAppContext.Instance.UpdateStatus()
 
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(100, CInt(pj.Tasks(1).PercentComplete))
         Assert.InRange(CInt(pj.Tasks(2).PercentComplete), 80, 99)
         Dim monday = Date.Today.AddDays(-((Date.Today.DayOfWeek + 6) Mod 7))

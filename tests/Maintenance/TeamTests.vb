@@ -48,8 +48,7 @@ Public Class TeamTests
         ' SendUpdates then awaits the same push as the ungated Push to Provider control.
         RibbonControls.Click("BtnSyncToJira")
 
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(Path.Combine(repo, "Projects", stem & ".mpp"), result.ProjectPath)
         Assert.Equal(result.ProjectPath, pj.FullName)
         Assert.Contains("cy@example.com", File.ReadAllText(result.ProjectPath))

@@ -90,11 +90,7 @@ Public Class ProviderPushTests
             'projects':['PROJ'],'issues':[{'id':'10000','key':'PROJ-1','fields':{'summary':'Design'}},{'id':'10001','key':'PROJ-2','fields':{'summary':'Test'}}],
             'fields':[{'id':'customfield_12345','values':[{'id':'1','value':'Build'},{'id':'2','value':'Test'}]}],
             'spaces':[{'id':1,'key':'WEB','name':'Website'}]}}")
-            If Not File.Exists(Path.Combine(AddinSession.WorkingFolder, "WorkTypes.xml")) Then
-                ' The default list, as Edit WorkTypes copies it.
-                Dialogs.Expect(Dialogs.Press("WorkTypes.xml", "No"))
-                AddinSession.AddIn.CopyResource("WorkTypes.xml")
-            End If
+            AddinSession.SeedDefault("WorkTypes.xml") ' the default list, as Edit WorkTypes copies it
             Dim pj = TestProjects.NewProject("Design", "Test", "Notes")
             pj.Tasks(1).Text27 = "PROJ-1"
             pj.Tasks(1).Text1 = "Design" ' a work type that Jira's field does not offer
@@ -237,12 +233,7 @@ Public Class ProviderPushTests
         WindowsFormsSynchronizationContext.AutoInstall = False
         Try
             act()
-            Dim giveUp = Date.Now.AddMinutes(1)
-            Do While host.Running > 0 AndAlso Date.Now < giveUp
-                Application.DoEvents()
-                Thread.Sleep(20)
-            Loop
-            Assert.True(host.Running = 0, "the work begun did not end")
+            Assert.True(Dialogs.PumpUntil(Function() host.Running = 0, TimeSpan.FromMinutes(1)), "the work begun did not end")
         Finally
             WindowsFormsSynchronizationContext.AutoInstall = autoInstall
             SynchronizationContext.SetSynchronizationContext(previous)

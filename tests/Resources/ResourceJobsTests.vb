@@ -71,8 +71,7 @@ Public Class ResourceJobsTests
                        Dialogs.Press("Skill Mismatch", "Yes"),
                        Dialogs.Press("Effort multiplier applied: 1.5", "OK"))
         Context.ChangeResource()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal("Electrical", ann.Text2)
         Assert.Equal(0.0, RemainingOf(pj, 1, "Ann"))
         Assert.Equal(900.0, RemainingOf(pj, 1, "Bob"))
@@ -105,8 +104,7 @@ Public Class ResourceJobsTests
         Context.ChangeResource()
         Context.ChangeResource()
         Context.ChangeResource()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(600.0, RemainingOf(pj, 1, "Ann"))
         Assert.Equal(-1.0, RemainingOf(pj, 1, "Bob"))
     End Sub
@@ -129,8 +127,7 @@ Public Class ResourceJobsTests
                                                                     End Sub),
                        Dialogs.Press("AI execution task created", "OK"))
         Context.SwapSelectedTaskToAiExecution()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Dim execution = pj.Tasks(3)
         Assert.Equal("Build - AI Execution", execution.Name)
         Assert.Equal(450.0, CDbl(execution.RemainingWork))
@@ -157,8 +154,7 @@ Public Class ResourceJobsTests
         Context.SwapSelectedTaskToAiExecution()
         Context.SwapSelectedTaskToAiExecution()
         Context.SwapSelectedTaskToAiExecution()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(2, pj.Tasks.Count)
         Assert.Equal(600.0, RemainingOf(pj, 1, "Ann"))
     End Sub
@@ -186,8 +182,7 @@ Public Class ResourceJobsTests
                                                    End Sub),
                        Dialogs.Press("2 task(s) were transferred", "OK"))
         Context.TransferTask()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal({"Plan", "Wire panel", "Test panel"}, target.Tasks.Cast(Of MSProject.Task)().Select(Function(t) t.Name))
         Assert.Equal("Electrical", target.Tasks(2).Text3)
         Assert.Equal(600.0, CDbl(target.Tasks(2).Work))
@@ -209,8 +204,7 @@ Public Class ResourceJobsTests
                                                    End Sub),
                        Dialogs.Press("Select at least one task to transfer", "OK"))
         Context.TransferTask()
-        Assert.Empty(Dialogs.Unexpected)
-        Assert.True(Dialogs.AllUsed)
+        Dialogs.AssertAllAnswered()
         Assert.Equal(1, target.Tasks.Count)
     End Sub
 End Class

@@ -50,47 +50,40 @@ Public Class StartupTests
         CObj(pj).Properties("JiraRoadmapLink") = "http://127.0.0.1:9/jira"
         CObj(pj).Properties("IBPMProviderMode") = "ProjectOnlineMigration"
         pj.SaveAs(Path.Combine(AddinSession.Root, "load-" & Guid.NewGuid().ToString("N") & ".mpp"))
-        Dim roleFile = Path.Combine(AddinSession.Repository, "UserRoles.xml")
-        Dim savedRoles = If(File.Exists(roleFile), File.ReadAllText(roleFile), Nothing)
-        File.Delete(roleFile)
         Dim context = SynchronizationContext.Current
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim window As New ProjectHost.HostWindow(AddinSession.App, AddinSession.Ribbon)
         Try
-            ' 5: showing the window raises Load; its refreshes end with the admin-only controls.
-            Dim loaded = False
-            AddHandler RibbonControls.Find(Of RibbonButton)("ManageLocksButton").LayoutChanged, Sub() loaded = True
-            Dialogs.Expect(Dialogs.Press("UserRoles.xml was not found", "No"))
-            window.Show()
-            Dim until = Date.Now.AddSeconds(30)
-            Do Until loaded OrElse Date.Now > until
-                Application.DoEvents()
-                Thread.Sleep(20)
-            Loop
-            Assert.True(loaded)
-            Assert.Empty(Dialogs.Unexpected)
-            For Each name In {"ManageLocksButton", "SetProvider", "SetIntegratedProvider", "ImportComponentListButton", "ImportCustomSolutionsButton"}
-                Assert.False(RibbonControls.Find(Of RibbonButton)(name).Visible)
-            Next
-            Assert.False(RibbonControls.Find(Of RibbonButton)("ImportMarginButton").Enabled)
-            Assert.Equal("Transfer Project Files", RibbonControls.Find(Of RibbonButton)("CreatePWAProject").Label)
-            ' 41: profile, mode (the project's own), provider and repository.
-            Assert.Equal("Profile: Test profile | Mode: Project Online Migration (Session)", RibbonControls.Find(Of RibbonLabel)("ProfileSummaryLabel").Label)
-            Assert.Equal("Integrated Provider: IBPM", RibbonControls.Find(Of RibbonLabel)("ProfileIntegratedProviderLabel").Label)
-            Assert.Equal("Document Provider: FileSystem (" & AddinSession.Repository & ")", RibbonControls.Find(Of RibbonLabel)("ProfileDocumentProviderLabel").Label)
+            RoleFiles.WithRoles(Nothing, Sub()
+                                             ' 5: showing the window raises Load; its refreshes end with the admin-only controls.
+                                             Dim loaded = False
+                                             AddHandler RibbonControls.Find(Of RibbonButton)("ManageLocksButton").LayoutChanged, Sub() loaded = True
+                                             Dialogs.Expect(Dialogs.Press("UserRoles.xml was not found", "No"))
+                                             window.Show()
+                                             Assert.True(Dialogs.PumpUntil(Function() loaded, TimeSpan.FromSeconds(30)))
+                                             Assert.Empty(Dialogs.Unexpected)
+                                             For Each name In {"ManageLocksButton", "SetProvider", "SetIntegratedProvider", "ImportComponentListButton", "ImportCustomSolutionsButton"}
+                                                 Assert.False(RibbonControls.Find(Of RibbonButton)(name).Visible)
+                                             Next
+                                             Assert.False(RibbonControls.Find(Of RibbonButton)("ImportMarginButton").Enabled)
+                                             Assert.Equal("Transfer Project Files", RibbonControls.Find(Of RibbonButton)("CreatePWAProject").Label)
+                                             ' 41: profile, mode (the project's own), provider and repository.
+                                             Assert.Equal("Profile: Test profile | Mode: Project Online Migration (Session)", RibbonControls.Find(Of RibbonLabel)("ProfileSummaryLabel").Label)
+                                             Assert.Equal("Integrated Provider: IBPM", RibbonControls.Find(Of RibbonLabel)("ProfileIntegratedProviderLabel").Label)
+                                             Assert.Equal("Document Provider: FileSystem (" & AddinSession.Repository & ")", RibbonControls.Find(Of RibbonLabel)("ProfileDocumentProviderLabel").Label)
 
-            Dim tabs = Dialogs.Find(Of TabControl)(window).Single()
+                                             Dim tabs = Dialogs.Find(Of TabControl)(window).Single()
 
-            ' A click on a shown button raises the control's Click: a gated one shows the code's own message.
-            tabs.SelectedIndex = 0
-            Application.DoEvents()
-            Dialogs.Expect(Dialogs.Press("Subscription Required", "OK"))
-            Dialogs.Find(Of Button)(tabs.SelectedTab).Single(Function(b) b.Text = "Add Requirement").PerformClick()
-            Assert.Contains("Your subscription is not active. Please activate your subscription to use this feature.", Dialogs.Seen.Single())
+                                             ' A click on a shown button raises the control's Click: a gated one shows the code's own message.
+                                             tabs.SelectedIndex = 0
+                                             Application.DoEvents()
+                                             Dialogs.Expect(Dialogs.Press("Subscription Required", "OK"))
+                                             Dialogs.Find(Of Button)(tabs.SelectedTab).Single(Function(b) b.Text = "Add Requirement").PerformClick()
+                                             Assert.Contains("Your subscription is not active. Please activate your subscription to use this feature.", Dialogs.Seen.Single())
+                                         End Sub)
         Finally
             window.Hide()
             SynchronizationContext.SetSynchronizationContext(context)
-            If savedRoles IsNot Nothing Then File.WriteAllText(roleFile, savedRoles)
             AddinSession.App.FileCloseEx(MSProject.PjSaveType.pjDoNotSave)
             AddinSession.Ribbon.RefreshProfileSummaryDisplay()
         End Try

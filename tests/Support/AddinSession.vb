@@ -43,4 +43,11 @@ Public NotInheritable Class AddinSession
             StartupPrompts = New List(Of String)(Dialogs.Seen)
         End SyncLock
     End Sub
+
+    ''' <summary>The default file from the add-in's resources when the working folder lacks it (declining a new folder).</summary>
+    Public Shared Sub SeedDefault(fileName As String)
+        If File.Exists(Path.Combine(WorkingFolder, fileName)) Then Return
+        Dialogs.Expect(Dialogs.Press("Copying default resource file", "No"))
+        AddIn.CopyResource(fileName)
+    End Sub
 End Class

@@ -43,10 +43,10 @@ Public NotInheritable Class Dialogs
     End Function
 
     ''' <summary>Types text into the prompt's first text box, then presses OK.</summary>
-    Public Shared Function TypeText(match As String, text As String, Optional button As String = "OK") As Answer
+    Public Shared Function TypeText(match As String, text As String) As Answer
         Return New Answer With {.Match = match, .Act = Sub(f)
                                                            Find(Of TextBox)(f).First().Text = text
-                                                           Click(f, button)
+                                                           Click(f, "OK")
                                                        End Sub}
     End Function
 
@@ -63,6 +63,22 @@ Public NotInheritable Class Dialogs
             End SyncLock
         End Get
     End Property
+
+    ''' <summary>No prompt came unexpected and every queued answer was used.</summary>
+    Public Shared Sub AssertAllAnswered()
+        Assert.Empty(Unexpected)
+        Assert.True(AllUsed)
+    End Sub
+
+    ''' <summary>Handles window messages until condition holds or timeout has passed; then whether it holds.</summary>
+    Public Shared Function PumpUntil(condition As Func(Of Boolean), timeout As TimeSpan) As Boolean
+        Dim giveUp = Date.Now + timeout
+        Do Until condition() OrElse Date.Now > giveUp
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop
+        Return condition()
+    End Function
 
     Public Shared Sub Click(form As Form, button As String)
         Dim target = Find(Of ButtonBase)(form).FirstOrDefault(Function(b) String.Equals(b.Text.Replace("&", ""), button, StringComparison.OrdinalIgnoreCase))
@@ -116,7 +132,7 @@ Public NotInheritable Class Dialogs
                 Dim answer As Answer = Nothing
                 SyncLock Pending
                     Seen.Add(description)
-                    If Pending.Count > 0 AndAlso (Pending.Peek().Match Is Nothing OrElse description.IndexOf(Pending.Peek().Match, StringComparison.OrdinalIgnoreCase) >= 0) Then
+                    If Pending.Count > 0 AndAlso description.IndexOf(Pending.Peek().Match, StringComparison.OrdinalIgnoreCase) >= 0 Then
                         answer = Pending.Dequeue()
                     Else
                         Unexpected.Add(description)

@@ -153,12 +153,6 @@ Partial Public Class TemplateFileManager
         Dim manager As Core.Connections.ConnectionManager = Globals.ThisAddIn.PlatformConnectionManager
         If manager Is Nothing Then Return Nothing
 
-        Dim activeProject As Microsoft.Office.Interop.MSProject.Project = Globals.ThisAddIn.Application?.ActiveProject
-        Dim projectIdentity As String = String.Empty
-        If activeProject IsNot Nothing Then
-            projectIdentity = If(String.IsNullOrWhiteSpace(activeProject.FullName), activeProject.Name, activeProject.FullName)
-        End If
-
-        Return manager.ResolveProfile(projectIdentity)
+        Return manager.ResolveProfile(ThisAddIn.GetProjectIdentity(Globals.ThisAddIn.Application?.ActiveProject))
     End Function
 End Class

@@ -310,7 +310,7 @@ Public NotInheritable Class ThisAddIn
         End Try
     End Sub
 
-    Private Shared Function GetProjectIdentity(ByVal pj As Microsoft.Office.Interop.MSProject.Project) As String
+    Friend Shared Function GetProjectIdentity(ByVal pj As Microsoft.Office.Interop.MSProject.Project) As String
         If pj Is Nothing Then
             Return String.Empty
         End If

@@ -204,11 +204,16 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Return Owner.AssignmentList.Where(Function(a) a.TaskUid = _uid AndAlso a.IsWork).ToList()
         End Function
 
-        ''' <summary>Each part's share of a total, in proportion to what it holds now (equal shares when all hold 0).</summary>
-        Private Shared Function Shares(parts As List(Of Assignment), held As Func(Of Assignment, Double)) As List(Of Double)
-            Dim total = parts.Sum(held)
-            Return parts.Select(Function(a) If(total > 0, held(a) / total, 1 / parts.Count)).ToList()
-        End Function
+        ''' <summary>
+        ''' Sets total over the parts, each in proportion to what held gives it now (equal shares when all hold 0).
+        ''' </summary>
+        Private Shared Sub Spread(parts As List(Of Assignment), total As Double, held As Func(Of Assignment, Double), apply As Action(Of Assignment, Double))
+            Dim sum = parts.Sum(held)
+            Dim share = parts.Select(Function(a) If(sum > 0, held(a) / sum, 1 / parts.Count)).ToList()
+            For i = 0 To parts.Count - 1
+                apply(parts(i), total * share(i))
+            Next
+        End Sub
 
         Public Property Work As Object
             Get
@@ -219,10 +224,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Set(value As Object)
                 Dim total = WorkTime.Minutes(value), parts = WorkParts()
                 If parts.Count = 0 Then _work = Math.Max(total, _actual) : Return
-                Dim share = Shares(parts, Function(a) a.W)
-                For i = 0 To parts.Count - 1
-                    parts(i).Work = total * share(i)
-                Next
+                Spread(parts, total, Function(a) a.W, Sub(a, v) a.Work = v)
             End Set
         End Property
 
@@ -235,10 +237,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Set(value As Object)
                 Dim total = WorkTime.Minutes(value), parts = WorkParts()
                 If parts.Count = 0 Then _actual = total : _work = Math.Max(_work, total) : Return
-                Dim share = Shares(parts, Function(a) a.W)
-                For i = 0 To parts.Count - 1
-                    parts(i).ActualWork = total * share(i)
-                Next
+                Spread(parts, total, Function(a) a.W, Sub(a, v) a.ActualWork = v)
             End Set
         End Property
 
@@ -249,10 +248,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Set(value As Object)
                 Dim total = WorkTime.Minutes(value), parts = WorkParts()
                 If parts.Count = 0 Then _work = _actual + total : Return
-                Dim share = Shares(parts, Function(a) a.W - a.A)
-                For i = 0 To parts.Count - 1
-                    parts(i).RemainingWork = total * share(i)
-                Next
+                Spread(parts, total, Function(a) a.W - a.A, Sub(a, v) a.RemainingWork = v)
             End Set
         End Property
 

@@ -8,7 +8,7 @@ Imports System.IO
 Public Class ComponentCatalogManagementDialog
     Inherits Form
 
-    Private ReadOnly _catalogService As New ComponentCatalogService()
+    Private _catalogService As New ComponentCatalogService()
     Private ReadOnly _bindingSource As New BindingSource()
     Private ReadOnly _grid As New DataGridView()
     Private ReadOnly _btnAdd As New Button()
@@ -99,6 +99,7 @@ Public Class ComponentCatalogManagementDialog
     Private Sub OnRefreshHoursClicked(sender As Object, e As EventArgs)
         Using dialog As New ComponentHoursRefreshDialog()
             If dialog.ShowDialog(Me) = DialogResult.OK Then
+                _catalogService = New ComponentCatalogService()
                 LoadRows()
             End If
         End Using

@@ -5,7 +5,7 @@ Public Class Create_mod
 
     Public Function CreateProject() As Boolean
         Dim ctx = ProjectAppContext.Instance
-        Dim prj As MSProject.Project = ctx.Project
+        Dim prj As MSProject.Project = ctx.App.ActiveProject
         Dim app As MSProject.Application = ctx.App
 
         Try

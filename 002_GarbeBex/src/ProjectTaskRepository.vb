@@ -231,9 +231,9 @@ Public Class ProjectTaskRepository
         If t Is Nothing Then Return list
 
         For Each asg In t.Assignments
-            ' Resources are matched by the UPN held in Text1; assignments whose UPN is not in the
-            ' repository are left out.
-            Dim r = _resources.FindByUPN(asg.Resource.Text1)
+            ' Resources are matched by the UPN held in Text30 (older data: Text1), as the resource
+            ' repository reads it; assignments whose UPN is not in the repository are left out.
+            Dim r = _resources.FindByUPN(If(String.IsNullOrWhiteSpace(asg.Resource.Text30), asg.Resource.Text1, asg.Resource.Text30))
             If r Is Nothing Then Continue For
 
             Dim dist As New AssignmentDistribution With {

@@ -207,8 +207,8 @@ Public Class ResourceCapacityPlanExporter
                 Dim taskId As Integer = task.ID
                 Dim taskGuid As String = GetTaskGuid(project, task)
                 Dim taskName As String = Convert.ToString(task.Name, CultureInfo.InvariantCulture)
-                Dim componentId As String = GetTaskFieldValue(project, task, "Component ID")
-                Dim csComponentId As String = GetTaskFieldValue(project, task, "CS Component ID")
+                Dim componentId As String = GetTaskFieldValue(project, task, "ComponentID")
+                Dim csComponentId As String = GetTaskFieldValue(project, task, "CSComponentID")
                 Dim qty As String = GetTaskFieldValue(project, task, "QTY")
                 Dim workType As String = GetTaskFieldValue(project, task, "Worktype")
                 Dim skillSet As String = GetTaskFieldValue(project, task, "SkillSet")

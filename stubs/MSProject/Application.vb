@@ -275,7 +275,8 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         ''' <summary>
         ''' Updates the selected tasks, or every task when All is True, as of UpdateDate:
         ''' pj0to100Percent sets the percent complete the schedule gives at that date (never lower
-        ''' than before); pjReschedule moves unfinished work to start at that date.
+        ''' than before); pjReschedule moves the unfinished work of a task whose completed part ends
+        ''' before that date to start at it, keeping the remainder's length.
         ''' </summary>
         Public Function UpdateProject(Optional All As Object = Nothing, Optional UpdateDate As Object = Nothing, Optional Action As Object = Nothing) As Boolean
             Dim asOf = If(Given(UpdateDate), CDate(UpdateDate), Now)
@@ -286,7 +287,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                     If percent < 100 AndAlso start < asOf Then
                         If percent = 0 Then
                             task.Start = asOf
-                        Else
+                        ElseIf WorkTime.Add(start, Math.Round(CDbl(task.Duration) * percent / 100)) < asOf Then
                             task.Finish = WorkTime.Add(asOf, Math.Round(CDbl(task.Duration) * (100 - percent) / 100))
                         End If
                     End If

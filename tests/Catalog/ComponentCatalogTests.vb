@@ -102,7 +102,7 @@ Public Class ComponentCatalogTests
 
         Dialogs.Expect(Dialogs.Use("Component Catalog Management", Sub(f)
                                                                       Dialogs.Click(f, "Refresh Hours")
-                                                                      Dialogs.Click(f, "Cancel")
+                                                                      Dialogs.Click(f, "Save")
                                                                   End Sub),
                        Dialogs.Use("Component Hours Refresh", Sub(f)
                                                                   Dialogs.Find(Of TextBox)(f)(0).Text = exports

@@ -165,7 +165,10 @@ Public Class CreationTests
 
     <Fact>
     Public Sub CreateProject_StandardModeCreatesAndExportsIntoTheRepository_MigrationModeTransfersAndSwitchesBack()
-        Dim pj = TestProjects.NewProject("Design", "Build")
+        Dim first = TestProjects.NewProject("Design", "Build")
+        ' File > New: the new project is the active one; the one the add-in saw first stays open.
+        Dim pj As MSProject.Project = AddinSession.App.Projects.Add()
+        pj.Activate()
         Dim button = RibbonControls.Find(Of RibbonButton)("CreatePWAProject")
         Assert.Equal("Creation Tools", AddinSession.Ribbon.Tabs.SelectMany(Function(t) t.Groups).Single(Function(g) g.Items.Contains(button)).Label)
         Dim repository = Path.Combine(AddinSession.Root, "shared-creation")

@@ -31,6 +31,8 @@ Public Class TeamTests
         Dim pj = TestProjects.NewProject("Spec", "Build")
         Dim stem = pj.Name
         pj.Tasks(1).Text1 = "Requirement"
+        GarbeBex.ProjectAppContext.Instance.RenameCustomFields() ' as a deliverable's import names them
+        pj.Tasks(1).Number1 = 7 : pj.Tasks(1).Number3 = 2
         pj.Tasks(2).Predecessors = "1"
         Dim ann = pj.Resources.Add("Ann") : ann.EMailAddress = "ann@example.com"
         Dim bob = pj.Resources.Add("Bob") : bob.EMailAddress = "bob@example.com"
@@ -56,8 +58,8 @@ Public Class TeamTests
         Assert.Equal("QA", pj.Resources("Cy").Group)
 
         Dim weekly = Directory.GetFiles(Path.Combine(repo, "Assignments"), stem & "__*__Assignments.xlsx").Single()
-        Assert.Equal({"Spec|ann@example.com|8", "Build|bob@example.com|8"},
-                     ReadSheet(weekly, "WeeklyAssignments").Skip(1).Select(Function(r) r(4) & "|" & r(10) & "|" & r(13)))
+        Assert.Equal({"Spec|7|2|ann@example.com|8", "Build|0|0|bob@example.com|8"},
+                     ReadSheet(weekly, "WeeklyAssignments").Skip(1).Select(Function(r) String.Join("|", r(4), r(5), r(6), r(10), r(13))))
         Assert.Equal(stem, ReadSheet(Path.Combine(repo, "ProjectListing.xlsx"), "Projects")(1)(0))
         Assert.Equal({stem, "Spec", "Successors: 2"}, ReadSheet(Path.Combine(repo, "ProjectRequirements.xlsx"), "Requirements")(1).Take(3))
         Assert.Equal({"ann@example.com", "cy@example.com", "bob@example.com"},

@@ -33,7 +33,7 @@ Public Class ProviderPushTests
                 'percentComplete':0,'orderHint':'8585 !','@odata.etag':'etag-{n}','assignments':{{}}}}")) & "]}}")
             Dim pj = TestProjects.NewProject("Design", "Build", "Test")
             pj.Resources.Add("Ann").Text1 = "ann@example.test"
-            pj.Resources.Add("Bob").Text1 = "bob@example.test"
+            pj.Resources.Add("Bob").Text30 = "bob@example.test" ' where the add-in keeps the UPN; Ann's is older data
             Link(pj.Tasks(1), "Ann", "task-1", "etag-1", 6)
             Link(pj.Tasks(2), "Bob", "task-2", "etag-0", 0) ' Planner has changed the task since
             Link(pj.Tasks(3), "Ann", "task-3", "etag-3", 8) ' finished

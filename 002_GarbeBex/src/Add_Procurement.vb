@@ -75,7 +75,7 @@ Module Add_Procurement
                 Case "Extended Cost"
                     extendedCostCol = currentRange.Column
             End Select
-            currentRange = currentRange.Off(0, 1)
+            currentRange = currentRange.Offset(0, 1)
         Loop
         ' A column number of 0 means its header was never seen. A missing header exits before any
         ' task is added.
@@ -129,22 +129,22 @@ Module Add_Procurement
         Do While Not IsNothing(currentRange.Value)
             ' Column numbers are 1-based, so offsets from column A subtract 1. For example, 250
             ' gets its own task, while 80 goes into the summary.
-            If (currentRange.Off(0, extendedCostCol - 1).Value > 100) Then
-                MyProject.Tasks.Add(currentRange.Off(0, partNumberCol - 1).Text)
-                MyProject.Tasks(MyProject.Tasks.Count).Start = currentRange.Off(0, expectedDateCol - 1).Value
-                MyProject.Tasks(MyProject.Tasks.Count).Finish = currentRange.Off(0, receivedDateCol - 1).Value
-                MyProject.Tasks(MyProject.Tasks.Count).Cost = currentRange.Off(0, extendedCostCol - 1).Value
+            If (currentRange.Offset(0, extendedCostCol - 1).Value > 100) Then
+                MyProject.Tasks.Add(currentRange.Offset(0, partNumberCol - 1).Text)
+                MyProject.Tasks(MyProject.Tasks.Count).Start = currentRange.Offset(0, expectedDateCol - 1).Value
+                MyProject.Tasks(MyProject.Tasks.Count).Finish = currentRange.Offset(0, receivedDateCol - 1).Value
+                MyProject.Tasks(MyProject.Tasks.Count).Cost = currentRange.Offset(0, extendedCostCol - 1).Value
             Else
                 ' The running total is a Long, so each addition rounds the sum to a whole number.
-                costtotal += currentRange.Off(0, extendedCostCol - 1).Value
-                If (currentRange.Off(0, expectedDateCol - 1).Value <= estdate) Then
-                    estdate = currentRange.Off(0, expectedDateCol - 1).Value
+                costtotal += currentRange.Offset(0, extendedCostCol - 1).Value
+                If (currentRange.Offset(0, expectedDateCol - 1).Value <= estdate) Then
+                    estdate = currentRange.Offset(0, expectedDateCol - 1).Value
                 End If
-                If (currentRange.Off(0, receivedDateCol - 1).Value > eenddate) Then
-                    eenddate = currentRange.Off(0, receivedDateCol - 1).Value
+                If (currentRange.Offset(0, receivedDateCol - 1).Value > eenddate) Then
+                    eenddate = currentRange.Offset(0, receivedDateCol - 1).Value
                 End If
             End If
-            currentRange = currentRange.Off(1, 0)
+            currentRange = currentRange.Offset(1, 0)
         Loop
         MyProject.Tasks.Add("C item Summary")
         MyProject.Tasks(MyProject.Tasks.Count).Start = estdate

@@ -98,8 +98,7 @@ Public Class ConfluenceSpaceSelectorForm
     End Sub
 
     Public Function IsCreatingNewSpace() As Boolean
-        ' Read after ShowDialog, when the closed form's labels report Visible = False: create mode is
-        ' known by the list it disabled.
+        ' Create New Space disables the list of existing spaces, so a disabled list means create mode.
         Return Not cmbSpaces.Enabled
     End Function
 

@@ -42,12 +42,12 @@ Module ImportMarginFile
             ' read as parts.
             For i = 10 To xlWorkSheet.Rows.Count
                 ' Rows with a zero or empty part number are skipped without creating anything.
-                If xlWorkSheet.Range("A1").Off(i, 18).Value <> 0 Then
+                If xlWorkSheet.Range("A1").Offset(i, 18).Value <> 0 Then
                     ' GetID reads myDataSource, so it must be set before every call. The standard
                     ' list is searched first and the custom list only when that finds nothing.
                     myDataSource = "Data Source=C:\Project Files\Component List.xlsx;Extended Properties=Excel 12.0;"
-                    MYID = GetID(xlWorkSheet.Range("A1").Off(i, 18).Value, False, isOption)
-                    MY_QTY = xlWorkSheet.Range("A1").Off(i, 3).Value
+                    MYID = GetID(xlWorkSheet.Range("A1").Offset(i, 18).Value, False, isOption)
+                    MY_QTY = xlWorkSheet.Range("A1").Offset(i, 3).Value
                     If MYID <> 0 Then
                         ' LastCLIN is saved before the increment, so it holds the index of the
                         ' item being created.
@@ -62,8 +62,8 @@ Module ImportMarginFile
                         End If
                     Else
                         myDataSource = "Data Source=C:\Project Files\CS Component List.xlsx;Extended Properties=Excel 12.0;"
-                        MYID = GetID(xlWorkSheet.Range("A1").Off(i, 18).Value, True, isOption)
-                        MY_QTY = xlWorkSheet.Range("A1").Off(i, 3).Value
+                        MYID = GetID(xlWorkSheet.Range("A1").Offset(i, 18).Value, True, isOption)
+                        MY_QTY = xlWorkSheet.Range("A1").Offset(i, 3).Value
                         If MYID <> 0 Then
                             My.Settings.LastCLIN = MYINDEX
                             MYINDEX += 1
@@ -75,13 +75,13 @@ Module ImportMarginFile
                         Else
                             If Globals.ThisAddIn.Gdebug Then
                                 Dim MyString As String = "Could Not Find Item ID: " & MYID & vbCr
-                                AppendLog(MyString & xlWorkSheet.Range("A1").Off(i, 18).Value)
+                                AppendLog(MyString & xlWorkSheet.Range("A1").Offset(i, 18).Value)
                             End If
                             ' Unmatched parts become top-level auto-scheduled tasks. The task just
                             ' added is the last in the collection, so Count addresses it.
-                            MyProject.Tasks.Add(xlWorkSheet.Range("A1").Off(i, 18).Value)
+                            MyProject.Tasks.Add(xlWorkSheet.Range("A1").Offset(i, 18).Value)
                             MyProject.Tasks(MyProject.Tasks.Count).Manual = False
-                            MyProject.Tasks(MyProject.Tasks.Count).Notes = xlWorkSheet.Range("A1").Off(i, 2).Value
+                            MyProject.Tasks(MyProject.Tasks.Count).Notes = xlWorkSheet.Range("A1").Offset(i, 2).Value
                             MyProject.Tasks(MyProject.Tasks.Count).OutlineLevel = 1
                         End If
                     End If

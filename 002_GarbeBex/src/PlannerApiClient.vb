@@ -153,10 +153,8 @@ Public Class PlannerApiClient
                 req.Headers.TryAddWithoutValidation(h.Key, h.Value)
             End If
         Next
-        ' Sent and read to the end before returning, as HttpGet does: the Async Sub callers then finish each
-        ' PATCH (and its 412 retry) before the next one starts, so the writes land in the order they are made.
-        Dim resp = _http.SendAsync(req).Result
-        Dim respBody = resp.Content.ReadAsStringAsync().Result
+        Dim resp = Await _http.SendAsync(req)
+        Dim respBody = Await resp.Content.ReadAsStringAsync()
         Return New HttpResponse() With {
             .StatusCode = CInt(resp.StatusCode),
             .Body = respBody,

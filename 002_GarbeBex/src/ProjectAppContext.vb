@@ -157,7 +157,7 @@ Partial Public NotInheritable Class ProjectAppContext
             Dim results = queueService.ProcessQueue(
                 queueRootDirectory,
                 actor,
-                Function(workbookPath, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, workbookPath, envelope))
+                Function(projectIdentity, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, projectIdentity, envelope))
 
             Dim processed As Integer = 0
             Dim failed As Integer = 0

@@ -1,5 +1,5 @@
 ' Stand-in for Microsoft.Office.Interop.Excel.Range: a block of cells of a ClosedXML worksheet, with
-' the members the add-in calls (including Off, which the add-in calls where Excel has Offset).
+' the members the add-in calls.
 Namespace Global.Microsoft.Office.Interop.Excel
 
     ''' <summary>
@@ -105,13 +105,6 @@ Namespace Global.Microsoft.Office.Interop.Excel
             Get
                 Dim down = CInt(RowOffset), across = CInt(ColumnOffset)
                 Return New Range(Sheet, Row1 + down, Col1 + across, Row2 + down, Col2 + across)
-            End Get
-        End Property
-
-        ''' <summary>Offset, under the name the left-over Add_Procurement and ImportMarginFile modules call.</summary>
-        Public ReadOnly Property Off(RowOffset As Object, ColumnOffset As Object) As Range
-            Get
-                Return Offset(RowOffset, ColumnOffset)
             End Get
         End Property
 

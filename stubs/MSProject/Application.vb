@@ -181,7 +181,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                                              Optional PromptOnNew As Object = Nothing, Optional DisplayOrder As Object = Nothing) As Boolean
             ' With ListDefault the default value goes into the field of every new task.
             _active.Field(FieldID).DefaultValue = If(Given(ListDefault) AndAlso CBool(ListDefault) AndAlso Given(DefaultValue), CStr(DefaultValue), "")
-            Return _active.Keep("CustomFieldValueList." & CInt(FieldID), RestrictToList, AppendNew, PromptOnNew, DisplayOrder)
+            Return True
         End Function
 
         Public Function CustomFieldValueListAdd(FieldID As PjCustomField, Value As Object, Optional Description As Object = Nothing) As Boolean
@@ -193,7 +193,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Public Function CustomFieldPropertiesEx(FieldID As PjCustomField, Optional Attribute As Object = Nothing, Optional SummaryCalc As Object = Nothing,
                                                 Optional GraphicalIndicators As Object = Nothing, Optional Required As Object = Nothing,
                                                 Optional AutomaticallyRolldownToAssn As Object = Nothing) As Boolean
-            Return _active.Keep("CustomFieldPropertiesEx." & CInt(FieldID), Attribute, SummaryCalc, GraphicalIndicators, Required, AutomaticallyRolldownToAssn)
+            Return True
         End Function
 
         Public Function CustomOutlineCodeEditEx(FieldID As PjCustomField, Optional Level As Object = Nothing, Optional Sequence As Object = Nothing,
@@ -201,8 +201,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                                                 Optional OnlyCompleteCodes As Object = Nothing, Optional LookupTableLink As Object = Nothing, Optional OnlyLeaves As Object = Nothing,
                                                 Optional MatchGeneric As Object = Nothing, Optional RequiredCode As Object = Nothing, Optional LookupDefault As Object = Nothing,
                                                 Optional DefaultValue As Object = Nothing, Optional SortOrder As Object = Nothing) As Boolean
-            Return _active.Keep("CustomOutlineCodeEditEx." & CInt(FieldID), Level, Sequence, Length, Separator, OnlyLookUpTableCodes, OnlyCompleteCodes,
-                                LookupTableLink, OnlyLeaves, MatchGeneric, RequiredCode, LookupDefault, DefaultValue, SortOrder)
+            Return True
         End Function
 
         '---------------------------------------------------------------- selection and rows
@@ -323,7 +322,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Return True
         End Function
 
-        ''' <summary>Automatic is the AutoLevel setting; the rest is kept with the project.</summary>
+        ''' <summary>Automatic is the AutoLevel setting.</summary>
         Public Function LevelingOptions(Optional Automatic As Object = Nothing, Optional DelayInSlack As Object = Nothing, Optional AutoClearLeveling As Object = Nothing,
                                         Optional Order As Object = Nothing, Optional LevelEntireProject As Object = Nothing, Optional FromDate As Object = Nothing,
                                         Optional ToDate As Object = Nothing, Optional PeriodBasis As Object = Nothing, Optional LevelIndividualAssignments As Object = Nothing,
@@ -338,11 +337,10 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                                           Optional LevelingCanSplit As Object = Nothing, Optional LevelProposedBookings As Object = Nothing,
                                           Optional LevelPinnedTasks As Object = Nothing) As Boolean
             If Given(Automatic) Then AutoLevel = CBool(Automatic)
-            Return _active.Keep("Leveling", Nothing, DelayInSlack, AutoClearLeveling, Order, LevelEntireProject, FromDate, ToDate, PeriodBasis,
-                                LevelIndividualAssignments, LevelingCanSplit, LevelProposedBookings, LevelPinnedTasks)
+            Return True
         End Function
 
-        '---------------------------------------------------------------- options kept with the active project
+        '---------------------------------------------------------------- options
 
         Public Function OptionsSchedule(Optional ScheduleMessages As Object = Nothing, Optional StartOnCurrentDate As Object = Nothing,
                                         Optional AutoLink As Object = Nothing, Optional AutoSplit As Object = Nothing, Optional CriticalSlack As Object = Nothing,
@@ -350,8 +348,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                                         Optional AutoTrack As Object = Nothing, Optional SetDefaults As Object = Nothing, Optional AssignmentUnits As Object = Nothing,
                                         Optional EffortDriven As Object = Nothing, Optional HonorConstraints As Object = Nothing, Optional ShowEstimated As Object = Nothing,
                                         Optional NewTasksEstimated As Object = Nothing) As Boolean Implements _MSProject.OptionsSchedule
-            Return _active.Keep("OptionsSchedule", ScheduleMessages, StartOnCurrentDate, AutoLink, AutoSplit, CriticalSlack, TaskType, DurationUnits,
-                                WorkUnits, AutoTrack, SetDefaults, AssignmentUnits, EffortDriven, HonorConstraints, ShowEstimated, NewTasksEstimated)
+            Return True
         End Function
 
         Public Function OptionsCalculation(Optional Automatic As Object = Nothing, Optional AutoTrack As Object = Nothing, Optional SpreadPercentToStatusDate As Object = Nothing,
@@ -359,14 +356,13 @@ Namespace Global.Microsoft.Office.Interop.MSProject
                                            Optional CalcMultipleCriticalPaths As Object = Nothing, Optional CriticalSlack As Object = Nothing, Optional SetDefaults As Object = Nothing,
                                            Optional CalcInsProjLikeSummTask As Object = Nothing, Optional MoveCompleted As Object = Nothing, Optional AndMoveRemaining As Object = Nothing,
                                            Optional MoveRemaining As Object = Nothing, Optional AndMoveCompleted As Object = Nothing) As Boolean
-            Return _active.Keep("OptionsCalculation", Automatic, AutoTrack, SpreadPercentToStatusDate, SpreadCostsToStatusDate, AutoCalcCosts, FixedCostAccrual,
-                                CalcMultipleCriticalPaths, CriticalSlack, SetDefaults, CalcInsProjLikeSummTask, MoveCompleted, AndMoveRemaining, MoveRemaining, AndMoveCompleted)
+            Return True
         End Function
 
-        ''' <summary>ProjectSummary shows or hides the project summary task; the rest is kept with the project.</summary>
+        ''' <summary>ProjectSummary shows or hides the project summary task.</summary>
         Public Function OptionsViewEx(Optional DefaultView As Object = Nothing, Optional DateFormat As Object = Nothing, Optional ProjectSummary As Object = Nothing) As Boolean
             If Given(ProjectSummary) Then _active.DisplayProjectSummaryTask = CBool(ProjectSummary)
-            Return _active.Keep("OptionsViewEx", DefaultView, DateFormat)
+            Return True
         End Function
 
         '---------------------------------------------------------------- view, table and window
@@ -424,7 +420,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
 
         Public Function SetSplitBar(Optional ShowColumns As Object = Nothing) As Boolean Implements _MSProject.SetSplitBar
-            Return _active.Keep("SplitBar", ShowColumns)
+            Return True
         End Function
 
         Public Function TimelineViewToggle() As Boolean
@@ -432,7 +428,7 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         End Function
 
         Public Function TimelineShowHide(Item As PjTimelineShowHide, Optional Show As Object = Nothing) As Boolean
-            Return _active.Keep("Timeline." & CInt(Item), Show)
+            Return True
         End Function
 
         Public Function AppMinimize() As Boolean
@@ -455,10 +451,9 @@ Namespace Global.Microsoft.Office.Interop.MSProject
             Return True
         End Function
 
-        ''' <summary>Publishes a server project (its publish time is kept); a local project can't be published.</summary>
+        ''' <summary>Publishes a server project; a local project can't be published.</summary>
         Public Function Publish() As Boolean
             If _active.ServerURL Is Nothing Then Throw New InvalidOperationException("The project is not saved on a server, so it cannot be published.")
-            _active.Options("Published") = Now
             Return True
         End Function
 

@@ -1,5 +1,5 @@
 ' Stand-in for Microsoft Project's object model (Microsoft.Office.Interop.MSProject): a project with its
-' tasks, resources, assignments, custom fields, tables, options and properties, held in memory; ProjectFile.vb saves
+' tasks, resources, assignments, custom fields, tables and properties, held in memory; ProjectFile.vb saves
 ' it as a plain XML file of the stand-in's own.
 Namespace Global.Microsoft.Office.Interop.MSProject
 
@@ -10,7 +10,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend ReadOnly AssignmentList As New List(Of Assignment)
         Friend ReadOnly CustomFields As New Dictionary(Of Integer, CustomField)
         Friend ReadOnly Tables As New Dictionary(Of String, List(Of Column))(StringComparer.OrdinalIgnoreCase)
-        Friend ReadOnly Options As New Dictionary(Of String, Object)
         ''' <summary>The named values kept with the project (Properties), saved in its file.</summary>
         Friend ReadOnly DocumentProperties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Friend SummaryTask As Task
@@ -188,14 +187,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend Function Field(id As Integer) As CustomField
             If Not CustomFields.ContainsKey(id) Then CustomFields(id) = New CustomField With {.Id = id}
             Return CustomFields(id)
-        End Function
-
-        ''' <summary>Keeps the arguments that were passed as options of the project ("Name.1", "Name.2", ...).</summary>
-        Friend Function Keep(name As String, ParamArray values() As Object) As Boolean
-            For i = 0 To values.Length - 1
-                If Given(values(i)) Then Options(name & "." & (i + 1)) = values(i)
-            Next
-            Return True
         End Function
 
         Friend Function TaskByUid(uid As Integer) As Task

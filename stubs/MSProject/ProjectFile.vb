@@ -1,8 +1,7 @@
 ' Stand-in for Microsoft Project's project files (Microsoft.Office.Interop.MSProject): a project is saved
 ' as a plain XML file of the stand-in's own, whatever the file's extension. Every plain value of the
 ' project, its tasks, resources, assignments, custom fields and table columns is written as
-' <F name="field" type="TypeCode">value</F>, the options as <Option key="..." type="..."> and the
-' properties as <Property name="..." type="...">.
+' <F name="field" type="TypeCode">value</F> and the properties as <Property name="..." type="...">.
 Namespace Global.Microsoft.Office.Interop.MSProject
 
     Friend Module ProjectFile
@@ -10,7 +9,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
 
         Friend Function ToXml(project As Project) As XElement
             Dim x = Plain("Project", project)
-            x.Add(project.Options.Select(Function(o) Value(New XElement("Option", New XAttribute("key", o.Key)), o.Value)))
             x.Add(project.DocumentProperties.Select(Function(p) Value(New XElement("Property", New XAttribute("name", p.Key)), p.Value)))
             x.Add(project.CustomFields.Values.Select(Function(f) Plain("CustomField", f)))
             x.Add(project.Tables.Select(Function(t) New XElement("Table", New XAttribute("name", t.Key), t.Value.Select(Function(c) Plain("Column", c)))))
@@ -31,9 +29,6 @@ Namespace Global.Microsoft.Office.Interop.MSProject
         Friend Function Load(app As Application, fullPath As String) As Project
             Dim x = XElement.Load(fullPath)
             Dim project = Fill(x, New Project(app, ""))
-            For Each e In x.Elements("Option")
-                project.Options(e.@key) = Parse(e)
-            Next
             For Each e In x.Elements("Property")
                 project.DocumentProperties(e.@name) = Parse(e)
             Next

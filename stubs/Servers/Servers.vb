@@ -1,12 +1,12 @@
 ' Stands in for the remote services the add-in calls over HTTP: Microsoft Graph (Planner plans, buckets and
-' tasks, directory users), Azure DevOps REST (projects, work items) and Jira + Confluence REST (myself, issues,
+' tasks), Azure DevOps REST (projects, work items) and Jira + Confluence REST (myself, issues,
 ' remote links, custom field options, spaces). One HttpListener on 127.0.0.1 serves the paths the add-in sends
 ' (Graph under /v1.0/, Azure DevOps under /{organization}/, Jira and Confluence under /rest/) from one
 ' in-memory store read from a seed file, applies what it is sent and records every request.
 '
 '   mono Servers.exe --port N --seed seed.json [--out state.json]
 '
-' The seed (see seed.example.json) holds the sections "graph" (tokens, users, plans, buckets, tasks),
+' The seed (see seed.example.json) holds the sections "graph" (tokens, plans, buckets, tasks),
 ' "azureDevOps" (pats, projects, workItems) and "jira" (users with email and token, projects, issues, fields,
 ' spaces). A wrong bearer token or Basic credential gets 401; a Planner PATCH whose If-Match differs from the
 ' task's current ETag gets 412. The server stops when its standard input closes, and then writes {"store":..., "requests":[...]} to the --out file.
@@ -86,17 +86,17 @@ Module Servers
         Add("GET", "^/v1\.0/planner/plans/([^/]+)/(buckets|tasks)$", "graph", AddressOf GetPlanItems)
         Add("GET", "^/v1\.0/planner/tasks/([^/]+)$", "graph", AddressOf GetPlannerTask)
         Add("PATCH", "^/v1\.0/planner/tasks/([^/]+)$", "graph", AddressOf PatchPlannerTask)
-        Add("GET", "^/v1\.0/users/([^/]+)$", "graph", AddressOf GetUser)
         ' Azure DevOps (Ribbon1.6 PushToAzureDevOpsAsync); {organization}/ is optional
         Add("GET", "^(?:/[^/]+)?/_apis/projects$", "azureDevOps", AddressOf GetProjects)
         Add("PATCH", "^(?:/[^/]+)?/([^/]+)/_apis/wit/workitems/(\d+)$", "azureDevOps", AddressOf UpdateWorkItem)
         Add("PATCH", "^(?:/[^/]+)?/([^/]+)/_apis/wit/workitems/\$([^/]+)$", "azureDevOps", AddressOf CreateWorkItem)
         ' Jira (JiraClient, SyncEngine, JiraWorkType*) and Confluence (ConfluenceClient)
         Add("GET", "^/rest/api/3/myself$", "jira", AddressOf GetMyself)
-        Add("POST", "^/rest/api/[23]/issue$", "jira", AddressOf CreateIssue)
-        Add("GET", "^/rest/api/[23]/issue/([^/]+)$", "jira", AddressOf GetIssue)
-        Add("PUT", "^/rest/api/[23]/issue/([^/]+)$", "jira", AddressOf EditIssue)
+        Add("POST", "^/rest/api/3/issue$", "jira", AddressOf CreateIssue)
+        Add("GET", "^/rest/api/3/issue/([^/]+)$", "jira", AddressOf GetIssue)
+        Add("PUT", "^/rest/api/3/issue/([^/]+)$", "jira", AddressOf EditIssue)
         Add("POST", "^/rest/api/3/issue/([^/]+)/remotelink$", "jira", AddressOf AddRemoteLink)
+        Add("GET", "^/rest/api/3/issue/([^/]+)/remotelink$", "jira", AddressOf GetRemoteLinks)
         Add("GET", "^/rest/api/3/field/([^/]+)/context$", "jira", AddressOf GetFieldValues)
         Add("GET", "^/rest/api/space$", "jira", AddressOf GetSpaces)
         Add("POST", "^/rest/api/space$", "jira", AddressOf CreateSpace)
@@ -285,13 +285,6 @@ Module Servers
         Return New Reply With {.Status = 204, .ETag = etag}
     End Function
 
-    Private Function GetUser(req As HttpListenerRequest, body As String, m As Match) As Reply
-        Dim users = Items("graph", "users")
-        Dim user = If(Find(users, "userPrincipalName", Arg(m, 1)), Find(users, "id", Arg(m, 1)))
-        If user Is Nothing Then Return Failure("graph", 404, $"Resource '{Arg(m, 1)}' does not exist.")
-        Return Ok(user.DeepClone())
-    End Function
-
     ' ---------------------------------------------------------------- Azure DevOps
 
     Private Function GetProjects(req As HttpListenerRequest, body As String, m As Match) As Reply
@@ -377,6 +370,7 @@ Module Servers
         Dim issue = FindIssue(Arg(m, 1))
         If issue Is Nothing Then Return NoIssue()
         Dim result = issue.DeepClone().AsObject()
+        result.Remove("remotelinks") ' served on their own
         Dim wanted = req.QueryString("fields")
         If Not String.IsNullOrEmpty(wanted) AndAlso TypeOf result("fields") Is JsonObject Then
             ' ?fields=a,b returns only those fields.
@@ -405,19 +399,23 @@ Module Servers
     Private Function AddRemoteLink(req As HttpListenerRequest, body As String, m As Match) As Reply
         Dim issue = FindIssue(Arg(m, 1))
         If issue Is Nothing Then Return NoIssue()
-        ' Remote links are kept, as sent and with an id, in the issue's "issuelinks" field, which is where the
-        ' add-in looks for them before linking again.
-        Dim fields = Child(issue, "fields")
-        Dim links = TryCast(fields("issuelinks"), JsonArray)
+        ' Remote links are kept, as sent and with an id, in a list of the issue's own, apart from its issue links.
+        Dim links = TryCast(issue("remotelinks"), JsonArray)
         If links Is Nothing Then
             links = New JsonArray()
-            fields("issuelinks") = links
+            issue("remotelinks") = links
         End If
         Dim link = JsonNode.Parse(body).AsObject()
         Dim id = NextNumber(links.Select(Function(l) TextOf(l("id"))), 10000)
         link("id") = id
         links.Add(link)
         Return Ok(New JsonObject From {{"id", id}, {"self", $"{req.Url.GetLeftPart(UriPartial.Authority)}/rest/api/3/issue/{Arg(m, 1)}/remotelink/{id}"}}, 201)
+    End Function
+
+    Private Function GetRemoteLinks(req As HttpListenerRequest, body As String, m As Match) As Reply
+        Dim issue = FindIssue(Arg(m, 1))
+        If issue Is Nothing Then Return NoIssue()
+        Return Ok(If(issue("remotelinks")?.DeepClone(), New JsonArray()))
     End Function
 
     Private Function GetFieldValues(req As HttpListenerRequest, body As String, m As Match) As Reply

@@ -253,7 +253,7 @@ Public Class AdminTests
         RibbonControls.Click("VersionButton")
         Assert.Empty(Dialogs.Unexpected)
         Dim shown = Dialogs.Seen.Single()
-        Assert.Contains("Version: " & GarbeBex.VersionHelper.GetPublishVersion(), shown)
+        Assert.Contains("Version: 1.0.0.0", shown) ' ApplicationVersion in GarbeBex.vbproj
         Assert.Contains("Active Subscription:  False", shown)
         Assert.Contains("EULA: " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Resources", "EULA.txt"), shown)
     End Sub

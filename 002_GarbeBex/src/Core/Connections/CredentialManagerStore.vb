@@ -79,7 +79,7 @@ Public NotInheritable Class CredentialManagerStore
             ' False on failure; with SetLastError set, Marshal.GetLastWin32Error gives the reason.
             Return CredWrite(cred, 0)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-            ' No Windows credential store here (advapi32 missing): nothing is written.
+            ' Without the Windows credential store (advapi32): nothing is written.
             Return False
         Finally
             If blobPtr <> IntPtr.Zero Then Marshal.FreeHGlobal(blobPtr)
@@ -107,7 +107,7 @@ Public NotInheritable Class CredentialManagerStore
             ' TrimEnd drops trailing NUL characters, such as a terminator stored inside the blob.
             Return Encoding.Unicode.GetString(data).TrimEnd(ControlChars.NullChar)
         Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
-            ' No Windows credential store here (advapi32 missing): answered as a missing credential.
+            ' Without the Windows credential store (advapi32): answered as a missing credential.
             Return Nothing
         Finally
             ' CredRead allocates the returned structure; it is released only after the blob has

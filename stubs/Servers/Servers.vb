@@ -161,11 +161,15 @@ Module Servers
 
     ''' <summary>The list <paramref name="name"/> of a store section, created empty when the seed has none.</summary>
     Private Function Items(section As String, name As String) As JsonArray
-        Dim sec = Child(_store, section)
-        Dim list = TryCast(sec(name), JsonArray)
+        Return ListOf(Child(_store, section), name)
+    End Function
+
+    ''' <summary>The list <paramref name="name"/> of <paramref name="parent"/>, created empty when there is none.</summary>
+    Private Function ListOf(parent As JsonObject, name As String) As JsonArray
+        Dim list = TryCast(parent(name), JsonArray)
         If list Is Nothing Then
             list = New JsonArray()
-            sec(name) = list
+            parent(name) = list
         End If
         Return list
     End Function
@@ -400,11 +404,7 @@ Module Servers
         Dim issue = FindIssue(Arg(m, 1))
         If issue Is Nothing Then Return NoIssue()
         ' Remote links are kept, as sent and with an id, in a list of the issue's own, apart from its issue links.
-        Dim links = TryCast(issue("remotelinks"), JsonArray)
-        If links Is Nothing Then
-            links = New JsonArray()
-            issue("remotelinks") = links
-        End If
+        Dim links = ListOf(issue, "remotelinks")
         Dim link = JsonNode.Parse(body).AsObject()
         Dim id = NextNumber(links.Select(Function(l) TextOf(l("id"))), 10000)
         link("id") = id

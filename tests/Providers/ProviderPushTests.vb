@@ -48,14 +48,15 @@ Public Class ProviderPushTests
             ' A stale ETag: each refused write was sent again, after the task was reloaded, and accepted.
             Dim patches = state("requests").AsArray().Where(Function(r) r("method").GetValue(Of String)() = "PATCH").ToList()
             Dim sent = Function(r As JsonNode) r("url").GetValue(Of String)() & " " & String.Join(",", JsonNode.Parse(r("body").GetValue(Of String)()).AsObject().Select(Function(p) p.Key))
-            Dim refused = patches.Where(Function(r) r("status").GetValue(Of Integer)() = 412).Select(sent).ToList()
-            Assert.Contains("/v1.0/planner/tasks/task-2 assignments,percentComplete", refused)
-            For Each r In patches.Where(Function(p) p("status").GetValue(Of Integer)() = 412)
+            Dim refused = patches.Where(Function(r) r("status").GetValue(Of Integer)() = 412).ToList()
+            For Each r In refused
                 Assert.Contains(patches.Skip(patches.IndexOf(r) + 1), Function(p) p("status").GetValue(Of Integer)() = 204 AndAlso sent(p) = sent(r))
             Next
+            Dim refusedWrites = refused.Select(sent).ToList()
+            Assert.Contains("/v1.0/planner/tasks/task-2 assignments,percentComplete", refusedWrites)
             ' Task 1's assignments and order writes go out together under one ETag; when the order lands first, the
             ' assignments retry recomputes the percent from Planner's actual hours, which none are, so 0.
-            Dim task1Percent = If(refused.Contains("/v1.0/planner/tasks/task-1 assignments,percentComplete"), 0, 75)
+            Dim task1Percent = If(refusedWrites.Contains("/v1.0/planner/tasks/task-1 assignments,percentComplete"), 0, 75)
             Dim tasks = state("store")("graph")("tasks").AsArray()
             Assert.Equal({task1Percent, 0, 100}, tasks.Select(Function(t) t("percentComplete").GetValue(Of Integer)()))
             Assert.Equal({"ann@example.test", "bob@example.test", Nothing}, tasks.Select(Function(t) t("assignments").AsObject().FirstOrDefault().Key))

@@ -20,6 +20,12 @@ Public NotInheritable Class Dialogs
     ''' <summary>Prompts that no answer expected.</summary>
     Public Shared ReadOnly Unexpected As New List(Of String)()
     Private Shared _watcher As Thread
+    ''' <summary>
+    ''' Every form seen open, kept for the whole run: Mono's WinForms frees an undisposed control's double-buffer
+    ''' pixmap from its finalizer, on the finalizer thread and outside its X lock, which can break the UI thread's
+    ''' X calls (Xlib aborts, or the run hangs).
+    ''' </summary>
+    Private Shared ReadOnly Kept As New HashSet(Of Form)()
 
     ''' <summary>Forgets earlier answers and prompts, then queues these answers.</summary>
     Public Shared Sub Expect(ParamArray answers As Answer())
@@ -115,6 +121,7 @@ Public NotInheritable Class Dialogs
             Catch
                 Continue Do
             End Try
+            Kept.UnionWith(forms)
             For Each form In forms
                 If Not form.Modal OrElse Not form.IsHandleCreated OrElse Not form.Visible Then Continue For
                 SyncLock Handled

@@ -13,7 +13,7 @@ Public Class ADIdentityClient
     Public Function Resolve(upn As String) As ADIdentity
         Dim userTask = _graph.GetUserByUPN(upn)
         userTask.Wait()
-        Dim userJson As JsonDocument = userTask.Result
+        Using userJson As JsonDocument = userTask.Result
 
         Dim ADIentity As New ADIdentity With {.UPN = upn}
 
@@ -28,6 +28,7 @@ Public Class ADIdentityClient
         End If
 
         Return ADIentity
+        End Using
     End Function
 
     ''' <summary>

@@ -117,8 +117,9 @@ Public Class ActualsSyncEngine
                         ' UNAPPROVED: DO NOT change mspMirror.Finish.
                         ' Instead, move the incoming value into an isolated exception column.
                         mspMirror.Fields("FinishChangePendingApproval") = oldFinish
-                        ' Also skips actual work, notes, custom fields and the UpdateTask call for
-                        ' this task.
+                        ' Saves the pending value, then skips actual work, notes and custom fields
+                        ' for this task.
+                        _mspProvider.UpdateTask(containerId, mspMirror)
                         Continue For
                     End If
                 End If

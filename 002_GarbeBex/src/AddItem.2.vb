@@ -6,12 +6,14 @@ Public Class AddItem
 
     ''' <summary>
     ''' Fires on every move, including the Location set in Load, so the settings are saved each
-    ''' time.
+    ''' time the window is in its normal state.
     ''' </summary>
     Private Sub AddItem_Move(sender As Object, e As EventArgs) Handles Me.Move
-        My.Settings.AddItemFormLocationX = Me.Location.X
-        My.Settings.AddItemFormLocationY = Me.Location.Y
-        My.Settings.Save()
+        If Me.WindowState = FormWindowState.Normal Then
+            My.Settings.AddItemFormLocationX = Me.Location.X
+            My.Settings.AddItemFormLocationY = Me.Location.Y
+            My.Settings.Save()
+        End If
     End Sub
     Private Sub CancelCmd_Click(sender As Object, e As EventArgs) Handles CancelCmd.Click
         Globals.ThisAddIn.DontAsk = False
@@ -69,10 +71,10 @@ Public Class AddItem
     End Sub
 
     ''' <summary>
-    ''' Activated fires each time the form regains focus, not only on first show, so the selection,
-    ''' quantity and description are reset every time.
+    ''' Shown fires each time the dialog is opened, not when it regains focus, so the selection,
+    ''' quantity and description are reset only on opening.
     ''' </summary>
-    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Activated
+    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Shown
         ' Reset form controls to their default values
         Me.ComponentIDCMB.SelectedIndex = -1 ' Set to -1 to deselect any selected item
         Me.NumericUpDown1.Value = 1.0

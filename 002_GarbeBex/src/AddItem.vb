@@ -57,15 +57,19 @@ Public Class AddItem
             Exit Sub
         End If
 
-        ' The designer keeps NumericUpDown's default range of 0 to 100, so a quantity of 0 can be
-        ' returned.
+        ' The designer keeps NumericUpDown's default range of 0 to 100, so a quantity of 0 is
+        ' refused below.
         MY_QTY = CType(Me.NumericUpDown1.Value, Integer)
+        If MY_QTY < 1 Then
+            MessageBox.Show(" Please enter a quantity of at least 1")
+            Exit Sub
+        End If
 
         Dim hint As String = CmbComponentID.Text
-        Dim value() As String = hint.Split(CChar(","))
+        Dim value() As String = hint.Split(New Char() {","c}, 2)
         If value.Length > 1 Then
-            ' Only the text between the first and second comma is kept. For example, "12, Cable,
-            ' red" gives "Cable".
+            ' All the text after the first comma is kept. For example, "12, Cable,
+            ' red" gives "Cable, red".
             MY_COMP_NAME = value(1).Trim
         Else
             MY_COMP_NAME = String.Empty
@@ -79,10 +83,10 @@ Public Class AddItem
     End Sub
 
     ''' <summary>
-    ''' Activated fires each time the form regains focus, not only on first show. Selections,
-    ''' description and quantity are reset to defaults on every activation.
+    ''' Shown fires each time the form is opened, not when it regains focus. Selections,
+    ''' description and quantity are reset to defaults then.
     ''' </summary>
-    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Activated
+    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Shown
         CmbComponentID.SelectedIndex = -1
         CmbInstType.SelectedIndex = -1
         NumericUpDown1.Value = 1
@@ -172,7 +176,7 @@ FoundError:
         rstGetData.Open(strSource, cnnGetData, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         Do Until rstGetData.EOF
-            If (rstGetData.Fields("Component_Name").Value) <> "" Then
+            If Not IsDBNull(rstGetData.Fields("Component_Name").Value) AndAlso (rstGetData.Fields("Component_Name").Value) <> "" Then
                 CmbComponentID.Items.Add(rstGetData.Fields("ID").Value & ", " & rstGetData.Fields("Component_Name").Value)
                 iCount = iCount + 1
             End If
@@ -191,7 +195,7 @@ FoundError:
         ' finish.
         rstGetTypes.Open(strSource, cnnGetData, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         Do Until rstGetTypes.EOF
-            If (rstGetTypes.Fields("Instrument_Type").Value) <> "" Then
+            If Not IsDBNull(rstGetTypes.Fields("Instrument_Type").Value) AndAlso (rstGetTypes.Fields("Instrument_Type").Value) <> "" Then
                 CmbInstType.Items.Add(rstGetTypes.Fields("Instrument_Type").Value)
             End If
             rstGetTypes.MoveNext()

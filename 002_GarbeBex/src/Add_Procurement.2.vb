@@ -15,7 +15,7 @@ Module Add_Procurement
         Dim sonum As Integer
         Dim ext As Integer
         If MyProject.Tasks.Count = 0 _
- Then MessageBox.Show(MSG_NO_TASKS)
+ Then MessageBox.Show(MSG_NO_TASKS) : Exit Function
         Dim t_count As Integer
         Dim pos As Integer
         Dim pos1 As Integer
@@ -26,7 +26,7 @@ Module Add_Procurement
 
         For Each ltask In MyProject.Tasks
             If ltask.Name = "Project Procurement" Then
-                MyProject.Application.EditDelete()
+                ltask.Delete()
                 Exit For
             End If
         Next
@@ -47,7 +47,7 @@ Module Add_Procurement
         oExcelApplication.Workbooks.Open(ExcelPath)
         ' Header columns are found by name, so their order in row 1 does not matter.
         s1_rng = oExcelApplication.Workbooks(1).Worksheets("Sheet1").Range("A1")
-        While Not s1_rng.Value = vbNull
+        While s1_rng.Value IsNot Nothing
             Select Case s1_rng.Text
                 Case "Sales Order"
                     sonum = s1_rng.Column
@@ -118,7 +118,7 @@ Module Add_Procurement
         Dim rng2 As Microsoft.Office.Interop.Excel.Range
         rng2 = oExcelApplication.Workbooks(1).Worksheets("Sheet1").Range("A2")
         ' read excel file and add items to the file
-        While Not rng2.Value = vbNull
+        While rng2.Value IsNot Nothing
             ' Items with an extended cost over 100 get their own task. The rest are added into
             ' P_line for one summary task, e.g. costs 40 and 60 give 100.
             If rng2.Off(0, ext - 1).Value > 100 Then
@@ -158,7 +158,7 @@ Module Add_Procurement
         For x = 1 To MyProject.Tasks.Count - t_count
             MyProject.Application.EditGoTo(t_count + x)
             MyProject.Application.OutlineIndent(1)
-            MyProject.Tasks(t_count + 1).PercentComplete = 100
+            MyProject.Tasks(t_count + x).PercentComplete = 100
 
         Next
 

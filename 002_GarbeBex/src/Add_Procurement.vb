@@ -33,10 +33,11 @@ Module Add_Procurement
         Dim costtotal As Long
         If MyProject.Tasks.Count = 0 Then
             MessageBox.Show(MSG_NO_TASKS)
+            Exit Function
         End If
         For Each mstsk In MyProject.Tasks
             If mstsk.Name = "Project Procurement" Then
-                MyProject.Application.EditDelete()
+                mstsk.Delete()
                 Exit For
             End If
         Next mstsk
@@ -49,6 +50,7 @@ Module Add_Procurement
         ExcelPath = CStr(oExcelApplication.GetOpenFilename("*.xl*,*.xl*",, "Select Oracle Material File"))
         If Dir(ExcelPath) = "" Then
             MessageBox.Show("File Not Found, Macro Ended")
+            GoTo Theend
         End If
         oExcelApplication.Visible = False
         oExcelApplication.Workbooks.Open(ExcelPath)
@@ -157,9 +159,10 @@ Module Add_Procurement
         Do Until extratasks + itemIndex > lastTask
             MyProject.Application.EditGoTo(extratasks + itemIndex)
             MyProject.Application.OutlineIndent()
-            MyProject.Tasks(extratasks + 1).PercentComplete = 100
+            MyProject.Tasks(extratasks + itemIndex).PercentComplete = 100
             itemIndex += 1
         Loop
+        add_procurement = True
 
 ' Reached on success, on a missing header and from the error handler.
 Theend:

@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.Text.Json
 
 ''' <summary>
@@ -19,7 +20,7 @@ Public Class AuditService
 
         ' The timestamp is UTC to whole seconds, with a literal Z suffix.
         Dim snapshot As New AuditSnapshot With {
-            .Timestamp = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ"),
+            .Timestamp = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture),
             .TaskUid = task.UniqueId,
             .TaskName = task.Name,
             .Provider = "Smartsheet",

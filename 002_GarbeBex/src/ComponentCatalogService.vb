@@ -536,8 +536,8 @@ Friend Class ComponentCatalogService
     End Sub
 
     ''' <summary>
-    ''' On a miss, the one-time legacy import runs and the catalog is read again. A successful
-    ''' import cleared the cache, so this second read reloads the file.
+    ''' On a miss while the catalog is empty, the one-time legacy import runs and the catalog is
+    ''' read again. A successful import cleared the cache, so this second read reloads the file.
     ''' </summary>
     Private Function TryGetComponent(componentId As Integer,
                                      ByRef component As ComponentCatalogEntry) As Boolean
@@ -548,8 +548,8 @@ Friend Class ComponentCatalogService
             Return False
         End If
 
-        If Not catalog.ContainsKey(componentId) Then
-            ' The first lookup of an unknown ID can run the legacy import, including its message
+        If Not catalog.ContainsKey(componentId) AndAlso catalog.Count = 0 Then
+            ' A lookup in an empty catalog can run the legacy import, including its message
             ' boxes and input boxes. A plain read can therefore block on user input once per
             ' instance.
             TryImportLegacyCatalogIfAvailable()
@@ -773,7 +773,6 @@ Friend Class ComponentCatalogService
 
         If choice = DialogResult.Yes Then
             For Each duplicateComponent In duplicateItems.OrderBy(Function(item) item.ID)
-                usedIds.Remove(duplicateComponent.ID)
                 duplicateComponent.ID = GetNextAvailableComponentId(usedIds)
                 usedIds.Add(duplicateComponent.ID)
             Next
@@ -782,8 +781,6 @@ Friend Class ComponentCatalogService
         End If
 
         For Each duplicateComponent In duplicateItems.OrderBy(Function(item) item.ID)
-            usedIds.Remove(duplicateComponent.ID)
-
             Dim suggestedId = GetNextAvailableComponentId(usedIds)
             Dim promptText = "Enter replacement ID for duplicate component row" &
                 If(String.IsNullOrWhiteSpace(duplicateComponent.Component_Name), String.Empty, " (" & duplicateComponent.Component_Name & ")") &

@@ -171,7 +171,7 @@ Partial Public Class ConnectionProfileSelectionDialog
         End Try
 
         ' Windows paths are case-insensitive, so "C:\Repo" and "c:\repo" count as the same path.
-        If String.Equals(oldRoot, newRoot, StringComparison.OrdinalIgnoreCase) Then
+        If String.Equals(oldRoot.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar), newRoot.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
             Return True
         End If
 

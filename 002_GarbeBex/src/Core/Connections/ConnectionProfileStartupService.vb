@@ -44,9 +44,10 @@ Public Class ConnectionProfileStartupService
         End If
 
         If Not _settings.AlwaysPromptForProfile Then
-            selected = ResolveNonInteractiveSelection(collection, projectIdentity)
-            If selected Is Nothing AndAlso collection.TryGetById(projectProfileIdHint) IsNot Nothing Then
+            If Not hasMappedProfile AndAlso collection.TryGetById(projectProfileIdHint) IsNot Nothing Then
                 selected = collection.TryGetById(projectProfileIdHint)
+            Else
+                selected = ResolveNonInteractiveSelection(collection, projectIdentity)
             End If
         End If
 

@@ -21,8 +21,8 @@ Public Class ConnectionProfileStore
     End Sub
 
     ''' <summary>
-    ''' An empty, unreadable or malformed file yields an empty collection. Startup then asks to
-    ''' create a profile, and the next Save overwrites the old file.
+    ''' An empty or malformed file yields an empty collection; I/O errors go to the caller. Startup
+    ''' then asks to create a profile, and the next Save overwrites the old file.
     ''' </summary>
     Public Function Load() As ConnectionProfileCollection
         EnsureStoreExists()
@@ -36,6 +36,8 @@ Public Class ConnectionProfileStore
                 Dim serializer As New DataContractJsonSerializer(GetType(ConnectionProfileCollection))
                 Return DirectCast(serializer.ReadObject(stream), ConnectionProfileCollection)
             End Using
+        Catch ex As IOException
+            Throw
         Catch
             Return New ConnectionProfileCollection()
         End Try

@@ -82,8 +82,8 @@ Module Create_mod
             msgresponce = MessageBox.Show("Do you wish to save this project as a PWA project", "Error", MessageBoxButtons.YesNo)
 
             If msgresponce = DialogResult.Yes Then
-                ' If Yes is chosen but the project has no server URL, nothing is saved and the
-                ' function still returns True.
+                ' If Yes is chosen but the project has no server URL, the user is told and the
+                ' function returns False.
                 If MyProject.ServerURL IsNot Nothing Then
                     If lastPWAServer.Contains("mol_project") Then
                         ' Set project fields and save the project if a compatible server is available
@@ -98,6 +98,9 @@ Module Create_mod
                         MessageBox.Show("Cannot make PWA as you are not connected to a compatible server!")
                         Return False
                     End If
+                Else
+                    MessageBox.Show("Cannot make PWA as you are not connected to a compatible server!")
+                    Return False
                 End If
             Else
                 ' Saved under a name like "CR-00042 Customer".

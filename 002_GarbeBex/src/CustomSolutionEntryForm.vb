@@ -160,7 +160,7 @@ Public Class CustomSolutionEntryForm
             ' Converting Decimal to Integer rounds to even, so 12.5 becomes 12 and 13.5 becomes
             ' 14.
             UpdatedComponent.ComponentCost = CType(cost, Integer)
-        Else
+        ElseIf TextBoxCost.Text <> String.Empty Then
             MessageBox.Show("Please enter a valid number for Component Cost.",
                         "Invalid Input",
                         MessageBoxButtons.OK,
@@ -177,7 +177,7 @@ Public Class CustomSolutionEntryForm
         Dim leadTime As Integer
         If Integer.TryParse(TxtLeadTime.Text, leadTime) Then
             UpdatedComponent.LeadTime = leadTime
-        Else
+        ElseIf TxtLeadTime.Text <> String.Empty Then
             MessageBox.Show("Please enter a valid integer for Lead Time.",
                             "Invalid Input",
                             MessageBoxButtons.OK,

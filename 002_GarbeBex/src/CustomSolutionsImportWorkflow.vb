@@ -19,17 +19,19 @@ Public Module CustomSolutionsImportWorkflow
                 Return False
             End If
 
-            Dim dialog = New OpenFileDialog() With {
+            Dim sourcePath As String
+            Using dialog As New OpenFileDialog() With {
                 .Title = "Select CustomSolutions dataset",
                 .Filter = "Custom Solutions XML (*.xml)|*.xml|All Files (*.*)|*.*",
                 .CheckFileExists = True,
                 .Multiselect = False
             }
 
-            ' Cancelling the dialog returns False without a message.
-            If dialog.ShowDialog() <> DialogResult.OK Then Return False
+                ' Cancelling the dialog returns False without a message.
+                If dialog.ShowDialog() <> DialogResult.OK Then Return False
 
-            Dim sourcePath As String = dialog.FileName
+                sourcePath = dialog.FileName
+            End Using
             If String.IsNullOrWhiteSpace(sourcePath) OrElse Not File.Exists(sourcePath) Then
                 MessageBox.Show("Selected dataset file was not found.", "Custom Solutions Import", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return False

@@ -593,7 +593,14 @@ Public Class CustomSolutionsManager
                 End If
 
                 ' Save the updated XML
-                xmlDoc.Validate(AddressOf ValidationCallback)  ' Validate against schema
+                Dim validationFailed As Boolean = False
+                xmlDoc.Validate(Sub(s As Object, a As ValidationEventArgs)
+                                    ValidationCallback(s, a)
+                                    If a.Severity = XmlSeverityType.Error Then validationFailed = True
+                                End Sub)  ' Validate against schema
+                If validationFailed Then
+                    Throw New XmlSchemaValidationException("The updated document does not match the schema.")
+                End If
                 ' Saved while the lock is still held. The Return below releases it.
                 xmlDoc.Save(filePath)
 
@@ -733,8 +740,8 @@ Public Class CustomSolutionsManager
     ''' </summary>
     Private Sub ValidationCallback(ByVal sender As Object, ByVal args As ValidationEventArgs)
         ' Errors and warnings are only shown. With a handler supplied, XmlSchema.Read and
-        ' XmlDocument.Validate do not throw for them, so callers carry on with the document,
-        ' and the Save further up still runs.
+        ' XmlDocument.Validate do not throw for them, so callers carry on with the document.
+        ' The update path checks for errors itself before its Save.
         MessageBox.Show("Validation error: " & args.Message, "Validation Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Sub
 

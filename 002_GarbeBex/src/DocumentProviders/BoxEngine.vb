@@ -45,11 +45,12 @@ Public Class BoxEngine
 
         Dim data As Byte() = File.ReadAllBytes(path)
 
-        Dim content As New Net.Http.ByteArrayContent(data)
-        Dim response = New Net.Http.HttpClient() _
-                   .PostAsync(url, content).Result   ' simple async→sync
+        Using content As New Net.Http.ByteArrayContent(data)
+            Using response = http.Post(url, content)
 
-        Return response.IsSuccessStatusCode
+                Return response.IsSuccessStatusCode
+            End Using
+        End Using
     End Function
 
     Public Function Download(fileId As String, target As String) As Boolean

@@ -10,13 +10,16 @@ Namespace DocumentProviders
 ''' which is fetched from contextinfo and cached until shortly before it expires.
 ''' </summary>
 Public Class ClassicEngine
+    Private Shared ReadOnly client As New HttpClient()
     Private ReadOnly http As HttpCore
+    Private ReadOnly accessToken As String
     Private ReadOnly site As String
     Private digest As String
     Private digestExpiry As DateTime
 
     Public Sub New(token As String, siteUrl As String)
         http = New HttpCore(token)
+        accessToken = token
         ' The trailing slash is removed because every relative path starts with "/" and is
         ' appended directly, so there is no double slash.
         site = siteUrl.TrimEnd("/"c)
@@ -48,14 +51,21 @@ Public Class ClassicEngine
 
         ' rel must begin with "/" because it is appended directly to the trimmed site URL.
         Dim req = New HttpRequestMessage(method, $"{site}{rel}")
+        req.Headers.Authorization = New AuthenticationHeaderValue("Bearer", accessToken)
         If needsDigest Then req.Headers.Add("X-RequestDigest", GetDigest())
         If body IsNot Nothing Then req.Content = New ByteArrayContent(body)
 
-        Return New HttpClient().SendAsync(req).Result
+        Return client.SendAsync(req).Result
+    End Function
+
+    ' ServerRelativeUrl is already percent-escaped (Uri.AbsolutePath), so only the OData quote is
+    ' doubled.
+    Private Shared Function EscapePath(p As String) As String
+        Return p.Replace("'", "''")
     End Function
 
     Public Function CheckOut(f As SPFileRef) As Boolean
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/CheckOut()"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/CheckOut()"
         Return Exec(HttpMethod.Post, rel, needsDigest:=True).IsSuccessStatusCode
     End Function
 
@@ -63,12 +73,12 @@ Public Class ClassicEngine
         ' This stops a quote in the comment from ending the quoted OData string literal early. For
         ' example, it's becomes it''s.
         Dim encodedComment = comment.Replace("'", "''") ' SharePoint single quote escaping
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/CheckIn(comment='{encodedComment}', checkintype={versionType})"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/CheckIn(comment='{encodedComment}', checkintype={versionType})"
         Return Exec(HttpMethod.Post, rel, needsDigest:=True).IsSuccessStatusCode
     End Function
 
     Public Function UndoCheckOut(f As SPFileRef) As Boolean
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/UndoCheckOut()"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/UndoCheckOut()"
         Return Exec(HttpMethod.Post, rel, needsDigest:=True).IsSuccessStatusCode
     End Function
 
@@ -77,14 +87,14 @@ Public Class ClassicEngine
         ' request.
         If String.IsNullOrWhiteSpace(path) OrElse Not File.Exists(path) Then Throw New ArgumentException("Upload path is invalid or file does not exist.", NameOf(path))
 
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/$value"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/$value"
         Return Exec(HttpMethod.Put, rel, File.ReadAllBytes(path), needsDigest:=True).IsSuccessStatusCode
     End Function
 
     Public Function Download(f As SPFileRef, target As String) As Boolean
         If String.IsNullOrWhiteSpace(target) Then Throw New ArgumentException("Target path is invalid.", NameOf(target))
 
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/$value"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/$value"
         Dim resp = Exec(HttpMethod.Get, rel)
 
         ' A failed request returns False without creating or touching the target file.
@@ -96,7 +106,7 @@ Public Class ClassicEngine
 
 
     Public Function GetVersions(f As SPFileRef) As List(Of DocumentVersion)
-        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{f.ServerRelativeUrl}')/versions"
+        Dim rel = $"/_api/web/getfilebyserverrelativeurl('{EscapePath(f.ServerRelativeUrl)}')/versions"
         Dim resp = Exec(HttpMethod.Get, rel)
         ' Any non-success status gives an empty list, which looks the same as a file with no
         ' versions.
@@ -114,7 +124,7 @@ Public Class ClassicEngine
             ' property throws KeyNotFoundException.
             For Each elem In results.EnumerateArray()
                 Dim docVersion As New DocumentVersion() With {
-                .Id = elem.GetProperty("ID").GetString(),
+                .Id = elem.GetProperty("ID").GetRawText(),
                 .Label = elem.GetProperty("VersionLabel").GetString(),
                 .LastModified = DateTime.Parse(elem.GetProperty("Created").GetString()),
                 .LastModifiedBy = elem.GetProperty("CreatedBy").GetProperty("Title").GetString()

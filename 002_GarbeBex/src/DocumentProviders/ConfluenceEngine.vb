@@ -48,7 +48,10 @@ Public Class ConfluenceEngine
         Dim url = $"{baseUrl}/rest/api/content/{pageId}/child/attachment/{attachmentId}/data"
         ' This method has no try block, so a missing or unreadable file throws from ReadAllBytes.
         Dim fileBytes = File.ReadAllBytes(path)
-        Dim content = New ByteArrayContent(fileBytes)
+        Dim content = New MultipartFormDataContent()
+        content.Add(New ByteArrayContent(fileBytes), "file", System.IO.Path.GetFileName(path))
+        ' Confluence refuses a multipart post without this header.
+        content.Headers.Add("X-Atlassian-Token", "no-check")
 
         Dim resp = http.Post(url, content)
         Return resp.IsSuccessStatusCode

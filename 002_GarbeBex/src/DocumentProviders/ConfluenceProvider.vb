@@ -40,6 +40,9 @@ Public Class ConfluenceProvider
     End Function
     Public Function UndoCheckOut(docId As String, user As String) As Boolean Implements IDocumentProvider.UndoCheckOut
         Dim cRef As ConfluenceRef = ResolveRef(docId)
+        If Not localState.IsLockedBy(cRef, user) Then
+            Return False
+        End If
         Return localState.Unlock(cRef)
     End Function
     Public Function Download(docId As String, targetPath As String) As Boolean Implements IDocumentProvider.Download

@@ -37,6 +37,9 @@ Namespace DocumentProviders
             '  "https://sharepoint.com/sites/<SITEPATH>"
 
             Dim siteUrl = $"https://graph.microsoft.com/v1.0/sites/{host}:/sites/{sitePath}"
+            If String.IsNullOrEmpty(sitePath) Then
+                siteUrl = RootOrTeamsSiteUrl(uri)
+            End If
             ' Only the segment right after "sites" is used, so a URL inside a subsite resolves to
             ' its top-level site.
             Using siteJson As JsonDocument = http.GetJson(siteUrl)
@@ -55,8 +58,8 @@ Namespace DocumentProviders
             ' The drive is cloned because this JsonDocument is disposed at End Using, while step 3
             ' still reads the drive's name.
             Using drivesJson As JsonDocument = http.GetJson(drivesUrl)
-                ' The Documents library wins, otherwise the first drive
-                drive = FindDriveForPath(drivesJson.RootElement).Clone()
+                ' The library whose URL contains the file wins, otherwise Documents, otherwise the first drive
+                drive = FindDriveByUrl(drivesJson.RootElement, uri).Clone()
                 fileRef.DriveId = drive.GetProperty("id").GetString()
             End Using
 
@@ -123,6 +126,37 @@ Namespace DocumentProviders
             Return driveArray.EnumerateArray().First()
         End Function
 
+        Private Function RootOrTeamsSiteUrl(uri As Uri) As String
+            Dim segments As String() = uri.AbsolutePath.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
+            If segments.Length > 1 AndAlso segments(0) = "teams" Then
+                Return $"https://graph.microsoft.com/v1.0/sites/{uri.Host}:/teams/{segments(1)}"
+            End If
+            Return $"https://graph.microsoft.com/v1.0/sites/{uri.Host}"
+        End Function
+
+        Private Function FindDriveByUrl(drivesJson As JsonElement, uri As Uri) As JsonElement
+            Dim filePath As String = uri.AbsolutePath.TrimEnd("/"c) & "/"
+            Dim best As JsonElement = Nothing
+            Dim bestLength As Integer = -1
+            For Each d In drivesJson.GetProperty("value").EnumerateArray()
+                Dim drivePath As String = DriveUrlPath(d)
+                If drivePath IsNot Nothing AndAlso drivePath.Length > bestLength AndAlso
+                   filePath.StartsWith(drivePath & "/", StringComparison.OrdinalIgnoreCase) Then
+                    best = d
+                    bestLength = drivePath.Length
+                End If
+            Next
+            Return If(bestLength >= 0, best, FindDriveForPath(drivesJson))
+        End Function
+
+        Private Function DriveUrlPath(drive As JsonElement) As String
+            Dim webUrl As JsonElement
+            If Not drive.TryGetProperty("webUrl", webUrl) OrElse webUrl.ValueKind <> JsonValueKind.String Then Return Nothing
+            Dim driveUri As System.Uri = Nothing
+            If Not System.Uri.TryCreate(webUrl.GetString(), UriKind.Absolute, driveUri) Then Return Nothing
+            Return driveUri.AbsolutePath.TrimEnd("/"c)
+        End Function
+
         Private Function ExtractLibraryRelativePath(uri As Uri, drive As JsonElement) As String
             '  Graph expects the path relative to the drive root.
             ' 
@@ -132,6 +166,11 @@ Namespace DocumentProviders
             '  Step 1: Tokenize the uri path
             '  ... segments.. {"sites", "PM", "Mgmt Platform", "Projects", "_PROJECT", "Project_Overview2.docx"}
             Dim segments As String() = uri.AbsolutePath.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
+
+            Dim drivePath As String = DriveUrlPath(drive)
+            If drivePath IsNot Nothing AndAlso uri.AbsolutePath.StartsWith(drivePath & "/", StringComparison.OrdinalIgnoreCase) Then
+                Return uri.AbsolutePath.Substring(drivePath.Length + 1)
+            End If
 
             '  Step 2: drives name must occur after "sites/" and the "/sites/SITENAME/" path
             Dim driveName As String = If(drive.TryGetProperty("name", Nothing),

@@ -19,7 +19,8 @@ Partial Class FinishApprovalDialog
             .Height = 350,
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill,
             .SelectionMode = DataGridViewSelectionMode.FullRowSelect,
-            .MultiSelect = False
+            .MultiSelect = False,
+            .AllowUserToAddRows = False
         }
 
         BtnApprove = New Button With {.Text = "Approve Selected", .Width = 150, .Top = 360, .Left = 20}

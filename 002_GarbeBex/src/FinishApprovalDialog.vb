@@ -24,6 +24,9 @@ Public Class FinishApprovalDialog
         Grid.Columns.Add("TaskName", "Task Name")
         Grid.Columns.Add("CurrentFinish", "Current Finish")
         Grid.Columns.Add("ProposedFinish", "Proposed Finish")
+        For Each column As DataGridViewColumn In Grid.Columns
+            column.SortMode = DataGridViewColumnSortMode.NotSortable
+        Next
 
         For Each task In _tasks
             Dim newFinish = task.Fields("FinishChangePendingApproval")

@@ -110,7 +110,7 @@ Public Class GraphClient
 
     Public Async Function GetUserByUPN(upn As String) As Task(Of JsonDocument)
         ' Graph accepts either a UPN or an object ID in this path segment.
-        Return Await GetAsync("users/" & upn)
+        Return Await GetAsync("users/" & Uri.EscapeDataString(upn))
     End Function
 
 End Class

@@ -39,6 +39,7 @@ Public Class ItemAddForm
             Globals.ThisAddIn.CustomSolutionValues.CS_ComponentID = comp
             Add_dev_item.MYID = comp
             ItemQtyNumericUpDown.Focus()
+            TxtDesc.Text = itemGroups.Find(Function(component) component.CS_ComponentID = comp).ComponentDescription
 
         Catch
             ' Nothing selected yet – normal
@@ -155,18 +156,12 @@ Public Class ItemAddForm
         OptionTextBox.Text = ""
         ItemCMB.SelectedIndex = -1
         OptionGroupComboBox.SelectedItem = -1
-        OptionCMB.SelectedItem = -1
+        OptionCMB.SelectedIndex = -1
 
     End Sub
     Private Sub TxtDesc_TextChanged(sender As Object, e As EventArgs) Handles TxtDesc.TextChanged
         If itemTab Is Nothing Then
             Exit Sub
-        End If
-        If Add_dev_item.MYID <> Nothing Then
-            Dim mydesc As String = itemGroups.Find(Function(component) component.CS_ComponentID = Add_dev_item.MYID).ComponentDescription
-            TxtDesc.Text = mydesc
-        Else
-            TxtDesc.Text = ""
         End If
 
     End Sub

@@ -171,7 +171,8 @@ Public Class ItemAddForm
             Return
         End If
         If Add_dev_item.MYID <> 0 Then
-            Dim MyDesc As String = itemGroups.Find(Function(component) component.CS_ComponentID = Add_dev_item.MYID).ComponentDescription
+            Dim found As CustomSolution = itemGroups.Find(Function(component) component.CS_ComponentID = Add_dev_item.MYID)
+            Dim MyDesc As String = If(found Is Nothing, "", found.ComponentDescription)
             ' Assigning text inside TextChanged raises the event once more. On that pass the text
             ' is unchanged, so the handler stops there.
             Me.TxtDesc.Text = MyDesc

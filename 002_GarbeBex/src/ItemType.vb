@@ -24,14 +24,14 @@ Public Class ItemType
     ''' either value; CmdOK_Click sets the final one.
     ''' </summary>
     Private Sub OptCustom_CheckedChanged(sender As Object, e As EventArgs) Handles OptCustom.CheckedChanged
-        Add_dev_item.OptionType = 3
+        Add_dev_item.OptionType = 2
         ' Changing the item type clears the checkbox, which through its handler also clears
         ' DontAsk.
         ChkDontAsk.Checked = False
     End Sub
 
     Private Sub OptCSOption_CheckedChanged(sender As Object, e As EventArgs) Handles OptCSOption.CheckedChanged
-        Add_dev_item.OptionType = 2
+        Add_dev_item.OptionType = 3
         ChkDontAsk.Checked = False
     End Sub
     Private Sub CmdOK_Click(sender As Object, e As EventArgs) Handles CmdOK.Click

@@ -41,7 +41,7 @@ Namespace Jira
         Public Async Function GetWorklogsAsync(issueKey As String) As Task(Of List(Of JiraWorklog))
             Dim endpoint = $"rest/api/2/issue/{issueKey}/worklog"
             Dim response = Await _client.GetAsync(endpoint)
-            Dim json = JsonDocument.Parse(response)
+            Using json = JsonDocument.Parse(response)
             ' GetProperty throws KeyNotFoundException when the response has no "worklogs"
             ' property. An empty array gives an empty list.
             Dim worklogsJson = json.RootElement.GetProperty("worklogs")
@@ -61,6 +61,7 @@ Namespace Jira
             Next
 
             Return worklogs
+            End Using
         End Function
 
         ''' <summary>

@@ -5,6 +5,8 @@ Imports GarbeBex.Jira.Atlassian
 
 Namespace Jira.Atlassian
 Public Class ConfluenceClient
+    Implements IDisposable
+
     Private ReadOnly _http As AtlassianHttpClient
 
     Public Sub New(baseUrl As String, email As String, apiToken As String)
@@ -29,5 +31,9 @@ Public Class ConfluenceClient
         Dim json = Await _http.PostAsync("/rest/api/space", body)
         Return JsonDocument.Parse(json)
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _http.Dispose()
+    End Sub
 End Class
 End Namespace

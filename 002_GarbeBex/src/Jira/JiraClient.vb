@@ -44,7 +44,7 @@ Public Class JiraClient
 
         Dim payload = New Dictionary(Of String, Object) From {
         {"timeSpent", timeSpent},
-        {"started", started.ToString("yyyy-MM-ddTHH:mm:ss.fffzzz")},
+        {"started", started.ToString("yyyy-MM-ddTHH:mm:ss.fff") & started.ToString("zzz").Replace(":", "")},
         {"comment", comment}
     }
 
@@ -54,10 +54,11 @@ Public Class JiraClient
         Dim response = Await _http.PostAsync(url, json)
 
         'Response contains JSON 'worklog' object
-        Dim doc = JsonDocument.Parse(response)
+        Using doc = JsonDocument.Parse(response)
 
-        ' Throws if the response has no "id". This id is the value DeleteWorklogAsync needs later.
-        Return doc.RootElement.GetProperty("id").GetString()
+            ' Throws if the response has no "id". This id is the value DeleteWorklogAsync needs later.
+            Return doc.RootElement.GetProperty("id").GetString()
+        End Using
 
     End Function
 
@@ -77,6 +78,7 @@ Public Class JiraClient
         Try
             Await _http.DeleteAsync(url)
         Catch ex As Exception
+            Throw
 
         End Try
 
@@ -137,17 +139,29 @@ Public Class JiraClient
         .fields = New With {
             .project = New With {.key = projectKey},
             .summary = summary,
-            .description = description,
+            .description = New With {
+                .[type] = "doc",
+                .version = 1,
+                .content = New Object() {
+                    New With {
+                        .[type] = "paragraph",
+                        .content = If(String.IsNullOrEmpty(description),
+                                      New Object() {},
+                                      New Object() {New With {.[type] = "text", .[text] = description}})
+                    }
+                }
+            },
             .issuetype = New With {.id = initiativeIssueTypeId}
         }
     }
 
         Dim response = Await _http.PostAsync("/rest/api/3/issue", payload)
 
-        Dim doc = JsonDocument.Parse(response)
+        Using doc = JsonDocument.Parse(response)
 
-        ' Returns the new issue's key, not its numeric id.
-        Return doc.RootElement.GetProperty("key").GetString()
+            ' Returns the new issue's key, not its numeric id.
+            Return doc.RootElement.GetProperty("key").GetString()
+        End Using
 
     End Function
 

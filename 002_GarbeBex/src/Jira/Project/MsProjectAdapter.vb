@@ -139,23 +139,15 @@ Namespace Jira.Project
 
         Public Sub SetJiraRoadmapLink(link As String)
             Dim project As MSProject.Project = _app.ActiveProject
-            Dim props As Office.DocumentProperties = CType(CObj(project), Office.DocumentProperties)
-
-            Try
-                ' Indexing a missing property throws, and the link is then added as a new string
-                ' property.
-                props("JiraRoadmapLink").Value = link
-            Catch
-                props.Add("JiraRoadmapLink", False, Office.MsoDocProperties.msoPropertyTypeString, link)
-            End Try
+            ' The link is kept where the ribbon reads it, among the project's named values.
+            CObj(project).Properties("JiraRoadmapLink") = link
         End Sub
 
         Public Function GetJiraRoadmapLink() As String Implements IMsProjectAdapter.GetJiraRoadmapLink
             Dim project As MSProject.Project = _app.ActiveProject
-            Dim props As Office.DocumentProperties = CType(CObj(project), Office.DocumentProperties)
 
             Try
-                Return CStr(props("JiraRoadmapLink").Value)
+                Return CStr(CObj(project).Properties("JiraRoadmapLink"))
             Catch
                 ' A missing property gives Nothing rather than an error.
                 Return Nothing

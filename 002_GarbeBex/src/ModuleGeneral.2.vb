@@ -222,11 +222,11 @@ Module ModuleGeneral
             For Each trow As Task In Add_dev_item.MyProject.Tasks
                 If trow.Summary Then
                     If trow.Assignments.Count <> 0 Then
-                        For Each tasrow As Assignment In trow.Assignments
+                        For i As Integer = trow.Assignments.Count To 1 Step -1
                             ' Assignments on summary tasks are removed before leveling so that
                             ' only leaf work is leveled. These deletions are not part of the
                             ' CheckSchedule undo group.
-                            tasrow.Delete()
+                            trow.Assignments.Item(i).Delete()
                         Next
                     End If
                 End If
@@ -258,7 +258,7 @@ Module ModuleGeneral
         Dim currentDate As DateTime = Now
         ' The status date is only set when it is empty. An existing status date drives the week
         ' calculation.
-        If Add_dev_item.MyProject.StatusDate = Nothing Then
+        If Not IsDate(Add_dev_item.MyProject.StatusDate) Then
             Add_dev_item.MyProject.StatusDate = currentDate
         End If
 
@@ -299,7 +299,7 @@ Module ModuleGeneral
         End Try
         Try
             For Each a_task As Task In Add_dev_item.MyProject.Tasks
-                If a_task.Summary = False Then
+                If a_task IsNot Nothing AndAlso a_task.Summary = False Then
                     ' Only leaf tasks that are active, unfinished and have remaining work go to
                     ' the optimiser.
                     If (a_task.RemainingWork <> 0 And a_task.PercentComplete < 100 And a_task.Active) Then
@@ -363,7 +363,7 @@ Module ModuleGeneral
         For Each myprojTask As Task In Add_dev_item.MyProject.Tasks
             ' Tasks are matched on ID. A project task with no matching ACSTask is left as it is.
             For Each myacstask As ACSTask In myACS.ACStasks
-                If myacstask.ID = myprojTask.ID Then
+                If myprojTask IsNot Nothing AndAlso myacstask.ID = myprojTask.ID Then
                     ' A task that has not started and has an optimised lag takes that lag as a
                     ' leveling delay. Every other matched task is rescheduled with UpdateProject
                     ' instead.
@@ -450,6 +450,7 @@ Module ModuleGeneral
                 Next
             Catch ex As Exception
                 MessageBox.Show("An Error occurred While updating the project   " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Sub
             End Try
             MsgBox("The project has been updated To the current week!")
 
@@ -478,24 +479,24 @@ Module ModuleGeneral
         For Each atask In Add_dev_item.MyProject.Tasks
             If atask.RemainingWork > 0 Then
                 If atask.Assignments.Count > 0 Then
-                    For Each my_Resource In atask.Assignments
-                        If my_Resource.ID = myResource Then
+                    For Each resAssignment As Assignment In atask.Assignments
+                        If resAssignment.ResourceID = myResource Then
                             ' The remaining work is saved before being zeroed so the same amount
                             ' can be given to the new resource.
-                            remainingwork = my_Resource.RemainingWork
-                            curAssignment = atask.Assignments.Item(myResource)
+                            remainingwork = resAssignment.RemainingWork
+                            curAssignment = resAssignment
                             curAssignment.RemainingWork = 0
                         End If
-                        If my_Resource.ID = ResourceToAdd Then
+                        If resAssignment.ResourceID = ResourceToAdd Then
                             switchcheck = True
                         End If
                     Next
                     If switchcheck = False Then
-                        curAssignment = atask.Assignments.Add(ResourceToAdd)
+                        curAssignment = atask.Assignments.Add(atask.ID, ResourceToAdd)
                         curAssignment.Work = remainingwork
                     End If
                     If switchcheck = True Then
-                        curAssignment = atask.Assignments.Item(ResourceToAdd)
+                        curAssignment = atask.Assignments.Cast(Of Assignment)().First(Function(a) a.ResourceID = ResourceToAdd)
                         curAssignment.Work += remainingwork
                     End If
 
@@ -504,6 +505,7 @@ Module ModuleGeneral
             ' The carried amount is reset for each task so one task's work is not added to the
             ' next.
             remainingwork = 0
+            switchcheck = False
         Next
 
         MessageBox.Show("The remaining work For resource " & Add_dev_item.MyProject.Resources(myResource).Name & " has been" & " changed To " & Add_dev_item.MyProject.Resources(ResourceToAdd).Name)
@@ -579,7 +581,7 @@ Module ModuleGeneral
                     ' Only tasks whose work type field contains "Proc" anywhere in its text are
                     ' handled. The resource check below also needs "Proc" in the resource names,
                     ' which a Material_Procurement assignment satisfies.
-                    If Not PCtask Is Nothing And InStr(PCtask.GetField(workTypeFieldId), "Proc") > 0 Then
+                    If Not PCtask Is Nothing AndAlso InStr(PCtask.GetField(workTypeFieldId), "Proc") > 0 Then
 
                         ' EditGoTo and SelectRow put the selection on this one task, because
                         ' UpdateProject with a first argument of False acts only on the selected
@@ -1147,13 +1149,16 @@ Module ModuleGeneral
                         ' Get the units if provided, otherwise default to 1
                         Dim units As Double = 1
                         ' Text in brackets becomes the units once "]", "$", ",", and "%" are
-                        ' removed. "[$5,000.00]" gives 5000 and "[50%]" gives 50. An entry with no
-                        ' brackets keeps units of 1.
+                        ' removed. "[$5,000.00]" gives 5000 and "[50%]" gives 0.5, since a
+                        ' percentage is divided by 100. An entry with no brackets keeps units of 1.
                         If parts.Length > 1 Then
                             ' Extract units
                             Dim qty As String = parts(1).Replace("]", "").Replace("$", "").Replace(",", "").Replace("%", "").Trim()
                             ' Parse the units value
                             units = Double.Parse(qty)
+                            If parts(1).Contains("%") Then
+                                units = units / 100
+                            End If
                         End If
 
 
@@ -1380,7 +1385,8 @@ Module ModuleGeneral
                     WorkTypeField = Add_dev_item.MyProject.Application.FieldNameToFieldConstant("WorkType", PjFieldType.pjTask)
                     If myTasks.GetField(WorkTypeField).ToString() = "" Then
                         MessageBox.Show("All tasks must have a work type assigned before saving the template")
-
+                        CheckAndAddWorkTypes = False
+                        Exit Function
                     End If
                 End If
 
@@ -1394,10 +1400,11 @@ Module ModuleGeneral
                 End If
                 'If the work type does not exist in the workTypes lets add it to the list
                 If existingType Is Nothing Then
+                    Dim newTypeName As String = If(EnterpriseFieldsExist() = False, myTasks.Text1, myTasks.GetField(WorkTypeField).ToString())
                     ' An empty answer, which is also what Cancel returns, repeats the prompt. The
                     ' loop ends only once a description is given.
                     Do
-                        answer = InputBox("Enter a description for the New work type " & myTasks.Text1, "New Work Type", "")
+                        answer = InputBox("Enter a description for the New work type " & newTypeName, "New Work Type", "")
                         If answer <> "" Then
                             ' Add the New_Work_Type To the output list
                             Dim NewworkTypeID As Integer
@@ -1410,7 +1417,7 @@ Module ModuleGeneral
                             End If
                             ' The task prefix is the first letter of the name in upper case, so
                             ' "build" gives "B".
-                            Dim NewWorkType As New WorkType With {.WorkTypeID = NewworkTypeID, .WorkTypeName = myTasks.Text1, .WorkTypeDescription = answer, .WorkTypeTaskPrefix = myTasks.Text1.Substring(0, 1).ToUpper()}
+                            Dim NewWorkType As New WorkType With {.WorkTypeID = NewworkTypeID, .WorkTypeName = newTypeName, .WorkTypeDescription = answer, .WorkTypeTaskPrefix = newTypeName.Substring(0, 1).ToUpper()}
                             WorkTypes.Add(NewWorkType)
 
                             Dim newWorkTypeElement As New XElement(
@@ -1575,7 +1582,7 @@ Module ModuleGeneral
             ' Projects with a server URL notify their team by publishing. Others get email drafts
             ' instead.
             If Add_dev_item.MyProject.ServerURL IsNot Nothing Then
-                If Add_dev_item.MyProject.CanCheckIn = True Then
+                If Add_dev_item.MyProject.CanCheckIn = False Then
                     MessageBox.Show("The project is not checked out.", "Update Team")
                     Exit Sub
                 End If
@@ -1623,11 +1630,12 @@ Module ModuleGeneral
         ' Each assignment adds one line under its resource name, so a resource on three tasks gets
         ' three lines.
         For Each projTask As Object In Add_dev_item.MyProject.Tasks
+            If projTask Is Nothing Then Continue For
             If projTask.ResourceNames <> "" Then
                 For Each assgn As Object In projTask.Assignments
                     Dim resourceName As String = assgn.ResourceName
                     ' Remaining work is in minutes, so 450 minutes shows as 7.5 hours remaining.
-                    Dim taskDetail As String = projTask.Name & ": " & projTask.RemainingWork / 60 & " hours remaining"
+                    Dim taskDetail As String = projTask.Name & ": " & assgn.RemainingWork / 60 & " hours remaining"
                     If Not resourceTasks.ContainsKey(resourceName) Then
                         resourceTasks(resourceName) = New List(Of String)()
                     End If
@@ -1815,8 +1823,8 @@ Module ModuleGeneral
             Return False
         End If
 
-        ' A renamed field that already carries the desired name is in use
-        If currentCustomFieldName <> internalFieldName AndAlso currentCustomFieldName = customFieldName Then
+        ' A field already renamed to another name is in use
+        If currentCustomFieldName <> internalFieldName Then
             Return True
         End If
 
@@ -1848,7 +1856,7 @@ Module ModuleGeneral
         Add_dev_item.MyProject.StatusDate = Today
         ' The leveling options are passed the status date and the project finish, with week by
         ' week as the period basis.
-        Add_dev_item.MyProject.Application.LevelingOptionsEx(False, False, True, PjLevelOrder.pjLevelStandard, True, _
+        Add_dev_item.MyProject.Application.LevelingOptionsEx(False, False, True, PjLevelOrder.pjLevelStandard, False, _
                             Add_dev_item.MyProject.StatusDate, Add_dev_item.MyProject.Finish, _
                             PjLevelPeriodBasis.pjWeekByWeek, False, False, True, False)
         ' True levels the whole project rather than only the selected resources.

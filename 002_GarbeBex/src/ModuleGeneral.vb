@@ -222,8 +222,8 @@ Module ModuleGeneral
                 ' for LevelMe.
                 If t.Summary Then
                     If t.Assignments.Count <> 0 Then
-                        For Each a In t.Assignments
-                            a.Delete()
+                        For i As Integer = t.Assignments.Count To 1 Step -1
+                            t.Assignments.Item(i).Delete()
                         Next
                     End If
                 End If
@@ -261,7 +261,7 @@ Module ModuleGeneral
         Dim MyStartDate As DateTime
         'We dont start a project on sat or sun so here we code to correct that. we cant use Day-of-week first method as that depends on the regional settings
         Dim diff As Integer
-        If Add_dev_item.MyProject.StatusDate = Nothing Then
+        If Not IsDate(Add_dev_item.MyProject.StatusDate) Then
             Add_dev_item.MyProject.StatusDate = TodayDate
         End If
         ' DayOfWeek runs from Sunday 0 to Saturday 6. Subtracting 1 and wrapping Sunday to 6 gives
@@ -304,7 +304,7 @@ Module ModuleGeneral
         Try
             ' Get a list of tasks. Make sure you are not trying to update summay level items and only do ones that have work left and a duration.
             For Each pjTask In Add_dev_item.MyProject.Tasks
-                If pjTask.Summary = False Then
+                If pjTask IsNot Nothing AndAlso pjTask.Summary = False Then
                     'schedule tasks that have remaining work and are active.
                     If pjTask.RemainingWork <> 0 And pjTask.PercentComplete < 100 And pjTask.Active Then
                         If pjTask.Assignments.Count > 0 Then
@@ -373,7 +373,7 @@ Module ModuleGeneral
         For Each pjTask In Add_dev_item.MyProject.Tasks
             'we need to alter the Add_dev_item.MyProject here.
             For Each ACSTsk In Optimizer.ACStasks
-                If ACSTsk.ID = pjTask.ID Then
+                If pjTask IsNot Nothing AndAlso ACSTsk.ID = pjTask.ID Then
                     ' A task that has not started and got a positive lag from ACS is held back
                     ' through its leveling delay. Started tasks and zero-lag tasks are instead
                     ' moved by updating progress to a shifted start date.
@@ -496,22 +496,23 @@ Module ModuleGeneral
         For Each pjTask In Add_dev_item.MyProject.Tasks
             If pjTask.RemainingWork > 0 Then
                 If pjTask.Assignments.Count > 0 Then
-                    For Each R In pjTask.Assignments
-                        If R.ID = CDbl(ResourceFromID) Then
-                            RemainingWork = R.RemainingWork
-                            CurAssignment = pjTask.Assignments.Item(ResourceFromID)
+                    foundTarget = False
+                    For Each Asg As Microsoft.Office.Interop.MSProject.Assignment In pjTask.Assignments
+                        If Asg.ResourceID = CDbl(ResourceFromID) Then
+                            RemainingWork = Asg.RemainingWork
+                            CurAssignment = Asg
                             CurAssignment.RemainingWork = 0
                         End If
-                        If R.ID = CDbl(ResourceToID) Then
+                        If Asg.ResourceID = CDbl(ResourceToID) Then
                             foundTarget = True
                         End If
                     Next
                     If Not foundTarget Then
-                        CurAssignment = pjTask.Assignments.Add(ResourceToID)
+                        CurAssignment = pjTask.Assignments.Add(pjTask.ID, ResourceToID)
                         CurAssignment.Work = RemainingWork
                     End If
                     If foundTarget Then
-                        CurAssignment = pjTask.Assignments.Item(ResourceToID)
+                        CurAssignment = pjTask.Assignments.Cast(Of Microsoft.Office.Interop.MSProject.Assignment)().First(Function(a) a.ResourceID = CDbl(ResourceToID))
                         CurAssignment.Work = CurAssignment.Work + RemainingWork
                     End If
 
@@ -596,7 +597,7 @@ Module ModuleGeneral
             Updated = 0
             For Each pjTask In Add_dev_item.MyProject.Tasks
                 Try
-                    If Not (pjTask Is Nothing) And InStr(pjTask.Text1, "Proc") > 0 Then
+                    If Not (pjTask Is Nothing) AndAlso InStr(pjTask.Text1, "Proc") > 0 Then
                         Add_dev_item.MyProject.Application.EditGoTo(pjTask.ID)
                         Add_dev_item.MyProject.Application.SelectRow()
                         If pjTask.Active Then
@@ -989,7 +990,7 @@ Module ModuleGeneral
                         resource = resource.Trim()
                         ' The name is the text before "[". The bracket content loses "]", "$", ","
                         ' and "%" and is parsed with the current culture, so "[$50.00]" gives 50
-                        ' and "[50%]" also gives 50, not 0.5. No bracket means 1 unit, and
+                        ' and "[50%]" gives 0.5, as a percentage counts in hundredths. No bracket means 1 unit, and
                         ' non-numeric bracket content throws.
                         parts = resource.Split("["c)
                         resourceName = parts(0).Trim()
@@ -997,6 +998,7 @@ Module ModuleGeneral
                         If parts.Length > 1 Then
                             Dim unitsPart As String = parts(1).Replace("]", "").Replace("$", "").Replace(",", "").Replace("%", "").Trim()
                             units = Double.Parse(unitsPart)
+                            If parts(1).Contains("%") Then units = units / 100
                         End If
 
                         ' Existing resources are matched by exact name. Missing ones are added at
@@ -1356,7 +1358,7 @@ Module ModuleGeneral
             End If
 
             If Not Add_dev_item.MyProject.ServerURL Is Nothing Then
-                If Add_dev_item.MyProject.CanCheckIn = True Then
+                If Add_dev_item.MyProject.CanCheckIn = False Then
                     MessageBox.Show("The project is not checked out.", "Update Team")
                     Exit Sub
                 End If
@@ -1413,9 +1415,8 @@ Module ModuleGeneral
                 ' Check for assignments and prepare emails
                 For Each A In T.Assignments
                     Dim resourceName As String = A.ResourceName
-                    ' RemainingWork is in minutes, so 450 shows as 7.5 hours. The figure is the
-                    ' whole task's remaining work, not this resource's share.
-                    Dim assignmentInfo As String = T.Name & ": " & T.RemainingWork / 60 & " hours remaining"
+                    ' RemainingWork is in minutes, so 450 shows as 7.5 hours.
+                    Dim assignmentInfo As String = T.Name & ": " & A.RemainingWork / 60 & " hours remaining"
 
                     If Not ResourceEmails.ContainsKey(resourceName) Then
                         ResourceEmails(resourceName) = New List(Of String)
@@ -1587,8 +1588,8 @@ Module ModuleGeneral
             'No change needed, hence no duplicate is found
             Return False
         End If
-        ' Check if the field has already been renamed to the new custom field name
-        If currentCustomName <> defaultFieldName AndAlso currentCustomName = customFieldName Then
+        ' Check if the field has already been renamed to another name
+        If currentCustomName <> defaultFieldName Then
             Return True
         End If
 
@@ -1626,7 +1627,7 @@ Module ModuleGeneral
                False,
                True,
                Microsoft.Office.Interop.MSProject.PjLevelOrder.pjLevelStandard,
-               True,
+               False,
                Add_dev_item.MyProject.StatusDate,
                Add_dev_item.MyProject.Finish,
                Microsoft.Office.Interop.MSProject.PjLevelPeriodBasis.pjWeekByWeek,

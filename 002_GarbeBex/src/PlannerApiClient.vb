@@ -85,18 +85,19 @@ Public Class PlannerApiClient
     End Function
 
     Private Function HttpGet(url As String) As HttpResponse
-        Dim resp = _http.GetAsync(url).Result
-        Dim body = resp.Content.ReadAsStringAsync().Result
+        Using resp = _http.GetAsync(url).Result
+            Dim body = resp.Content.ReadAsStringAsync().Result
 
-        ' Only response headers are kept, with multiple values joined by commas. Content headers
-        ' are not included.
-        Return New HttpResponse() With {
-            .StatusCode = CInt(resp.StatusCode),
-            .Body = body,
-            .Headers = resp.Headers.ToDictionary(
-                Function(h) h.Key,
-                Function(h) String.Join(",", h.Value))
-        }
+            ' Only response headers are kept, with multiple values joined by commas. Content headers
+            ' are not included.
+            Return New HttpResponse() With {
+                .StatusCode = CInt(resp.StatusCode),
+                .Body = body,
+                .Headers = resp.Headers.ToDictionary(
+                    Function(h) h.Key,
+                    Function(h) String.Join(",", h.Value))
+            }
+        End Using
     End Function
 
 
@@ -140,26 +141,28 @@ Public Class PlannerApiClient
     End Sub
 
     Private Async Function HttpPatchAsync(url As String, headers As Dictionary(Of String, String), body As String) As Task(Of HttpResponse)
-        Dim req As New HttpRequestMessage(New HttpMethod("PATCH"), url)
-        req.Content = New StringContent(body, System.Text.Encoding.UTF8, "application/json")
-        For Each h In headers
-            ' Content-Type has to be set on the content headers, not the request headers. Setting
-            ' it here replaces the type StringContent set.
-            If h.Key.ToLower() = "content-type" Then
-                req.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue(h.Value)
-            Else
-                ' The If-Match value is passed through unparsed. A header that is rejected is
-                ' dropped without notice.
-                req.Headers.TryAddWithoutValidation(h.Key, h.Value)
-            End If
-        Next
-        Dim resp = Await _http.SendAsync(req)
-        Dim respBody = Await resp.Content.ReadAsStringAsync()
-        Return New HttpResponse() With {
-            .StatusCode = CInt(resp.StatusCode),
-            .Body = respBody,
-            .Headers = resp.Headers.ToDictionary(Function(h) h.Key, Function(h) String.Join(",", h.Value))
-        }
+        Using req As New HttpRequestMessage(New HttpMethod("PATCH"), url)
+            req.Content = New StringContent(body, System.Text.Encoding.UTF8, "application/json")
+            For Each h In headers
+                ' Content-Type has to be set on the content headers, not the request headers. Setting
+                ' it here replaces the type StringContent set.
+                If h.Key.ToLower() = "content-type" Then
+                    req.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue(h.Value)
+                Else
+                    ' The If-Match value is passed through unparsed. A header that is rejected is
+                    ' dropped without notice.
+                    req.Headers.TryAddWithoutValidation(h.Key, h.Value)
+                End If
+            Next
+            Using resp = Await _http.SendAsync(req)
+                Dim respBody = Await resp.Content.ReadAsStringAsync()
+                Return New HttpResponse() With {
+                    .StatusCode = CInt(resp.StatusCode),
+                    .Body = respBody,
+                    .Headers = resp.Headers.ToDictionary(Function(h) h.Key, Function(h) String.Join(",", h.Value))
+                }
+            End Using
+        End Using
     End Function
 
     Public Async Function GetPlans(groupId As String) As Task(Of List(Of Microsoft.Graph.Models.PlannerPlan))
@@ -268,6 +271,8 @@ Public Class PlannerApiClient
         If resp.StatusCode = 412 Then
             Dim freshTask = RefreshTask(plannerTask.Id)
             MarkTaskComplete(freshTask, freshTask.ETag)
+        ElseIf Not (resp.StatusCode = 200 Or resp.StatusCode = 204) Then
+            LogError("Planner MarkTaskComplete failed", resp)
         End If
     End Sub
 
@@ -322,13 +327,12 @@ Public Class PlannerApiClient
 
         Dim resp = Await HttpPatchAsync(url, headers, bodyStr)
 
-        ' 412 means the ETag is stale. The task is reloaded, percent is recomputed from its
-        ' reported actual hours, and the write is retried with the new ETag.
+        ' 412 means the ETag is stale. The task is reloaded and the write is retried with the new
+        ' ETag and the caller's percent, since the reloaded task reports no actual hours.
         If resp.StatusCode = 412 Then
             Dim freshTask = RefreshTask(plannerTask.Id)
             Dim mergedDist = MergeActualsFromPlanner(freshTask, dist)
-            Dim recomputedPct = ComputePercentComplete(mergedDist)
-            UpdateAssignments(freshTask, mergedDist, recomputedPct, freshTask.ETag)
+            UpdateAssignments(freshTask, mergedDist, percentComplete, freshTask.ETag)
 
         ElseIf Not (resp.StatusCode = 200 Or resp.StatusCode = 204) Then
             LogError("Planner UpdateAssignments failed", resp)

@@ -54,11 +54,8 @@ Public Class ProviderPushTests
             Next
             Dim refusedWrites = refused.Select(sent).ToList()
             Assert.Contains("/v1.0/planner/tasks/task-2 assignments,percentComplete", refusedWrites)
-            ' Task 1's assignments and order writes go out together under one ETag; when the order lands first, the
-            ' assignments retry recomputes the percent from Planner's actual hours, which none are, so 0.
-            Dim task1Percent = If(refusedWrites.Contains("/v1.0/planner/tasks/task-1 assignments,percentComplete"), 0, 75)
             Dim tasks = state("store")("graph")("tasks").AsArray()
-            Assert.Equal({task1Percent, 0, 100}, tasks.Select(Function(t) t("percentComplete").GetValue(Of Integer)()))
+            Assert.Equal({75, 0, 100}, tasks.Select(Function(t) t("percentComplete").GetValue(Of Integer)()))
             Assert.Equal({"ann@example.test", "bob@example.test", Nothing}, tasks.Select(Function(t) t("assignments").AsObject().FirstOrDefault().Key))
             Assert.Equal({" !", " !!", " !!!"}, tasks.Select(Function(t) t("orderHint").GetValue(Of String)()))
         End Using

@@ -23,7 +23,7 @@ Partial Public NotInheritable Class ProjectAppContext
             Dim ACSresources As New List(Of ACSResource)
             Dim Nowdate As Date = Now   ' set the NowDate
             ' Writing the status date here also changes it in the project itself.
-            If Project.StatusDate = Nothing Then Project.StatusDate = Nowdate
+            If Not IsDate(Project.StatusDate) Then Project.StatusDate = Nowdate
             Dim newstatusdate As Date = Project.StatusDate
             ' Shifts DayOfWeek so Monday is 0 and Sunday is 6 (Sunday gives -1, wrapped to 6).
             ' Subtracting it lands on the Monday on or before the status date, keeping the time of
@@ -200,8 +200,9 @@ Partial Public NotInheritable Class ProjectAppContext
                 Next
             Catch ex As Exception
                 MessageBox.Show("An Error occurred While updating the project   " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return
             End Try
-            ' Shown even when the update step above reported an error.
+            ' Shown only when the update step above completed without error.
             MsgBox("The project has been updated To the current week!")
         Catch ex As Exception
             If Globals.ThisAddIn.Gdebug Then MessageBox.Show("An Error occurred In update status " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -340,7 +341,7 @@ Partial Public NotInheritable Class ProjectAppContext
             sourceAssignment.RemainingWork = 0
 
             If targetAssignment Is Nothing Then
-                targetAssignment = t.Assignments.Add(toResource.ID)
+                targetAssignment = t.Assignments.Add(t.ID, toResource.ID)
             End If
 
             ' Adds to any remaining work the replacement already had on this task rather than
@@ -384,7 +385,11 @@ Partial Public NotInheritable Class ProjectAppContext
                 Return
             End If
 
-            selectedTask = Project.Tasks(taskId)
+            Try
+                selectedTask = Project.Tasks(taskId)
+            Catch
+                selectedTask = Nothing
+            End Try
             If selectedTask Is Nothing OrElse selectedTask.Summary Then
                 MessageBox.Show("Task not found or task is a summary task.", "AI Task Split", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
@@ -492,7 +497,7 @@ Partial Public NotInheritable Class ProjectAppContext
         Try
             ' Late binding through CallByName; a missing property throws and the next spelling is
             ' tried.
-            emailValue = Convert.ToString(CallByName(res, "EMail", CallType.Get)).Trim()
+            emailValue = Convert.ToString(CallByName(res, "EMailAddress", CallType.Get)).Trim()
         Catch
             Try
                 emailValue = Convert.ToString(CallByName(res, "Email", CallType.Get)).Trim()

@@ -126,6 +126,7 @@ Partial Public NotInheritable Class ProjectAppContext
                 }
             Next
         Catch
+            Throw
         End Try
 
         Return profiles

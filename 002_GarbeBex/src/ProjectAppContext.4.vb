@@ -59,7 +59,7 @@ Partial Public NotInheritable Class ProjectAppContext
                 Try
                     ' The field must contain "Proc" with the same case, because vbBinaryCompare is
                     ' used.
-                    If Not objTiger_tims_PhysicalTasksLib Is Nothing And InStr(objTiger_tims_PhysicalTasksLib.GetField(VersionFieldName), "Proc", vbBinaryCompare) > 0 Then
+                    If Not objTiger_tims_PhysicalTasksLib Is Nothing AndAlso InStr(objTiger_tims_PhysicalTasksLib.GetField(VersionFieldName), "Proc", vbBinaryCompare) > 0 Then
 
                         ' UpdateProject is called with All set to False, which acts on the
                         ' selection, so this task's row has to be selected first.
@@ -282,7 +282,7 @@ Partial Public NotInheritable Class ProjectAppContext
                 Exit For
             End If
         Next
-        EnsureMaterialProcurementResource(Project)
+        EnsureMaterialProcurementResource(projNew)
 
         ' Prompt for the component name.
         ValidComponentName = False

@@ -213,7 +213,8 @@ Partial Public NotInheritable Class ProjectAppContext
                         If skillSetFieldId <> 0 Then
                             Try
                                 myTemplateProject.Tasks(myTask.TaskID).SetField(skillSetFieldId, effectiveSkillSet)
-                            Catch
+                            Catch ex As Exception
+                                MessageBox.Show("Error setting SkillSet to: " & effectiveSkillSet & " for task " & myTask.TaskID & ": " & ex.Message)
                             End Try
                         End If
                     Else
@@ -271,11 +272,12 @@ Partial Public NotInheritable Class ProjectAppContext
                         ' Default units
                         Dim resUnits As Double = 1.0
                         If resSplit.Length > 1 Then
-                            ' Symbols are stripped before parsing, so "[50%]" gives 50 and
+                            ' Symbols are stripped before parsing, so "[50%]" gives 0.5 and
                             ' "[$1200]" gives 1200. Any other text, such as a unit label, makes
                             ' Double.Parse throw, and nothing here catches it.
                             Dim rstr As String = resSplit(1).Replace("]", "").Replace("$", "").Replace(",", "").Replace("%", "").Trim()
                             resUnits = Double.Parse(rstr)
+                            If resSplit(1).Contains("%") Then resUnits = resUnits / 100
                         End If
 
                         ' Find or add resource

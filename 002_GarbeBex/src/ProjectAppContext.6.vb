@@ -179,7 +179,7 @@ Partial Public NotInheritable Class ProjectAppContext
             ' Detect legacy local PWA publish rather than Project Online
             If Project.ServerURL IsNot Nothing Then
                 ' Any project with a server URL is never e-mailed, whichever message is shown.
-                If Project.CanCheckIn Then
+                If Not Project.CanCheckIn Then
                     MessageBox.Show("The project is not checked out.", "Update Team")
                 Else
                     MessageBox.Show("Project Online publish is no longer used. Use 'Push to Provider' from the ribbon to sync updates.", "Update Team", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -221,6 +221,7 @@ Partial Public NotInheritable Class ProjectAppContext
             MessageBox.Show("There are no tasks in the project.")
         Else
             For Each MSProjectTask In Project.Tasks
+                If MSProjectTask Is Nothing Then Continue For
                 ' Tasks with no resource names are skipped, so their flags stay unchanged.
                 If MSProjectTask.ResourceNames <> "" Then
                     For Each assignment In MSProjectTask.Assignments

@@ -103,10 +103,12 @@ Partial Public NotInheritable Class ProjectAppContext
 
                 Me.Project.Application.CustomFieldPropertiesEx(PjCustomField.pjCustomTaskText1, PjCustomFieldAttribute.pjFieldAttributeValueList, PjSummaryCalc.pjCalcNone, False, , False)
 
-                ' Values already in tasks go in first, with the value doubling as its own
-                ' description, so they stay valid picks; the stored work types follow.
+                ' Values already in tasks that are not stored work types go in first, with the value
+                ' doubling as its own description, so they stay valid picks; the stored work types follow.
                 For Each wt In existingWorktypes
-                    Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText1, wt, wt)
+                    If Not wtypes.Exists(Function(w) w.WorkTypeName = wt) Then
+                        Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText1, wt, wt)
+                    End If
                 Next
 
                 For Each wt In wtypes
@@ -171,7 +173,9 @@ Partial Public NotInheritable Class ProjectAppContext
                 Me.Project.Application.CustomFieldPropertiesEx(PjCustomField.pjCustomTaskText3, PjCustomFieldAttribute.pjFieldAttributeValueList, PjSummaryCalc.pjCalcNone, False, , False)
 
                 For Each ss In existingSkillSets
-                    Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText3, ss, ss)
+                    If Not skillsets.Exists(Function(s) s.SkillName = ss) Then
+                        Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText3, ss, ss)
+                    End If
                 Next
 
                 For Each ss In skillsets
@@ -246,7 +250,7 @@ Partial Public NotInheritable Class ProjectAppContext
         End If
 
         ' Check if the field is renamed with a different name
-        If renamedFieldName <> fieldName AndAlso renamedFieldName = customFieldName Then
+        If renamedFieldName <> fieldName AndAlso renamedFieldName <> customFieldName Then
             Return True
         End If
 
@@ -285,7 +289,7 @@ Partial Public NotInheritable Class ProjectAppContext
         Me.Project.StatusDate = Today
 
         ' Leveling runs from the status date to the project finish and works week by week.
-        Me.Project.Application.LevelingOptionsEx(False, False, True, PjLevelOrder.pjLevelStandard, True,
+        Me.Project.Application.LevelingOptionsEx(False, False, True, PjLevelOrder.pjLevelStandard, False,
             Me.Project.StatusDate, Me.Project.Finish, PjLevelPeriodBasis.pjWeekByWeek, False, False, True, False)
 
 

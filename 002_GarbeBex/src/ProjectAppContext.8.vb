@@ -70,6 +70,8 @@ Partial Public NotInheritable Class ProjectAppContext
                     taskWorkType = tsk.GetField(workTypeField).ToString()
                     If skillSetField <> 0 Then
                         taskSkillSet = tsk.GetField(skillSetField).ToString()
+                    Else
+                        taskSkillSet = If(tsk.Text3, String.Empty)
                     End If
                 Else
                     ' Without enterprise fields, Text1 holds the work type and Text3 holds the
@@ -148,13 +150,11 @@ Partial Public NotInheritable Class ProjectAppContext
                     Dim taskWorkType As String = If(tsk.Text1, String.Empty)
                     If hasEnterprise Then taskWorkType = tsk.GetField(workTypeField).ToString()
 
-                    ' Without enterprise fields, the first task with an empty work type stops the
-                    ' check and returns False. Work types added before that point stay saved.
+                    ' The first task with an empty work type stops the check and returns False. Work
+                    ' types added before that point stay saved.
                     If taskWorkType = "" Then
                         MessageBox.Show("All tasks must have a work type assigned before saving the template")
-                        If Not hasEnterprise Then
-                            Return False
-                        End If
+                        Return False
                     End If
 
                     ' This match is exact and case-sensitive, unlike the ignore-case lookup used

@@ -317,9 +317,7 @@ Partial Public NotInheritable Class ProjectAppContext
 
             End If
         Catch ex As Exception
-            If Globals.ThisAddIn.Gdebug Then
-                MessageBox.Show("An error occurred in archive: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            End If
+            MessageBox.Show("An error occurred in archive: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
 
@@ -441,8 +439,8 @@ Partial Public NotInheritable Class ProjectAppContext
                 ' Assignments on summary tasks are removed before leveling, so only leaf-level
                 ' assignments are leveled.
                 If task IsNot Nothing AndAlso task.Summary AndAlso task.Assignments.Count > 0 Then
-                    For Each assignment As Microsoft.Office.Interop.MSProject.Assignment In task.Assignments
-                        assignment.Delete()
+                    For i As Integer = task.Assignments.Count To 1 Step -1
+                        task.Assignments(i).Delete()
                     Next
 
                 End If
@@ -450,15 +448,16 @@ Partial Public NotInheritable Class ProjectAppContext
             Next
 
             Project.Application.OpenUndoTransaction("CheckSchedule")
-            App.OpenUndoTransaction("CheckSchedule")
-            LevelMe()
-            App.CloseUndoTransaction()
+            Try
+                LevelMe()
+            Finally
+                App.CloseUndoTransaction()
+            End Try
 
             MessageBox.Show("The schedule has been checked. Resource assignments have been leveled via our best effort." & vbCrLf & "Please review!", "Check Schedule", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
         Catch ex As Exception
-            If Globals.ThisAddIn.Gdebug Then
-            End If
+            MessageBox.Show("An error occurred in check schedule: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub

@@ -29,6 +29,7 @@ Public Class ProjectListingExporter
 
                 Try
                     excelApp = New Excel.Application()
+                    excelApp.DisplayAlerts = False
 
                     If File.Exists(listingPath) Then
                         workbook = excelApp.Workbooks.Open(listingPath)
@@ -90,6 +91,16 @@ Public Class ProjectListingExporter
                     workbook.Close(False)
                     excelApp.Quit()
 
+                Catch
+                    Try
+                        If workbook IsNot Nothing Then workbook.Close(False)
+                    Catch
+                    End Try
+                    Try
+                        If excelApp IsNot Nothing Then excelApp.Quit()
+                    Catch
+                    End Try
+                    Throw
                 Finally
                     ' The release calls sit in Finally so the Excel process can exit even when
                     ' opening, writing or saving throws.

@@ -204,7 +204,7 @@ Public Class ProjectResourceRepository
         ' The loop walks a copy because ResolveDuplicateResources removes entries from _resources
         ' during it.
         For Each res In New List(Of ProjectResource)(_resources)
-            Dim upn = res.Fields("Planner / AD UPN")
+            Dim upn = NormalizeEmail(Convert.ToString(res.Fields("Planner / AD UPN")))
 
             If upn = "" Or upn Is Nothing Then Continue For
 
@@ -226,7 +226,13 @@ Public Class ProjectResourceRepository
         taskRepo.ReassignAllWork(duplicate, primary)
 
         Dim comRes = proj.Resources(duplicate.Id)
-        If comRes IsNot Nothing Then comRes.Delete()
+        If comRes IsNot Nothing Then
+            comRes.Delete()
+            ' Deleting a row renumbers the rows after it, so cached Ids move down to match.
+            For Each r In _resources
+                If r IsNot duplicate AndAlso r.Id > duplicate.Id Then r.Id -= 1
+            Next
+        End If
 
         _resources.Remove(duplicate)
 

@@ -153,9 +153,9 @@ Public Class ProjectTaskRepository
 
         If t Is Nothing OrElse r Is Nothing Then Exit Sub
 
-        ' Each call goes through Assignments.Add.
+        ' Reuses the resource's existing assignment, adding one only when missing.
         Dim asg As MSProject.Assignment =
-            t.Assignments.Add(r.ID, Type.Missing, Type.Missing)
+            EnsureAssignment(t, res)
 
         ' Project stores work in minutes, so 1.5 hours becomes 90.
         asg.ActualWork = hours * 60
@@ -213,7 +213,7 @@ Public Class ProjectTaskRepository
         If t Is Nothing Then Exit Sub
 
         ' This simulates Project "Calculate Project" (F9)
-        CObj(t).CalculateProject()
+        CObj(project.Application).CalculateProject()
 
     End Sub
 
@@ -255,7 +255,7 @@ Public Class ProjectTaskRepository
         If t Is Nothing Then Exit Sub
 
         ' Clear & rebuild
-        For Each asg In t.Assignments
+        For Each asg In t.Assignments.Cast(Of MSProject.Assignment)().ToList()
             asg.Delete()
         Next
 
@@ -268,7 +268,7 @@ Public Class ProjectTaskRepository
             Dim msRes As Microsoft.Office.Interop.MSProject.Resource = project.Resources(r.Id)
             If msRes Is Nothing Then Continue For
 
-            Dim asg = t.Assignments.Add(msRes.ID, Type.Missing, Type.Missing)
+            Dim asg = t.Assignments.Add(t.ID, msRes.ID, Type.Missing)
             asg.ActualWork = d.ActualWorkHours * 60
             asg.RemainingWork = d.RemainingWorkHours * 60
         Next
@@ -284,8 +284,7 @@ Public Class ProjectTaskRepository
 
         Dim list = _tasks _
         .Where(Function(t) project.Tasks(t.Id) IsNot Nothing) _
-        .OrderBy(Function(t) project.Tasks(t.Id).OutlineLevel) _
-        .ThenBy(Function(t) project.Tasks(t.Id).OutlineNumber) _
+        .OrderBy(Function(t) project.Tasks(t.Id).ID) _
         .ToList()
 
         Return list
@@ -398,7 +397,7 @@ Public Class ProjectTaskRepository
         ' Step 2: Assign AI resource and give it execution remaining minus QA%.
         Dim executionResource = project.Resources(aiResource.Id)
         If executionResource IsNot Nothing Then
-            Dim aiAsg As MSProject.Assignment = executionTask.Assignments.Add(executionResource.ID, Type.Missing, Type.Missing)
+            Dim aiAsg As MSProject.Assignment = executionTask.Assignments.Add(executionTask.ID, executionResource.ID, Type.Missing)
 
             ' Set the remaining work if the AI is not just an AI agent, i.e. it's an AI employee
             If Not _resources.IsAiMaterialResource(aiResource) Then

@@ -71,7 +71,7 @@ Public Class QuoteExcelPipeline
                 ' When the sheet has no usable line total (blank, unparseable or zero), it is
                 ' derived: quantity 3 at 12.50 gives 37.50.
                 If lineTotal = 0D Then
-                    lineTotal = unitPrice * qty
+                    lineTotal = unitPrice * Math.Max(1, qty)
                 End If
 
                 sales.Lines.Add(New QuoteSalesLine() With {
@@ -174,6 +174,7 @@ Public Class QuoteExcelPipeline
 
         Try
             excelApp = New Excel.Application()
+            excelApp.DisplayAlerts = False
             workbook = excelApp.Workbooks.Add()
             worksheet = DirectCast(workbook.Worksheets(1), Excel.Worksheet)
 

@@ -91,9 +91,9 @@ Public Module QuoteImportWorkflow
         ' ToDictionary throws on a duplicate CS_ComponentID, which ends the import as Failed.
         Dim customSolutionLookup = allCustomSolutions.ToDictionary(Function(c) c.CS_ComponentID)
 
-        ' An unset index continues from the saved LastCLIN, with a minimum of 1.
+        ' An unset index continues after the saved LastCLIN, with a minimum of 1.
         If Add_dev_item.MYINDEX <= 0 Then
-            Add_dev_item.MYINDEX = Math.Max(1, My.Settings.LastCLIN)
+            Add_dev_item.MYINDEX = Math.Max(1, My.Settings.LastCLIN + 1)
         End If
 
         For Each quoteLine In quoteSales.Lines

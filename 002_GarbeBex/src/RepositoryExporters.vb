@@ -159,6 +159,7 @@ Public Class ResourceCapacityPlanExporter
 
         Try
             excelApp = New Microsoft.Office.Interop.Excel.Application()
+            excelApp.DisplayAlerts = False
             workbook = excelApp.Workbooks.Add()
             worksheet = CType(workbook.Worksheets(1), Microsoft.Office.Interop.Excel.Worksheet)
             worksheet.Name = "WeeklyAssignments"
@@ -320,9 +321,21 @@ Public Class ResourceCapacityPlanExporter
             worksheet.Columns("A:S").AutoFit()
 
             workbook.SaveAs(outputPath)
-            workbook.Close(False)
-            excelApp.Quit()
         Finally
+            If workbook IsNot Nothing Then
+                Try
+                    workbook.Close(False)
+                Catch
+                End Try
+            End If
+
+            If excelApp IsNot Nothing Then
+                Try
+                    excelApp.Quit()
+                Catch
+                End Try
+            End If
+
             ' References are released worksheet first, then workbook, then the application.
             If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then
                 Marshal.FinalReleaseComObject(worksheet)

@@ -142,9 +142,9 @@ Partial Public Class Ribbon1
                 MessageBox.Show("Your subscription is not active. Please activate your subscription to use this feature.", "Subscription Required", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Catch ex As Exception
-            ' Errors are only shown in debug mode and are swallowed otherwise. Unlike the other
+            ' Errors are shown whether or not debug mode is on. Unlike the other
             ' handlers, Err is not cleared here.
-            If Globals.ThisAddIn.Gdebug Then MessageBox.Show("An error occurred adding the deliverables: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show("An error occurred adding the deliverables: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -457,11 +457,13 @@ Partial Public Class Ribbon1
         Else
             ' Leaving admin mode, so check in the Bulk file
 
-            templateFileManager.CheckInFile("Bulk", 0)
-
-            ' AdminMode is cleared only after the Bulk check-in. If CheckInFile throws, AdminMode
-            ' stays True while the toggle shows unchecked.
-            Globals.ThisAddIn.AdminMode = False
+            ' AdminMode still reads True during the check-in, which words its comment by it, and is
+            ' cleared even if CheckInFile throws.
+            Try
+                templateFileManager.CheckInFile("Bulk", 0)
+            Finally
+                Globals.ThisAddIn.AdminMode = False
+            End Try
 
         End If
 

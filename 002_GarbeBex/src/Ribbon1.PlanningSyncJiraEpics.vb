@@ -182,8 +182,8 @@ Partial Public Class Ribbon1
             End If
         End If
 
-        ' Reached only when the request completed but the reply lacked "accountId".
-        If Not jiraAuthSuccessfull AndAlso jiraAuthValidated Then
+        ' Reached when the request threw or the reply lacked "accountId".
+        If Not jiraAuthSuccessfull OrElse Not jiraAuthValidated Then
             MessageBox.Show("Failed to validate Jira credentials. Please check your information and try again.", "Jira Authentication Failed", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Exit Function
         End If

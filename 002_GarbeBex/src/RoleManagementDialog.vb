@@ -153,7 +153,7 @@ Public Class RoleManagementDialog
             If comments IsNot Nothing Then
                 comments.TryGetValue(normalized, comment)
             End If
-            grid.Rows.Add(ToDisplayIdentity(normalized), If(comment, String.Empty))
+            grid.Rows.Add(normalized, If(comment, String.Empty))
         Next
     End Sub
 

@@ -49,7 +49,7 @@ Public Class SmartsheetMapper
         ' Cells are keyed by the column ID as a string, so the UID is read through the column map.
         ' It stays unset when that column is absent.
         If result.Cells.ContainsKey(msProjectUidKey) Then
-            result.MsProjectUid = CStr(result.Cells(msProjectUidKey))
+            result.MsProjectUid = result.Cells(msProjectUidKey)?.ToString()
         End If
 
         Return result
@@ -152,8 +152,8 @@ Public Class SmartsheetMapper
         If value Is Nothing Then Return Nothing
 
         If TypeOf value Is DateTime Then
-            ' Formatted with a literal "Z" suffix. The value is not converted to UTC first.
-            Return CDate(value).ToString("yyyy-MM-ddTHH:mm:ssZ")
+            ' Formatted with a literal "Z" suffix after conversion to UTC.
+            Return CDate(value).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ")
         End If
 
         ' Numeric strings become numbers too. For example, "42" is sent as 42.0.
@@ -169,6 +169,7 @@ Public Class SmartsheetMapper
     ' ----------------------------------------------------------
 
     Private Function GetString(row As RowData, key As String) As String
+        key = ResolveKey(row, key)
         If row.Cells.ContainsKey(key) AndAlso row.Cells(key) IsNot Nothing Then
             Return row.Cells(key).ToString()
         End If
@@ -176,6 +177,7 @@ Public Class SmartsheetMapper
     End Function
 
     Private Function GetDouble(row As RowData, key As String) As Double?
+        key = ResolveKey(row, key)
         If row.Cells.ContainsKey(key) AndAlso row.Cells(key) IsNot Nothing Then
             Dim d As Double
             ' Parsing uses the current culture, so "1,5" can read as 1.5 or fail depending on the
@@ -188,6 +190,7 @@ Public Class SmartsheetMapper
     End Function
 
     Private Function GetDate(row As RowData, key As String) As DateTime?
+        key = ResolveKey(row, key)
         If row.Cells.ContainsKey(key) AndAlso row.Cells(key) IsNot Nothing Then
             Dim dt As DateTime
             ' Parsing uses the current culture's date format.
@@ -196,6 +199,13 @@ Public Class SmartsheetMapper
             End If
         End If
         Return Nothing
+    End Function
+
+    ' Uses the column name when the row is keyed by names, else the column ID as a string.
+    Private Function ResolveKey(row As RowData, name As String) As String
+        Dim id As Long
+        If row.Cells.ContainsKey(name) OrElse Not _columnMap.TryGetColumnId(name, id) Then Return name
+        Return id.ToString()
     End Function
 
 End Class

@@ -8,11 +8,15 @@ Public Class TemplateSelectionForm
     ' Stores the user's manually set location.
     Private userPreferredLocation As Point? = Nothing
 
+    ' Set when the form is closed through the Create button.
+    Private createConfirmed As Boolean = False
+
     ' Save the form location when the user moves the form.
     Private Sub TemplateSelectionForm_Move(sender As Object, e As EventArgs) Handles Me.Move
 
         ' Runs on every move, including the one caused by setting Location in Load, and writes the
         ' settings file each time.
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.TSFormLocationX = Me.Location.X
         My.Settings.TSFormLocationY = Me.Location.Y
         My.Settings.Save()
@@ -48,7 +52,7 @@ Public Class TemplateSelectionForm
             myid = Cust.CS_ComponentID
             mycompname = Cust.ComponentName
             ' Item text is "id, name", and SelectedIndexChanged splits on commas to read the ID
-            ' back. A name containing a comma reaches MY_COMP_NAME cut at that comma.
+            ' back. Only the first comma separates the ID, so a name may contain commas.
             Me.TemplateCSID.Items.Add(myid & ", " & mycompname)
         Next
 
@@ -66,7 +70,7 @@ Public Class TemplateSelectionForm
         If Me.TemplateCSID.SelectedIndex < 0 Then Exit Sub
 
         Dim selectedItem As String = Me.TemplateCSID.SelectedItem.ToString()
-        Dim parts As String() = selectedItem.Split(","c)
+        Dim parts As String() = selectedItem.Split(New Char() {","c}, 2)
         Dim selectedTemplate As Integer
         Dim selectedCompName As String
         If parts.Length > 1 AndAlso Integer.TryParse(parts(0).Trim(), selectedTemplate) Then
@@ -94,6 +98,7 @@ Public Class TemplateSelectionForm
     Private Sub CreateCmd_Click(sender As Object, e As EventArgs) Handles CreateCmd.Click
         ' Without a chosen ID the click does nothing and the form stays open.
         If Add_dev_item.MYID > 0 Then
+            createConfirmed = True
             ' Clear the combo box and close the TemplateSelectionForm.
             Me.TemplateCSID.Items.Clear()
             Me.TemplateCSID.SelectedIndex = -1
@@ -108,6 +113,12 @@ Public Class TemplateSelectionForm
         Me.TemplateCSID.Items.Clear()
         Me.TemplateCSID.SelectedIndex = -1
         Me.Close()
+    End Sub
+
+    ' Any close other than through Create leaves nothing chosen.
+    Private Sub TemplateSelectionForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+        If Not createConfirmed Then Add_dev_item.MYID = 0
+        createConfirmed = False
     End Sub
 
 End Class

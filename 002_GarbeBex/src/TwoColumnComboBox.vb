@@ -5,6 +5,7 @@ Public Class TwoColumnComboBox
     Inherits ComboBox
     Private dgv As DataGridView
     Private dropDown As Form
+    Private showingDropDown As Boolean
 
     Public Sub New()
         Me.DrawMode = System.Windows.Forms.DrawMode.OwnerDrawFixed
@@ -33,6 +34,15 @@ Public Class TwoColumnComboBox
             .TopMost = True
         }
         dropDown.Controls.Add(dgv)
+        AddHandler dropDown.Deactivate, Sub(s, ev) dropDown.Hide()
+    End Sub
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso dropDown IsNot Nothing Then
+            dropDown.Dispose()
+            dropDown = Nothing
+        End If
+        MyBase.Dispose(disposing)
     End Sub
 
     Protected Overrides Sub OnDropDown(ByVal e As EventArgs)
@@ -42,12 +52,17 @@ Public Class TwoColumnComboBox
         dropDown.Location = New Point(p.X, p.Y + Me.Height)
         dropDown.Size = New Size(Me.Width, 200)
         dgv.Size = dropDown.ClientSize
-        dropDown.Show()
+        showingDropDown = True
+        Try
+            dropDown.Show()
+        Finally
+            showingDropDown = False
+        End Try
     End Sub
 
     Protected Overrides Sub OnDropDownClosed(ByVal e As EventArgs)
         MyBase.OnDropDownClosed(e)
-        dropDown.Hide()
+        If Not showingDropDown Then dropDown.Hide()
     End Sub
 
     Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)

@@ -475,9 +475,15 @@ Public Class CustomSolutionsManager
             End If
 
 
-            ' Validation problems brought in by the edit are only shown by the callback; the save
-            ' below still runs.
-            xmlDoc.Validate(AddressOf ValidationCallback)
+            ' Validation problems brought in by the edit are shown by the callback and stop the save.
+            Dim validationFailed As Boolean = False
+            xmlDoc.Validate(Sub(s As Object, a As ValidationEventArgs)
+                                ValidationCallback(s, a)
+                                If a.Severity = XmlSeverityType.Error Then validationFailed = True
+                            End Sub)
+            If validationFailed Then
+                Throw New XmlSchemaValidationException("The updated document does not match the schema.")
+            End If
 
             ' Save the updated XML
             xmlDoc.Save(filePath)

@@ -78,11 +78,7 @@ Public Class Ribbon1
 
             End If
         Catch ex As Exception
-            ' Outside debug mode, a failure while adding deliverables is swallowed with no
-            ' message.
-            If Globals.ThisAddIn.Gdebug = True Then
-                MessageBox.Show("An error occurred adding the deliverables: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            End If
+            MessageBox.Show("An error occurred adding the deliverables: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -291,11 +287,13 @@ Public Class Ribbon1
             Globals.ThisAddIn.AdminMode = True
         Else
             ' If the button is unchecked, check in the custom solutions file
-            Call TemplateFileManager.CheckInFile("Bulk", 0)
             ' AdminMode is cleared only after the check-in call, so it still reads True while
-            ' CheckInFile runs. If that call throws, the flag stays True, because this handler has
-            ' no Try.
-            Globals.ThisAddIn.AdminMode = False
+            ' CheckInFile runs, and is cleared even if that call throws.
+            Try
+                Call TemplateFileManager.CheckInFile("Bulk", 0)
+            Finally
+                Globals.ThisAddIn.AdminMode = False
+            End Try
         End If
     End Sub
 

@@ -130,7 +130,7 @@ Partial Public NotInheritable Class ProjectAppContext
             End If
         Next
 
-        EnsureMaterialProcurementResource(Me.Project)
+        EnsureMaterialProcurementResource(myTemplateProject)
 
         ' Reset custom solution values
         Globals.ThisAddIn.CustomSolutionValues.ComponentName = ""

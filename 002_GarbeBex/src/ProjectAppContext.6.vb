@@ -78,7 +78,7 @@ Partial Public NotInheritable Class ProjectAppContext
             End If
         Next
 
-        EnsureMaterialProcurementResource(Project)
+        EnsureMaterialProcurementResource(mpp)
 
         Dim csx As CustomSolution = New CustomSolution()
         csx.ComponentName = Globals.ThisAddIn.CustomSolutionValues.ComponentName

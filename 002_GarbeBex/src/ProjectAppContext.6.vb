@@ -228,7 +228,7 @@ Partial Public NotInheritable Class ProjectAppContext
                         Dim resourceName As String = assignment.ResourceName
                         ' RemainingWork is in minutes, so dividing by 60 gives hours; for example,
                         ' 90 minutes shows as 1.5 hours remaining.
-                        Dim taskDetails As String = MSProjectTask.Name & ": " & MSProjectTask.RemainingWork / 60 & " hours remaining" 'was days now hrs
+                        Dim taskDetails As String = MSProjectTask.Name & ": " & assignment.RemainingWork / 60 & " hours remaining" 'was days now hrs
 
                         ' If the resource is already in the dictionary, add the task to the existing list, otherwise create a new list
                         If Not userAssignments.ContainsKey(resourceName) Then

@@ -48,7 +48,7 @@ Public Class SmartsheetDeltaApplier
 
         ' Simple normalization
         If TypeOf value Is DateTime Then
-            Return CDate(value).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ")
+            Return CDate(value).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture)
         End If
 
         ' Numeric strings become Double too, so "12" is sent as 12.0.

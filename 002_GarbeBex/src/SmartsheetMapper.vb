@@ -153,7 +153,7 @@ Public Class SmartsheetMapper
 
         If TypeOf value Is DateTime Then
             ' Formatted with a literal "Z" suffix after conversion to UTC.
-            Return CDate(value).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ")
+            Return CDate(value).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture)
         End If
 
         ' Numeric strings become numbers too. For example, "42" is sent as 42.0.

@@ -44,7 +44,7 @@ Public Class JiraClient
 
         Dim payload = New Dictionary(Of String, Object) From {
         {"timeSpent", timeSpent},
-        {"started", started.ToString("yyyy-MM-ddTHH:mm:ss.fff") & started.ToString("zzz").Replace(":", "")},
+        {"started", started.ToString("yyyy-MM-ddTHH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture) & started.ToString("zzz", Globalization.CultureInfo.InvariantCulture).Replace(":", "")},
         {"comment", comment}
     }
 

@@ -45,6 +45,7 @@ Public Class RequirementListingExporter
 
         Try
           excelApp = New Microsoft.Office.Interop.Excel.Application()
+          excelApp.DisplayAlerts = False
           If File.Exists(workbookPath) Then
             workbook = excelApp.Workbooks.Open(workbookPath)
           Else
@@ -97,9 +98,18 @@ Public Class RequirementListingExporter
           workbook.SaveAs(workbookPath)
           workbook.Close(False)
           excelApp.Quit()
+        Catch
+          Try
+            If workbook IsNot Nothing Then workbook.Close(False)
+          Catch
+          End Try
+          Try
+            If excelApp IsNot Nothing Then excelApp.Quit()
+          Catch
+          End Try
+          Throw
         Finally
-          ' Release runs whether or not the export succeeded. Quit is reached only on the success
-          ' path.
+          ' Release runs whether or not the export succeeded.
           If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then
             Marshal.FinalReleaseComObject(worksheet)
           End If

@@ -106,7 +106,7 @@ Partial Public Class TemplateFileManager
             Return False
         End Try
 
-        If String.Equals(sourceRoot, destinationRoot, StringComparison.OrdinalIgnoreCase) Then
+        If String.Equals(sourceRoot.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), destinationRoot.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
             message = "The old and new locations are the same folder; nothing was transferred."
             Return True
         End If

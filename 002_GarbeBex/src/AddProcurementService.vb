@@ -83,6 +83,7 @@ Public NotInheritable Class AddProcurementService
         ExcelPath = Workpath
         If Dir(ExcelPath) = "" Then
             MessageBox.Show("File Not Found, Macro Ended")
+            GoTo error_handler_exit
         End If
 
         oExcelApplication.Visible = False
@@ -141,7 +142,7 @@ Public NotInheritable Class AddProcurementService
             If SOTaskID + j <= proj.Tasks.Count Then
                 proj.Application.EditGoTo(SOTaskID + j)
                 proj.Application.OutlineIndent(1)
-                proj.Tasks.Item(SOTaskID + 1).PercentComplete = 100
+                proj.Tasks.Item(SOTaskID + j).PercentComplete = 100
             Else
                 Exit For
             End If

@@ -214,7 +214,11 @@ Partial Public Class Ribbon1
         End Try
 
         Dim jiraSyncEngine As New SyncEngine(_roadmaps, _projectAdapter, jira, confluence)
-        Await jiraSyncEngine.SyncProjectToJiraPlan(0L)
+        Try
+            Await jiraSyncEngine.SyncProjectToJiraPlan(0L)
+        Finally
+            confluence.Dispose()
+        End Try
 
 
     End Function

@@ -111,6 +111,7 @@ Namespace Jira.Sync
                         Next
                     End If
                 End If
+                issue.Dispose()
             End If
             If Not alreadyLinked Then
                 Await _jiraClient.AddRemoteLinkAsync(issueKey, confluenceUrl, confluenceTitle)
@@ -147,6 +148,7 @@ Namespace Jira.Sync
                 spaceList.Add(String.Format("{0} - {1}", key, name))
                 spaceKeies.Add(key)
             Next
+            spacesDoc.Dispose()
 
             ' Use a form to select or create
             Dim dlg = New ConfluenceSpaceSelectorForm(spaceList)
@@ -163,6 +165,7 @@ Namespace Jira.Sync
                 Dim createdDoc = Await _confluenceClient.CreateSpaceAsync(key, name, desc)
                 ' Returns the key from the response rather than the key that was requested.
                 Dim createdKey = createdDoc.RootElement.GetProperty("key").GetString()
+                createdDoc.Dispose()
                 Return createdKey
             Else
                 Return selectedSpace
@@ -247,6 +250,7 @@ Namespace Jira.Sync
                 Dim workType = ctx.GetProperty("value").GetString()
                 allowedWorkTypes.Add(workType)
             Next
+            contextDoc.Dispose()
 
             ' Determine default WorkType
             Dim defaultWorkType As String = If(allowedWorkTypes.Count > 0, allowedWorkTypes(0), "Build")

@@ -6,6 +6,7 @@ Public Class AddItem
     ''' This saves the settings on every Move event, so dragging the window writes many times.
     ''' </summary>
     Private Sub AddItem_Move(sender As Object, e As EventArgs) Handles Me.Move
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.AddItemFormLocationX = Me.Location.X
         My.Settings.AddItemFormLocationY = Me.Location.Y
         My.Settings.Save()

@@ -7,6 +7,7 @@ Public Class CustomSolutionEntryForm
     ''' settings to disk each time.
     ''' </summary>
     Private Sub CustomSolutionEntryForm_Move(sender As Object, e As EventArgs) Handles Me.Move
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.CSEFormLocationX = Me.Location.X
         My.Settings.CSEFormLocationY = Me.Location.Y
         My.Settings.Save()

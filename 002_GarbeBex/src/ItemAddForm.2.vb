@@ -19,6 +19,7 @@ Public Class ItemAddForm
     ''' showing the settings usually hold a nonzero position. Settings are saved on every move step.
     ''' </summary>
     Private Sub ItemAddForm_Move(sender As Object, e As EventArgs) Handles Me.Move
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.ItemAddFormLocationX = Me.Location.X
         My.Settings.ItemAddFormLocationY = Me.Location.Y
         My.Settings.Save()

@@ -25,6 +25,7 @@ Public Class ItemAddForm
 
         ' Every move writes both coordinates and saves the settings. This includes the move caused
         ' by setting Location in Load.
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.ItemAddFormLocationX = Me.Location.X
         My.Settings.ItemAddFormLocationY = Me.Location.Y
         My.Settings.Save()  ' Save the setting change

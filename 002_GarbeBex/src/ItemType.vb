@@ -6,6 +6,7 @@ Public Class ItemType
     ''' disk.
     ''' </summary>
     Private Sub ItemType_Move(sender As Object, e As EventArgs) Handles Me.Move
+        If Me.WindowState <> FormWindowState.Normal Then Exit Sub
         My.Settings.ItemTypeFormLocationX = Me.Location.X
         My.Settings.ItemTypeFormLocationY = Me.Location.Y
         My.Settings.Save()

@@ -58,6 +58,10 @@ Public Class AddItem
         Else
             'Save the user input
             MY_QTY = Convert.ToInt32(NumericUpDown1.Value) ' Convert the decimal value to Integer.
+            If MY_QTY < 1 Then
+                MessageBox.Show(" Please enter a quantity of at least 1")
+                Exit Sub
+            End If
             Dim selectedItem As DataRowView = DirectCast(Me.ComponentIDCMB.SelectedItem, DataRowView)
             MY_COMP_NAME = selectedItem("Name").ToString()
             Me.DialogResult = DialogResult.OK

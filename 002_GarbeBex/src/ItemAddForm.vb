@@ -56,6 +56,7 @@ Public Class ItemAddForm
                     ' TxtDesc_TextChanged and CreateCmd_Click both look the component up by this
                     ' ID.
                     Add_dev_item.MYID = componentId
+                    TxtDesc.Text = itemGroups.Find(Function(component) component.CS_ComponentID = componentId).ComponentDescription
                 Else
                     MessageBox.Show("Invalid component ID format.")
                 End If

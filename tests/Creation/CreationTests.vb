@@ -103,8 +103,14 @@ Public Class CreationTests
         Assert.Equal("002", lastClin)
 
         ' A custom solution item, then one of its model's options, each from the Custom Solutions file.
+        Dim desc As String = Nothing
         Dialogs.Expect(Dialogs.Press("No Project Online", "OK"), ItemType("OptCustom"),
-                       Pick("ItemAddForm", "ItemCMB", "Control Panel", "ItemQtyNumericUpDown", 4),
+                       Dialogs.Use("ItemAddForm", Sub(f)
+                                                      Choose(f, "ItemCMB", "Control Panel")
+                                                      desc = Ctl(Of TextBox)(f, "TxtDesc").Text
+                                                      Ctl(Of NumericUpDown)(f, "ItemQtyNumericUpDown").Value = 4
+                                                      Dialogs.Click(f, "Create")
+                                                  End Sub),
                        Dialogs.Press("No Project Online", "OK"), ItemType("OptCSOption"),
                        Dialogs.Use("ItemAddForm", Sub(f)
                                                       Choose(f, "OptionGroupComboBox", "Displays")
@@ -116,6 +122,7 @@ Public Class CreationTests
         GarbeBex.Add_dev_item.Add_item()
         GarbeBex.Add_dev_item.Add_item()
         Dialogs.AssertAllAnswered()
+        Assert.Equal("Control panel with controller", desc)
 
         Assert.Equal({"Kickoff 0/0 x0 :",
                       "Flow Meter 2/0 x2 FM-200: Architecture Design/Architecture Design 120 Documentation/Documentation 60 HW Design/HW Design 240" &

@@ -16,6 +16,7 @@ Public Class FinishTests
         Using dialog = Application.OpenForms.OfType(Of GarbeBex.FinishApprovalDialog)().Single()
             Dim grid = Dialogs.Find(Of DataGridView)(dialog).Single()
             Assert.Equal({"Design", "Test"}, grid.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) CStr(r.Cells(0).Value)))
+            Assert.Equal(2, grid.Rows.Count)
             grid.CurrentCell = grid.Rows(0).Cells(0)
             Dialogs.Click(dialog, "Approve Selected")
             grid.CurrentCell = grid.Rows(0).Cells(0)

@@ -39,6 +39,7 @@ Public Class ProcurementTests
         Assert.Equal(d.AddDays(-2), CDate(small.Start).Date)
         Assert.Equal(d.AddDays(14), CDate(small.Finish).Date)
         Assert.Equal(d.AddDays(20), CDate(pj.Tasks("P-400").Finish).Date)
+        Assert.All({"P-100", "P-400", "C item Summary"}, Sub(n) Assert.Equal(100, CInt(pj.Tasks(n).PercentComplete)))
     End Sub
 
     <Fact>

@@ -121,6 +121,7 @@ Public Class ProviderPushTests
             Assert.Equal("PROJ-3", pj.ProjectSummaryTask.Text27)
             Dim issues = jira("issues").AsArray()
             Assert.Equal(pj.ProjectSummaryTask.Name, issues(2)("fields")("summary").GetValue(Of String)())
+            Assert.Equal("doc", issues(2)("fields")("description")("type").GetValue(Of String)())
             Assert.Equal({"Build", "Test"}, issues.Take(2).Select(Function(i) i("fields")("customfield_12345").GetValue(Of String)()))
             Assert.Equal({"WEB", "ROAD"}, jira("spaces").AsArray().Select(Function(s) s("key").GetValue(Of String)()))
             Assert.Equal("https://confluence.example.com/display/ROAD/Initiative", issues(2)("remotelinks")(0)("object")("url").GetValue(Of String)())

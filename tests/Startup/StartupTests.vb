@@ -177,6 +177,25 @@ Public Class StartupTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub UnmappedProject_TakesTheProfileItCarries()
+        AddinSession.Ensure()
+        Dim folder = NewFolder("project-profile")
+        Dim pj = ProjectWithProfiles(folder, "First", "Second")
+        Dim second = New ConnectionProfileStore(New ConnectionManager(folder).ProfilesFilePath).Load().Profiles.Single(Function(p) p.ProfileName = "Second")
+        CObj(pj).Properties("IBPMProfileId") = second.ProfileId
+        CObj(pj).Properties("IBPMProviderMode") = "Standard"
+        Dim lastProfileId = Settings.LastProfileId
+        Try
+            ResolveProfile(folder)
+            Assert.Empty(Dialogs.Unexpected)
+            Assert.Equal(second.ProfileId, New ConnectionProfileStore(New ConnectionManager(folder).ProfilesFilePath).Load().TryGetMappedProfileId(pj.FullName))
+        Finally
+            Settings.LastProfileId = lastProfileId
+            AddinSession.App.FileCloseEx(MSProject.PjSaveType.pjDoNotSave)
+        End Try
+    End Sub
+
     Private Shared Function NewFolder(name As String) As String
         Dim folder = Path.Combine(AddinSession.Root, name & "-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)

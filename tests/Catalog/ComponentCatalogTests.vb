@@ -156,6 +156,21 @@ Public Class ComponentCatalogTests
         Assert.Contains("|Failed|", lines(0))
         Assert.Contains("|Success|", lines(1))
         Assert.EndsWith("Component List.xlsx|4|0|", lines(1))
+
+        ' A workbook that gives two rows one ID: the second takes the next free ID.
+        Dim workbook = Path.Combine(AddinSession.WorkingFolder, "Component List.xlsx")
+        Dim original = File.ReadAllBytes(workbook)
+        Try
+            Using book As New ClosedXML.Excel.XLWorkbook(workbook)
+                book.Worksheet(1).Cell(3, 1).Value = 1
+                book.Save()
+            End Using
+            Dialogs.Expect(Dialogs.Press("duplicate component IDs", "Yes"), Dialogs.Press("Imported rows: 4", "OK"))
+            Assert.True(ComponentCatalogImportWorkflow.ImportFromRepositoryWorkbook())
+            Assert.Equal({"1", "2", "3", "4"}, System.Xml.Linq.XDocument.Load(Catalog).Root.Element("Components").Elements("Component").Select(Function(c) c.Element("ID").Value).OrderBy(Function(id) id))
+        Finally
+            File.WriteAllBytes(workbook, original)
+        End Try
     End Sub
 
     <Fact>

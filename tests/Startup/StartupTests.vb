@@ -196,6 +196,17 @@ Public Class StartupTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ProfilesFileHeldByAnotherWriter_IsNotReadAsNoProfiles()
+        Dim file = New ConnectionManager(NewFolder("held-profiles")).ProfilesFilePath
+        Dim profiles As New ConnectionProfileCollection()
+        profiles.Upsert(New ConnectionProfile With {.ProfileName = "Only"})
+        Call New ConnectionProfileStore(file).Save(profiles)
+        Using held As New FileStream(file, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.ThrowsAny(Of IOException)(Function() New ConnectionProfileStore(file).Load())
+        End Using
+    End Sub
+
     Private Shared Function NewFolder(name As String) As String
         Dim folder = Path.Combine(AddinSession.Root, name & "-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)

@@ -141,12 +141,12 @@ Namespace Jira.Sync
             ' Get all spaces from Confluence
             Dim spacesDoc = Await _confluenceClient.GetSpacesAsync(200)
             Dim spaceList = New List(Of String)
-            Dim spaceKeies = New List(Of String)
+            Dim spaceKeys = New List(Of String)
             For Each space As JsonElement In spacesDoc.RootElement.GetProperty("results").EnumerateArray()
                 Dim key = space.GetProperty("key").GetString()
                 Dim name = space.GetProperty("name").GetString()
                 spaceList.Add(String.Format("{0} - {1}", key, name))
-                spaceKeies.Add(key)
+                spaceKeys.Add(key)
             Next
             spacesDoc.Dispose()
 
@@ -188,24 +188,24 @@ Namespace Jira.Sync
             ' Check for the root Jira initiative link and create it if missing
             Dim projName = activeProject.Name
             Dim projectSummaryTask = GetProjectSummaryTask(activeProject)
-            Dim pt As String = If(projectSummaryTask IsNot Nothing, projectSummaryTask.Name, projName)
-            Dim projSummary As String = If(projectSummaryTask IsNot Nothing, projectSummaryTask.Notes, "")
-            Dim confluenceLink As String = Nothing
+            Dim initiativeSummary As String = If(projectSummaryTask IsNot Nothing, projectSummaryTask.Name, projName)
+            Dim initiativeDescription As String = If(projectSummaryTask IsNot Nothing, projectSummaryTask.Notes, "")
+            Dim rootIssueKey As String = Nothing
             If projectSummaryTask IsNot Nothing Then
                 ' Text27 takes precedence over HyperlinkHREF. The created key is written to both,
                 ' so later runs skip creation. Without a summary task, the key is not stored.
-                confluenceLink = projectSummaryTask.Text27
-                If String.IsNullOrWhiteSpace(confluenceLink) Then confluenceLink = projectSummaryTask.HyperlinkHREF
+                rootIssueKey = projectSummaryTask.Text27
+                If String.IsNullOrWhiteSpace(rootIssueKey) Then rootIssueKey = projectSummaryTask.HyperlinkHREF
             End If
 
-            If String.IsNullOrWhiteSpace(confluenceLink) Then
+            If String.IsNullOrWhiteSpace(rootIssueKey) Then
                 Dim issueTypeId = "10001" ' Project root issue type id
                 Dim projectKey = "PROJ"
-                confluenceLink = Await _jiraClient.CreateInitiativeAsync(projectKey, pt, projSummary, issueTypeId)
+                rootIssueKey = Await _jiraClient.CreateInitiativeAsync(projectKey, initiativeSummary, initiativeDescription, issueTypeId)
                 ' Store Jira key in project
                 If projectSummaryTask IsNot Nothing Then
-                    projectSummaryTask.Text27 = confluenceLink
-                    projectSummaryTask.HyperlinkHREF = confluenceLink
+                    projectSummaryTask.Text27 = rootIssueKey
+                    projectSummaryTask.HyperlinkHREF = rootIssueKey
                 End If
             End If
 
@@ -223,7 +223,7 @@ Namespace Jira.Sync
             End If
 
             ' Get all project tasks that need syncing
-            Dim changedTasksProdfile = _project.GetChangedTasksSinceSync()
+            Dim changedTasks = _project.GetChangedTasksSinceSync()
 
             ' Write WorkType for each task in Jira, with validation and default enforcement before any Jira updates
             Dim jiraWorkTypeWriter As New JiraWorkTypeWriter(_jiraClient)
@@ -256,7 +256,7 @@ Namespace Jira.Sync
             Dim defaultWorkType As String = If(allowedWorkTypes.Count > 0, allowedWorkTypes(0), "Build")
 
             ' Loop through tasks and validate WorkType before any Jira update
-            For Each task In changedTasksProdfile
+            For Each task In changedTasks
                 Dim jiraKey = task.JiraKey
                 If String.IsNullOrWhiteSpace(jiraKey) Then Continue For
                 Dim msWorkType = task.WorkType
@@ -277,9 +277,9 @@ Namespace Jira.Sync
             If Not String.IsNullOrWhiteSpace(confluenceSpaceKey) Then
                 Dim confluenceUrl = $"https://confluence.example.com/display/{confluenceSpaceKey}/Initiative"
                 Dim confluenceTitle = "Initiative Root"
-                ' confluenceLink holds the root issue key, either read from the summary task or
-                ' returned by CreateInitiativeAsync.
-                Await EnsureConfluenceLinkAsync(confluenceLink, confluenceUrl, confluenceTitle)
+                ' The root issue key was either read from the summary task or returned by
+                ' CreateInitiativeAsync.
+                Await EnsureConfluenceLinkAsync(rootIssueKey, confluenceUrl, confluenceTitle)
             End If
 
             Await System.Threading.Tasks.Task.CompletedTask
@@ -292,7 +292,7 @@ Namespace Jira.Sync
             ' assignment, each named "Task - Resource".
             If assignments.Count > 1 Then
                 For Each assignment In assignments
-                    Dim projectname As String = $"{msTask.Name} - {assignment.ResourceName}"
+                    Dim subTaskSummary As String = $"{msTask.Name} - {assignment.ResourceName}"
                     Dim resource = assignment.Resource
                     Dim jiraAccountId As String = Nothing
                     If resource IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(resource.HyperlinkAddress) Then
@@ -300,7 +300,7 @@ Namespace Jira.Sync
                         ' extraction that GetJiraAccountIdFromResource applies.
                         jiraAccountId = resource.HyperlinkAddress
                     End If
-                    Await _roadmaps.CreateSubTaskAsync(parentKey, projectKey, projectname, jiraAccountId, Nothing)
+                    Await _roadmaps.CreateSubTaskAsync(parentKey, projectKey, subTaskSummary, jiraAccountId, Nothing)
                 Next
             End If
         End Function

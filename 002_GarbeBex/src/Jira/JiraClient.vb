@@ -17,8 +17,7 @@ Public Class JiraClient
     End Sub
 
     Public Async Function PostAsync(url As String, content As HttpContent) As Task(Of String)
-        Dim response = Await _http.PostAsync(url, content)
-        Return response
+        Return Await _http.PostAsync(url, content)
     End Function
 
     Public Async Function PutAsync(url As String, content As HttpContent) As Task(Of String)

@@ -95,7 +95,7 @@ Namespace Core.Connections
         End Sub
 
         ''' <summary>
-        ''' Only rooted paths are resolved, e.g. "C:\a\..\b.proj" becomes "C:\b.proj". Relative or
+        ''' Only rooted paths are resolved, e.g. "C:\a\..\b.mpp" becomes "C:\b.mpp". Relative or
         ''' invalid paths come back trimmed, and blank input gives String.Empty.
         ''' </summary>
         Public Shared Function CanonicalizeProjectFile(projectFile As String) As String

@@ -9,8 +9,7 @@ Public Class StartupFlow
     Public Function Run() As GarbeBex.Core.Connections.ConnectionProfile
         ' Returns whatever ResolveActiveProfile yields, with all three arguments passed as
         ' Nothing.
-        Dim profile = _profileStartup.ResolveActiveProfile(Nothing, Nothing, Nothing)
-        Return profile
+        Return _profileStartup.ResolveActiveProfile(Nothing, Nothing, Nothing)
     End Function
 End Class
 End Namespace

@@ -155,8 +155,7 @@ Namespace Jira.Project
         End Function
 
         Public Function HasJiraRoadmapLink() As Boolean Implements IMsProjectAdapter.HasJiraRoadmapLink
-            Dim link = GetJiraRoadmapLink()
-            Return Not String.IsNullOrWhiteSpace(link)
+            Return Not String.IsNullOrWhiteSpace(GetJiraRoadmapLink())
         End Function
 
         Public Function ExtractAccountIdFromUrl(href As String) As String

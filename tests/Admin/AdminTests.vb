@@ -4,7 +4,7 @@ Imports Microsoft.Win32
 Imports System.Xml.Linq
 
 ''' <summary>
-''' The IBPM Admin tab (jobs 34-40), each control clicked on the session ribbon. The role file, the
+''' The IBPM Admin tab, each control clicked on the session ribbon. The role file, the
 ''' profile and the registry repository directory are put back as they were after each test.
 ''' </summary>
 Public Class AdminTests

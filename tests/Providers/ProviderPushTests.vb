@@ -3,7 +3,7 @@ Imports System.Threading
 Imports GarbeBex.Core.Connections
 
 ''' <summary>
-''' Push to Provider (jobs 14a–d) and the push when a changed project is closed with save (job 6), against the
+''' Push to Provider and the push when a changed project is closed with save, against the
 ''' replacement server. Each test maps its project to a profile made with the program's own profile code, whose
 ''' one planning provider is primary; the profiles file and the Graph address are put back afterwards.
 ''' </summary>

@@ -5,7 +5,7 @@ Imports Microsoft.Office.Tools.Ribbon
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Start-up (jobs 1-6 and 41) as the host runs it, the host window, and the branches start-up rests on: a first
+''' Start-up as the host runs it, the host window, and the branches start-up rests on: a first
 ''' run without a working folder, cancelled profile dialogs, several profiles and an unmapped project's mode.
 ''' The branches run the add-in's own start-up code on a second ThisAddIn (its 4-argument constructor, then the
 ''' profile resolution that Startup ends with) against temporary working folders; Startup itself runs once.

@@ -15,19 +15,19 @@ Public Class ADIdentityClient
         userTask.Wait()
         Using userJson As JsonDocument = userTask.Result
 
-        Dim ADIentity As New ADIdentity With {.UPN = upn}
+        Dim identity As New ADIdentity With {.UPN = upn}
 
         Dim root = userJson.RootElement
         ' The found value is discarded here, so the property is read a second time below.
         If root.TryGetProperty("displayName", Nothing) Then
-            ADIentity.DisplayName = root.GetProperty("displayName").GetString()
+            identity.DisplayName = root.GetProperty("displayName").GetString()
         End If
 
         If root.TryGetProperty("id", Nothing) Then
-            ADIentity.ObjectId = root.GetProperty("id").GetString()
+            identity.ObjectId = root.GetProperty("id").GetString()
         End If
 
-        Return ADIentity
+        Return identity
         End Using
     End Function
 

@@ -78,7 +78,7 @@ Public Class AddItem
     ''' Shown fires each time the dialog is opened, not when it regains focus, so the selection,
     ''' quantity and description are reset only on opening.
     ''' </summary>
-    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Shown
+    Private Sub AddItem_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         ' Reset form controls to their default values
         Me.ComponentIDCMB.SelectedIndex = -1 ' Set to -1 to deselect any selected item
         Me.NumericUpDown1.Value = 1.0

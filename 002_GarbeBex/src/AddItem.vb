@@ -87,7 +87,7 @@ Public Class AddItem
     ''' Shown fires each time the form is opened, not when it regains focus. Selections,
     ''' description and quantity are reset to defaults then.
     ''' </summary>
-    Private Sub AddItem_Activate(sender As Object, e As EventArgs) Handles MyBase.Shown
+    Private Sub AddItem_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
         CmbComponentID.SelectedIndex = -1
         CmbInstType.SelectedIndex = -1
         NumericUpDown1.Value = 1

@@ -81,10 +81,9 @@ Public Class ActualsSyncEngine
                     ' replaces it, a later one is ignored.
                     If Not mspMirror.ActualStart.HasValue OrElse providertask.ActualStart.Value < mspMirror.ActualStart.Value Then
                         mspMirror.ActualStart = providertask.ActualStart.Value
-                        Dim actualStartVal = providertask.ActualStart.Value
                         ' Planned Start moves back only when the new actual start precedes it; an
                         ' empty Start stays empty.
-                        If mspMirror.Start.HasValue AndAlso actualStartVal < mspMirror.Start.Value Then
+                        If mspMirror.Start.HasValue AndAlso providertask.ActualStart.Value < mspMirror.Start.Value Then
                             mspMirror.Start = providertask.ActualStart.Value
                         End If
                     End If
@@ -92,8 +91,8 @@ Public Class ActualsSyncEngine
 
                 ' --- Finish change approval ---
                 If providertask.Finish <> mspMirror.Finish Then
-                    ' oldFinish holds the provider's Finish, the value being proposed for MSP.
-                    Dim oldFinish = providertask.Finish
+                    ' proposedFinish holds the provider's Finish, the value being proposed for MSP.
+                    Dim proposedFinish = providertask.Finish
                     Dim mspFinish = mspMirror.Finish
                     Dim isApproved = False
 
@@ -111,12 +110,12 @@ Public Class ActualsSyncEngine
 
                     If isApproved Then
                         ' Grant permission to overwrite mspMirror layout field
-                        mspMirror.Finish = oldFinish
+                        mspMirror.Finish = proposedFinish
                         mspMirror.ActualFinish = providertask.ActualFinish
                     Else
                         ' UNAPPROVED: DO NOT change mspMirror.Finish.
                         ' Instead, move the incoming value into an isolated exception column.
-                        mspMirror.Fields("FinishChangePendingApproval") = oldFinish
+                        mspMirror.Fields("FinishChangePendingApproval") = proposedFinish
                         ' Saves the pending value, then skips actual work, notes and custom fields
                         ' for this task.
                         _mspProvider.UpdateTask(containerId, mspMirror)

@@ -346,7 +346,7 @@ Friend Class ComponentHoursRefreshDialog
     Private Sub OnPreviewClicked(sender As Object, e As EventArgs)
         Dim options As New ComponentHoursRefreshOptions() With {
             .MinSampleSize = CInt(_numMinSample.Value),
-            .MinPercentChange = CDec(_numMinChange.Value)
+            .MinPercentChange = _numMinChange.Value
         }
 
         Dim preview = _service.BuildPreview(_txtFolder.Text, options)

@@ -600,8 +600,7 @@ Friend Class ComponentCatalogService
         End If
 
         ' One schema error rejects the whole file, and no partial catalog is loaded.
-        Dim schemaValid As Boolean = IsCatalogValid()
-        If Not schemaValid Then
+        If Not IsCatalogValid() Then
             Return Nothing
         End If
 

@@ -31,7 +31,7 @@ Friend Class ComponentHoursRefreshService
 	Public Function GetOrCreateTaskMappingFilePath() As String
 		' Loading the map writes the default file if it is absent. A write failure is swallowed,
 		' so the file may still not exist.
-		Dim tokenMap = GetTaskTokenMap()
+		GetTaskTokenMap()
 		Return GetTaskMapFilePath()
 	End Function
 
@@ -233,12 +233,12 @@ Friend Class ComponentHoursRefreshService
 						If Not IsCustomTaskMatch(customTask, proposal.TaskName) Then Continue For
 
 						If customTask.TaskWork <> proposal.ProposedHours * 60 Then
-							Dim previousHours As Integer = customTask.TaskWork
+							Dim previousTaskWork As Integer = customTask.TaskWork
 							customTask.TaskWork = proposal.ProposedHours * 60
 							modified = True
 							customAppliedCount += 1
 							If auditService IsNot Nothing Then
-								auditService.RecordAppliedCustomSolutionChange(userName, sourceFolder, proposal, customTask.TaskID, customTask.TaskName, customTask.WorkType, previousHours, customTask.TaskWork)
+								auditService.RecordAppliedCustomSolutionChange(userName, sourceFolder, proposal, customTask.TaskID, customTask.TaskName, customTask.WorkType, previousTaskWork, customTask.TaskWork)
 							End If
 						End If
 

@@ -44,10 +44,10 @@ Public Class CustomSolutionEntryForm
 
         TextBoxCost.Text = CType(Globals.ThisAddIn.CustomSolutionValues.ComponentCost, String)
         TxtLeadTime.Text = CType(Globals.ThisAddIn.CustomSolutionValues.LeadTime, String)
-        TxtModelID.Text = CType(Globals.ThisAddIn.CustomSolutionValues.ModelID, String)
-        TxtPartNumber.Text = CType(Globals.ThisAddIn.CustomSolutionValues.PartNumber, String)
+        TxtModelID.Text = Globals.ThisAddIn.CustomSolutionValues.ModelID
+        TxtPartNumber.Text = Globals.ThisAddIn.CustomSolutionValues.PartNumber
         CheckBoxOption.Checked = Globals.ThisAddIn.CustomSolutionValues.ComponentOption
-        TextBoxOptionGroupName.Text = CType(Globals.ThisAddIn.CustomSolutionValues.OptionGroupName, String)
+        TextBoxOptionGroupName.Text = Globals.ThisAddIn.CustomSolutionValues.OptionGroupName
 
         Select Case Globals.ThisAddIn.CustomSolutionValues.ComponentType
             Case "Hardware"

@@ -20,9 +20,9 @@ Module ImportMarginFile
         ' Item numbering restarts at 1 on every import.
         MYINDEX = 1
         My.Settings.LastCLIN = MYINDEX
-        Dim xlWorkSheet As Excel.Range
+        Dim sheetRange As Excel.Range
         Dim isOption As Boolean = False
-        Dim hasDRs As Object
+        Dim itemCreated As Object
         On Error GoTo Proc_Err
         If MyProject.ServerURL IsNot Nothing Then
             Dim myx As String = MyProject.ServerURL
@@ -37,24 +37,24 @@ Module ImportMarginFile
         ' Excel returns the string "False" when the file dialog is cancelled.
         If Response <> "False" Then
             objWkBook = Exapp.Workbooks.Open(Response, False, True, , "WORKBOOK_PASSWORD_PLACEHOLDER")
-            xlWorkSheet = objWkBook.Worksheets(1).UsedRange
+            sheetRange = objWkBook.Worksheets(1).UsedRange
             ' Data rows start at row 10 of the used range, so the heading rows above are never
             ' read as parts.
-            For i = 10 To xlWorkSheet.Rows.Count
+            For i = 10 To sheetRange.Rows.Count
                 ' Rows with a zero or empty part number are skipped without creating anything.
-                If xlWorkSheet.Range("A1").Offset(i, 18).Value <> 0 Then
+                If sheetRange.Range("A1").Offset(i, 18).Value <> 0 Then
                     ' GetID reads myDataSource, so it must be set before every call. The standard
                     ' list is searched first and the custom list only when that finds nothing.
                     myDataSource = "Data Source=C:\Project Files\Component List.xlsx;Extended Properties=Excel 12.0;"
-                    MYID = GetID(xlWorkSheet.Range("A1").Offset(i, 18).Value, False, isOption)
-                    MY_QTY = xlWorkSheet.Range("A1").Offset(i, 3).Value
+                    MYID = GetID(sheetRange.Range("A1").Offset(i, 18).Value, False, isOption)
+                    MY_QTY = sheetRange.Range("A1").Offset(i, 3).Value
                     If MYID <> 0 Then
                         ' LastCLIN is saved before the increment, so it holds the index of the
                         ' item being created.
                         My.Settings.LastCLIN = MYINDEX
                         MYINDEX += 1
-                        hasDRs = Create_item()
-                        If Not hasDRs Then
+                        itemCreated = Create_item()
+                        If Not itemCreated Then
                             If Globals.ThisAddIn.Gdebug Then AppendLog("Error Creating item when called from import margin file ")
                             ' A failed standard item stops the whole import, while a failed custom
                             ' item below is only reported and the loop goes on.
@@ -62,26 +62,25 @@ Module ImportMarginFile
                         End If
                     Else
                         myDataSource = "Data Source=C:\Project Files\CS Component List.xlsx;Extended Properties=Excel 12.0;"
-                        MYID = GetID(xlWorkSheet.Range("A1").Offset(i, 18).Value, True, isOption)
-                        MY_QTY = xlWorkSheet.Range("A1").Offset(i, 3).Value
+                        MYID = GetID(sheetRange.Range("A1").Offset(i, 18).Value, True, isOption)
+                        MY_QTY = sheetRange.Range("A1").Offset(i, 3).Value
                         If MYID <> 0 Then
                             My.Settings.LastCLIN = MYINDEX
                             MYINDEX += 1
-                            hasDRs = GetCSTasks(MYID)
-                            If hasDRs = False Then
+                            itemCreated = GetCSTasks(MYID)
+                            If itemCreated = False Then
                                 MessageBox.Show("Error creating CS item ID: " & MYID)
                                 If Globals.ThisAddIn.Gdebug Then AppendLog("Error creating CS item ID: " & MYID)
                             End If
                         Else
                             If Globals.ThisAddIn.Gdebug Then
-                                Dim MyString As String = "Could Not Find Item ID: " & MYID & vbCr
-                                AppendLog(MyString & xlWorkSheet.Range("A1").Offset(i, 18).Value)
+                                AppendLog("Could Not Find Item ID: " & MYID & vbCr & sheetRange.Range("A1").Offset(i, 18).Value)
                             End If
                             ' Unmatched parts become top-level auto-scheduled tasks. The task just
                             ' added is the last in the collection, so Count addresses it.
-                            MyProject.Tasks.Add(xlWorkSheet.Range("A1").Offset(i, 18).Value)
+                            MyProject.Tasks.Add(sheetRange.Range("A1").Offset(i, 18).Value)
                             MyProject.Tasks(MyProject.Tasks.Count).Manual = False
-                            MyProject.Tasks(MyProject.Tasks.Count).Notes = xlWorkSheet.Range("A1").Offset(i, 2).Value
+                            MyProject.Tasks(MyProject.Tasks.Count).Notes = sheetRange.Range("A1").Offset(i, 2).Value
                             MyProject.Tasks(MyProject.Tasks.Count).OutlineLevel = 1
                         End If
                     End If
@@ -96,7 +95,7 @@ Proc_Err:
         If Err.Number <> 0 Then
             MessageBox.Show("Error: " & Err.Number & " Description: " & Err.Description)
         End If
-        xlWorkSheet = Nothing
+        sheetRange = Nothing
         If objWkBook Is Nothing Then
 
         Else
@@ -128,7 +127,6 @@ Proc_Err:
         ' A Nothing part number is sent as an empty string.
         objCommand.Parameters.Append(objCommand.CreateParameter("Part_Number", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 255, If(PartNumber, "")))
         objRecordset.Open(objCommand, , ADODB.CursorTypeEnum.adOpenStatic)
-        Dim prime As Integer = 0
         GetID = 0
         ' If several rows match, the last one read wins.
         Do While Not objRecordset.EOF

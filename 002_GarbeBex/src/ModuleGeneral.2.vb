@@ -253,7 +253,6 @@ Module ModuleGeneral
         Dim myTask As ACSTask
         Dim myResource As ACSResource
         Dim resources As New List(Of ACSResource)()
-        Dim currentResource As ACSResource
         InitializeProject()
         Dim currentDate As DateTime = Now
         ' The status date is only set when it is empty. An existing status date drives the week
@@ -290,8 +289,7 @@ Module ModuleGeneral
                     ' MaxUnits is a fraction of full time, so capacity is in hours per day. A
                     ' MaxUnits of 1 gives 8, and 0.5 gives 4.
                     myResource.Capacity = projResource.MaxUnits * 8
-                    currentResource = myResource
-                    resources.Add(currentResource)
+                    resources.Add(myResource)
                 End If
             Next
         Catch ex As Exception
@@ -320,17 +318,17 @@ Module ModuleGeneral
                             ' Now, dominantAssignment holds the work assignment with the most remaining work
                             If dominantAssignment IsNot Nothing Then
                                 ' Offsets of the task start and finish from the project start
-                                Dim status As Date = Add_dev_item.MyProject.Start
+                                Dim projectStart As Date = Add_dev_item.MyProject.Start
                                 ' DateDiff subtracts the first date from the second, so each value
                                 ' is the project start minus the task date, in days. A task
                                 ' starting 4 days before the project start gives 4. A task
                                 ' starting 4 days after gives -4.
-                                Dim startWeekNumber As Integer = DateDiff(DateInterval.Day, a_task.Start, status)
-                                Dim endWeekNumber As Integer = DateDiff(DateInterval.Day, a_task.Finish, status)
+                                Dim startDayOffset As Integer = DateDiff(DateInterval.Day, a_task.Start, projectStart)
+                                Dim endDayOffset As Integer = DateDiff(DateInterval.Day, a_task.Finish, projectStart)
                                 ' Only the start offset is clamped to zero; the end offset can
                                 ' stay negative.
-                                If startWeekNumber < 0 Then
-                                    startWeekNumber = 0
+                                If startDayOffset < 0 Then
+                                    startDayOffset = 0
                                 End If
                                 ' Tasks whose assignments are all non-work resources produce no
                                 ' ACSTask, so the loop below leaves them unchanged.
@@ -340,8 +338,8 @@ Module ModuleGeneral
                                     .Duration = a_task.Duration,
                                     .Demand = dominantAssignment.RemainingWork,
                                     .Lag = a_task.LevelingDelay,
-                                    .StartDate = startWeekNumber,
-                                    .EndDate = endWeekNumber,
+                                    .StartDate = startDayOffset,
+                                    .EndDate = endDayOffset,
                                     .RID = dominantAssignment.Resource.UniqueID
                                 }
                                 tasks.Add(myTask)
@@ -601,7 +599,6 @@ Module ModuleGeneral
                                     ' the finish to tomorrow, so on the next pass ReviewDate is
                                     ' later than Now and the loop exits.
                                     Do While PCtask.PercentComplete < 100
-                                        Dim mynewpc As Integer = PCtask.PercentComplete
                                         Dim ReviewDate As Date = PCtask.Finish
                                         If PCtask.Summary = False Then
                                             If PCtask.IsPublished Then
@@ -612,7 +609,7 @@ Module ModuleGeneral
                                                 ' The 0-to-100 update runs only for published leaf
                                                 ' tasks, at the status date that was set to Now
                                                 ' above.
-                                                Dim updateResult As Integer = CInt(Add_dev_item.MyProject.Application.UpdateProject(False, Add_dev_item.MyProject.StatusDate, PjProjectUpdate.pj0to100Percent))
+                                                Add_dev_item.MyProject.Application.UpdateProject(False, Add_dev_item.MyProject.StatusDate, PjProjectUpdate.pj0to100Percent)
                                                 Updates += 1
                                             End If
                                             ' The arrival question is asked only once the task's
@@ -674,12 +671,12 @@ Module ModuleGeneral
         ' Check if LastMethod is not empty
         If LastMethod <> "" Then
             ' Ask the user if they want to cancel the current template work
-            Dim currentTemplate As DialogResult = MessageBox.Show("Are you sure you want To cancel the" & LastMethod & "?",
+            Dim cancelAnswer As DialogResult = MessageBox.Show("Are you sure you want To cancel the" & LastMethod & "?",
                                                   "Cancel: " & LastMethod,
                                                   MessageBoxButtons.YesNo)
 
             ' If the user chooses "No", exit the sub
-            If currentTemplate = DialogResult.No Then
+            If cancelAnswer = DialogResult.No Then
                 Exit Sub
             End If
 
@@ -952,12 +949,12 @@ Module ModuleGeneral
         ' Check if LastMethod is not empty
         If LastMethod <> "" Then
             ' Ask the user if they want to cancel the current template work
-            Dim currentTemplate As DialogResult = MessageBox.Show("Are you sure you want to cancel the" & LastMethod & "?",
+            Dim cancelAnswer As DialogResult = MessageBox.Show("Are you sure you want to cancel the" & LastMethod & "?",
                                                   "Cancel: " & LastMethod,
                                                   MessageBoxButtons.YesNo)
 
             ' If the user chooses "No", exit the sub
-            If currentTemplate = DialogResult.No Then
+            If cancelAnswer = DialogResult.No Then
                 Exit Sub
             End If
 
@@ -1096,7 +1093,6 @@ Module ModuleGeneral
 
                     ' These are new for each task, so resource entries do not carry over between
                     ' tasks.
-                    Dim empolyeedict As New Dictionary(Of String, Double)
                     Dim resourceAssignmentsList As New List(Of String)
                     Dim resourceAssignmentsb As New Text.StringBuilder
 
@@ -1207,7 +1203,6 @@ Module ModuleGeneral
                                 End If
                             End If
                         Next
-                        Dim namecheck As String = myprojectsolution.Tasks(csTask.TaskID).ResourceNames
                     Next
                     myprojectsolution.Tasks(csTask.TaskID).OutlineLevel = csTask.OutlineLevel
                     myprojectsolution.Tasks(csTask.TaskID).Duration = csTask.TaskDuration
@@ -1846,8 +1841,8 @@ Module ModuleGeneral
                     New ACSResource() With {.RID = "Resource1", .Capacity = 3}
                 }
 
-        Dim minis As New ACS(tasks, resources)
-        minis.OptimizeSchedule()
+        Dim scheduleOptimizer As New ACS(tasks, resources)
+        scheduleOptimizer.OptimizeSchedule()
     End Sub
 
     Sub LevelProject() 'Levels the project (no uncomfortable messages - with resource smoothing) # will need to descide on the resource cap level 

@@ -68,16 +68,16 @@ Partial Public NotInheritable Class ProjectAppContext
                                 End If
                             Next
                             If sourceAssignment IsNot Nothing Then
-                                Dim statusDate As Date = Project.Start
+                                Dim projectStart As Date = Project.Start
                                 ' DateDiff returns its third argument minus its second, so this is
                                 ' Project.Start minus task.Start in days. A task starting 3 days
                                 ' before project start gives 3; one starting 10 days after gives
                                 ' -10, which the next line clamps to 0.
-                                Dim dayShift As Integer = DateDiff(DateInterval.Day, task.Start, statusDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                                Dim dayShift As Integer = DateDiff(DateInterval.Day, task.Start, projectStart, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                                 ' Same sign rule, Project.Start minus task.Finish, so a task
                                 ' finishing 14 days after project start gives -14. This value is
                                 ' not clamped.
-                                Dim dayend As Integer = DateDiff(DateInterval.Day, task.Finish, statusDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                                Dim dayend As Integer = DateDiff(DateInterval.Day, task.Finish, projectStart, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                                 If dayShift < 0 Then dayShift = 0 ' ACS can not deal with start week before project start ?
                                 ACStasks.Add(New ACSTask With {
                                              .Name = task.Name,
@@ -99,16 +99,16 @@ Partial Public NotInheritable Class ProjectAppContext
             End Try
 
             ' Create the ACS Project Model
-            Dim Settings As New ACS(ACStasks, ACSresources)
+            Dim acsModel As New ACS(ACStasks, ACSresources)
 
             ' Perform the level and optimization
-            Settings.OptimizeSchedule()
+            acsModel.OptimizeSchedule()
 
             '' update the project with the leveling delays
             For Each task As Microsoft.Office.Interop.MSProject.Task In Project.Tasks
                 If task Is Nothing Then Continue For
                 ' select task by ID
-                For Each aCStask In Settings.ACStasks
+                For Each aCStask In acsModel.ACStasks
                     ' Results are matched back by task ID, and Exit For stops at the first match.
                     If aCStask.ID = task.ID Then
                         ' special case for tasks already started pctcomplete > 0

@@ -17,9 +17,9 @@ Partial Public NotInheritable Class ProjectAppContext
 #Region "Proc"
 
     Public Sub UpdateProc()
-        Dim objTiger_tims_PhysicalTasksLib As MSProject.Task
+        Dim objTask As MSProject.Task
         Dim Cnt As Integer
-        Dim VersionFieldName As MSProject.PjField
+        Dim workTypeField As MSProject.PjField
         Dim intResource As Integer
 
         Dim dblPercentComplete As Integer
@@ -47,34 +47,34 @@ Partial Public NotInheritable Class ProjectAppContext
             ' Enterprise setups read the WorkType field and local setups read Text1, so only one
             ' of them decides which tasks count as procurement.
             If EnterpriseFieldsExist() Then
-                VersionFieldName = Project.Application.FieldNameToFieldConstant("WorkType", MSProject.PjFieldType.pjTask) ' Get enterprise field name
+                workTypeField = Project.Application.FieldNameToFieldConstant("WorkType", MSProject.PjFieldType.pjTask) ' Get enterprise field name
             Else
-                VersionFieldName = Project.Application.FieldNameToFieldConstant("Text1", MSProject.PjFieldType.pjTask) ' Get local field name
+                workTypeField = Project.Application.FieldNameToFieldConstant("Text1", MSProject.PjFieldType.pjTask) ' Get local field name
 
 
             End If
 
             'Loop through the tasks
-            For Each objTiger_tims_PhysicalTasksLib In Project.Tasks
+            For Each objTask In Project.Tasks
                 Try
                     ' The field must contain "Proc" with the same case, because vbBinaryCompare is
                     ' used.
-                    If Not objTiger_tims_PhysicalTasksLib Is Nothing AndAlso InStr(objTiger_tims_PhysicalTasksLib.GetField(VersionFieldName), "Proc", vbBinaryCompare) > 0 Then
+                    If Not objTask Is Nothing AndAlso InStr(objTask.GetField(workTypeField), "Proc", vbBinaryCompare) > 0 Then
 
                         ' UpdateProject is called with All set to False, which acts on the
                         ' selection, so this task's row has to be selected first.
-                        Project.Application.EditGoTo(objTiger_tims_PhysicalTasksLib.ID)
+                        Project.Application.EditGoTo(objTask.ID)
                         Project.Application.SelectRow()
 
-                        If objTiger_tims_PhysicalTasksLib.Active Then
-                            If InStr(1, objTiger_tims_PhysicalTasksLib.ResourceNames, "Proc") > 0 Then
+                        If objTask.Active Then
+                            If InStr(1, objTask.ResourceNames, "Proc") > 0 Then
 
                                 ' Only tasks that have started are handled, which the closing
                                 ' message also states.
-                                If objTiger_tims_PhysicalTasksLib.PercentComplete > 0 Then
+                                If objTask.PercentComplete > 0 Then
 
                                     If Globals.ThisAddIn.Gdebug Then
-                                        MsgBox("Procurement Task " + objTiger_tims_PhysicalTasksLib.Name + " is in progress at:" & objTiger_tims_PhysicalTasksLib.PercentComplete)
+                                        MsgBox("Procurement Task " + objTask.Name + " is in progress at:" & objTask.PercentComplete)
 
                                     End If
 
@@ -84,20 +84,20 @@ Partial Public NotInheritable Class ProjectAppContext
                                     ' next pass exits. For example, a finish of yesterday with the
                                     ' answer "No" gives 80% and a finish of now plus one day, so
                                     ' the loop runs at most two passes.
-                                    Do While objTiger_tims_PhysicalTasksLib.PercentComplete < 100
-                                        dblPercentComplete = objTiger_tims_PhysicalTasksLib.PercentComplete
-                                        dtFinish = objTiger_tims_PhysicalTasksLib.Finish
+                                    Do While objTask.PercentComplete < 100
+                                        dblPercentComplete = objTask.PercentComplete
+                                        dtFinish = objTask.Finish
                                         ' Summary tasks take their progress from their subtasks,
                                         ' so they are not updated here.
-                                        If Not objTiger_tims_PhysicalTasksLib.Summary = False Then
+                                        If Not objTask.Summary = False Then
                                             Exit Do
                                         End If
 
-                                        If objTiger_tims_PhysicalTasksLib.IsPublished Then
+                                        If objTask.IsPublished Then
                                             Project.Activate()
-                                            objTiger_tims_PhysicalTasksLib.OutlineShowAllTasks()
-                                            Project.Application.EditGoTo(objTiger_tims_PhysicalTasksLib.ID)
-                                            objTiger_tims_PhysicalTasksLib.ConstraintType = MSProject.PjConstraint.pjASAP
+                                            objTask.OutlineShowAllTasks()
+                                            Project.Application.EditGoTo(objTask.ID)
+                                            objTask.ConstraintType = MSProject.PjConstraint.pjASAP
                                             ' Progress is brought up to Project.StatusDate, which
                                             ' was set to Now above.
                                             intResource = Project.Application.UpdateProject(False, Project.StatusDate, MSProject.PjProjectUpdate.pj0to100Percent)
@@ -108,16 +108,16 @@ Partial Public NotInheritable Class ProjectAppContext
                                         ' passed.
                                         If dtFinish < Now() Then
                                             Dim result As DialogResult = MessageBox.Show("Has the product come In " _
-                                             + objTiger_tims_PhysicalTasksLib.Name + " arrived?", "Part Arrived", MessageBoxButtons.YesNo)
+                                             + objTask.Name + " arrived?", "Part Arrived", MessageBoxButtons.YesNo)
                                             If result = DialogResult.Yes Then
-                                                objTiger_tims_PhysicalTasksLib.PercentComplete = 100
+                                                objTask.PercentComplete = 100
                                                 Exit Do
                                             Else
                                                 ' The task is held at 80% instead of 100% so it
                                                 ' stays open, and it is asked about again on the
                                                 ' next run.
-                                                objTiger_tims_PhysicalTasksLib.PercentComplete = 80
-                                                objTiger_tims_PhysicalTasksLib.Finish = Now.AddDays(1)
+                                                objTask.PercentComplete = 80
+                                                objTask.Finish = Now.AddDays(1)
                                             End If
                                         Else
                                             Exit Do
@@ -132,21 +132,21 @@ Partial Public NotInheritable Class ProjectAppContext
                     ' Errors are caught per task, so one bad task does not stop the rest of the
                     ' loop.
                     MessageBox.Show("An Error occurred While processing task " _
-                     + objTiger_tims_PhysicalTasksLib.Name + " " + objError.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                     + objTask.Name + " " + objError.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
 
             Next
             ' This second pass collapses summary tasks that are inactive or complete, so the
             ' remaining open work is what stays visible.
-            For Each objTiger_tims_PhysicalTasksLib In Project.Tasks
-                If Not objTiger_tims_PhysicalTasksLib Is Nothing Then
+            For Each objTask In Project.Tasks
+                If Not objTask Is Nothing Then
 
-                    If objTiger_tims_PhysicalTasksLib.Summary Then
+                    If objTask.Summary Then
 
-                        If Not objTiger_tims_PhysicalTasksLib.Active OrElse objTiger_tims_PhysicalTasksLib.PercentComplete = 100 Then
+                        If Not objTask.Active OrElse objTask.PercentComplete = 100 Then
 
-                            objTiger_tims_PhysicalTasksLib.OutlineHideSubTasks()
+                            objTask.OutlineHideSubTasks()
                         End If
                     End If
                 End If

@@ -147,9 +147,9 @@ Partial Public NotInheritable Class ProjectAppContext
 
 
                 Me.Project.Application.CustomFieldPropertiesEx(PjCustomField.pjCustomTaskText3, PjCustomFieldAttribute.pjFieldAttributeValueList, PjSummaryCalc.pjCalcNone, False, , False)
-                For Each wt In skillsets
-                    Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText3, wt.SkillName, wt.SkillDescription)
-                Next wt
+                For Each ss In skillsets
+                    Me.Project.Application.CustomFieldValueListAdd(PjCustomField.pjCustomTaskText3, ss.SkillName, ss.SkillDescription)
+                Next ss
             Else
 
                 ' Each skill set already used by a task is collected once, so existing entries

@@ -157,7 +157,7 @@ Partial Public NotInheritable Class ProjectAppContext
             Dim results = queueService.ProcessQueue(
                 queueRootDirectory,
                 actor,
-                Function(projectIdentity, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, projectIdentity, envelope))
+                Function(workbookPath, envelope) ApplyTimesheetEnvelopeToProject(ingestionService, workbookPath, envelope))
 
             Dim processed As Integer = 0
             Dim failed As Integer = 0
@@ -360,12 +360,12 @@ Partial Public NotInheritable Class ProjectAppContext
             ' DayOfWeek counts Sunday as 0, so after subtracting 1 Monday is 0 and Sunday wraps to
             ' 6. On a Wednesday this gives 2, which steps back to Monday at the current time of
             ' day.
-            Dim daysSinceSunday = CInt(currentStatusDate.DayOfWeek) - 1
-            If daysSinceSunday < 0 Then
-                daysSinceSunday += 7
+            Dim daysSinceMonday = CInt(currentStatusDate.DayOfWeek) - 1
+            If daysSinceMonday < 0 Then
+                daysSinceMonday += 7
             End If
 
-            Dim startOfWeekDate = currentStatusDate.AddDays(-daysSinceSunday)
+            Dim startOfWeekDate = currentStatusDate.AddDays(-daysSinceMonday)
             ' The status date is moved to the start of the week only for the reschedule, then set
             ' back to now.
             Project.StatusDate = startOfWeekDate

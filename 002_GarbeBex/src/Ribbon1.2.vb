@@ -68,8 +68,7 @@ Partial Public Class Ribbon1
                 ' Transfer files from Project Online to repository
                 templateFileManager.TransferProjectOnlineFilesToRepository()
 
-                ' Despite its name, this holds the user's Yes/No answer, not a transfer status.
-                Dim transferComplete As DialogResult = MessageBox.Show(
+                Dim switchToStandardAnswer As DialogResult = MessageBox.Show(
                     "Transfer complete. Switch this project to Standard Provider mode now?",
                     "Project Actions",
                     MessageBoxButtons.YesNo,
@@ -77,7 +76,7 @@ Partial Public Class Ribbon1
 
                 ' Only Yes leaves migration mode. No keeps migration mode active, so the next
                 ' click runs the transfer again.
-                If transferComplete = DialogResult.Yes Then
+                If switchToStandardAnswer = DialogResult.Yes Then
                     templateFileManager.SetStandardProviderMode()
                 End If
             Else

@@ -142,10 +142,10 @@ Partial Public Class Ribbon1
     End Sub
 
     ''' <summary>
-    ''' Runs synchronously despite its name. EnsureRepositoryFolders runs before the location check,
+    ''' Runs synchronously. EnsureRepositoryFolders runs before the location check,
     ''' and no data is sent anywhere. Errors are only shown, never rethrown to the caller.
     ''' </summary>
-    Private Sub PushToIBPMAsync(ByVal profile As ConnectionProfile, ByVal manager As ConnectionManager)
+    Private Sub PushToIBPM(ByVal profile As ConnectionProfile, ByVal manager As ConnectionManager)
         Try
             manager.EnsureRepositoryFolders(profile)
 

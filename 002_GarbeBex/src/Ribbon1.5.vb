@@ -57,7 +57,7 @@ Partial Public Class Ribbon1
                 Await PushToAzureDevOpsAsync(profile, manager)
 
             Case PlanningProviderType.IBPM
-                PushToIBPMAsync(profile, manager)
+                PushToIBPM(profile, manager)
 
             Case PlanningProviderType.Jira
                 Await PushToJiraAsync(profile, manager)

@@ -26,8 +26,8 @@ Public Class TemplateSelectionForm
     ' Load the available custom solutions into the selection list.
     Private Sub TemplateSelectionForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Dim csexamples = New CustomSolutionsManager()
-        Dim sampleCustomSolutions = csexamples.LoadCustomSolutions(1, True, True, "")
+        Dim solutionsManager = New CustomSolutionsManager()
+        Dim sampleCustomSolutions = solutionsManager.LoadCustomSolutions(1, True, True, "")
 
         ' A saved X or Y of exactly 0 counts as "no saved position", so a form left at the top or
         ' left screen edge opens centred instead.

@@ -412,7 +412,7 @@ Partial Public NotInheritable Class ProjectAppContext
 
         Dim fieldValue As String
         Try
-            fieldValue = CStr(sourceTask.GetField(sourceFieldId))
+            fieldValue = sourceTask.GetField(sourceFieldId)
         Catch
             fieldValue = String.Empty
         End Try

@@ -122,10 +122,10 @@ Partial Public NotInheritable Class ProjectAppContext
         CType(App, MSProject._MSProject).ColumnBestFit(8)
         CType(App, MSProject._MSProject).SetSplitBar(10)
 
-        Dim myWorkBreak As MSProject.Resource
-        For Each myWorkBreak In myTemplateProject.Resources
-            If myWorkBreak.Name = "Material_Procurement" Then
-                myNewTaskResource = myWorkBreak
+        Dim objResource As MSProject.Resource
+        For Each objResource In myTemplateProject.Resources
+            If objResource.Name = "Material_Procurement" Then
+                myNewTaskResource = objResource
                 Exit For
             End If
         Next
@@ -231,13 +231,11 @@ Partial Public NotInheritable Class ProjectAppContext
 
                     Dim currentResource As New System.Text.StringBuilder()
                     Dim insideBrackets As Boolean = False
-                    Dim vResources As String
-                    vResources = myTask.TaskResource
 
                     ' Splits on commas outside square brackets. Commas inside brackets are
                     ' dropped, so "Dev[50%],Material_Procurement[$1,200]" gives "Dev[50%]" and
                     ' "Material_Procurement[$1200]".
-                    For Each c As Char In vResources
+                    For Each c As Char In myTask.TaskResource
                         If c = "["c Then
                             insideBrackets = True
                         ElseIf c = "]"c Then

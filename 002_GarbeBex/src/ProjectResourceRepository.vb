@@ -128,8 +128,7 @@ Public Class ProjectResourceRepository
         r.Fields("Created by Planner Sync") = False
         r.Fields("Identity Updated from AD") = False
         r.PrimaryEmail = String.Empty
-        ' 0 is ResourceTypeWorkCode.
-        r.ResourceTypeCode = 0
+        r.ResourceTypeCode = ResourceTypeWorkCode
 
         _resources.Add(r)
         Return r
@@ -299,36 +298,36 @@ Public Class ProjectResourceRepository
     ''' </summary>
     Private Shared Sub SetResourceTextField(comRes As Object, index As Integer, value As String)
         Select Case index
-            Case 1 : CType(comRes, Object).Text1 = value
-            Case 2 : CType(comRes, Object).Text2 = value
-            Case 3 : CType(comRes, Object).Text3 = value
-            Case 4 : CType(comRes, Object).Text4 = value
-            Case 5 : CType(comRes, Object).Text5 = value
-            Case 6 : CType(comRes, Object).Text6 = value
-            Case 7 : CType(comRes, Object).Text7 = value
-            Case 8 : CType(comRes, Object).Text8 = value
-            Case 9 : CType(comRes, Object).Text9 = value
-            Case 10 : CType(comRes, Object).Text10 = value
-            Case 11 : CType(comRes, Object).Text11 = value
-            Case 12 : CType(comRes, Object).Text12 = value
-            Case 13 : CType(comRes, Object).Text13 = value
-            Case 14 : CType(comRes, Object).Text14 = value
-            Case 15 : CType(comRes, Object).Text15 = value
-            Case 16 : CType(comRes, Object).Text16 = value
-            Case 17 : CType(comRes, Object).Text17 = value
-            Case 18 : CType(comRes, Object).Text18 = value
-            Case 19 : CType(comRes, Object).Text19 = value
-            Case 20 : CType(comRes, Object).Text20 = value
-            Case 21 : CType(comRes, Object).Text21 = value
-            Case 22 : CType(comRes, Object).Text22 = value
-            Case 23 : CType(comRes, Object).Text23 = value
-            Case 24 : CType(comRes, Object).Text24 = value
-            Case 25 : CType(comRes, Object).Text25 = value
-            Case 26 : CType(comRes, Object).Text26 = value
-            Case 27 : CType(comRes, Object).Text27 = value
-            Case 28 : CType(comRes, Object).Text28 = value
-            Case 29 : CType(comRes, Object).Text29 = value
-            Case 30 : CType(comRes, Object).Text30 = value
+            Case 1 : comRes.Text1 = value
+            Case 2 : comRes.Text2 = value
+            Case 3 : comRes.Text3 = value
+            Case 4 : comRes.Text4 = value
+            Case 5 : comRes.Text5 = value
+            Case 6 : comRes.Text6 = value
+            Case 7 : comRes.Text7 = value
+            Case 8 : comRes.Text8 = value
+            Case 9 : comRes.Text9 = value
+            Case 10 : comRes.Text10 = value
+            Case 11 : comRes.Text11 = value
+            Case 12 : comRes.Text12 = value
+            Case 13 : comRes.Text13 = value
+            Case 14 : comRes.Text14 = value
+            Case 15 : comRes.Text15 = value
+            Case 16 : comRes.Text16 = value
+            Case 17 : comRes.Text17 = value
+            Case 18 : comRes.Text18 = value
+            Case 19 : comRes.Text19 = value
+            Case 20 : comRes.Text20 = value
+            Case 21 : comRes.Text21 = value
+            Case 22 : comRes.Text22 = value
+            Case 23 : comRes.Text23 = value
+            Case 24 : comRes.Text24 = value
+            Case 25 : comRes.Text25 = value
+            Case 26 : comRes.Text26 = value
+            Case 27 : comRes.Text27 = value
+            Case 28 : comRes.Text28 = value
+            Case 29 : comRes.Text29 = value
+            Case 30 : comRes.Text30 = value
         End Select
     End Sub
     Private Function SplitOnWhitespaceAndPunctuation(input As String) As String()

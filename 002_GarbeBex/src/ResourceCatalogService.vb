@@ -289,16 +289,16 @@ Public Class ResourceCatalogService
                                    resource As MSProject.Resource,
                                    email As String,
                                    nowUtc As String)
-        SetCellValue(sheet, rowIndex, 1, resource.Name)
-        SetCellValue(sheet, rowIndex, 2, resource.Initials)
-        SetCellValue(sheet, rowIndex, 3, resource.MaxUnits)
-        SetCellValue(sheet, rowIndex, 4, resource.StandardRate)
-        SetCellValue(sheet, rowIndex, 5, resource.OvertimeRate)
+        SetCellValue(sheet, rowIndex, ColumnName, resource.Name)
+        SetCellValue(sheet, rowIndex, ColumnInitials, resource.Initials)
+        SetCellValue(sheet, rowIndex, ColumnMaxUnits, resource.MaxUnits)
+        SetCellValue(sheet, rowIndex, ColumnStandardRate, resource.StandardRate)
+        SetCellValue(sheet, rowIndex, ColumnOvertimeRate, resource.OvertimeRate)
         ' The resource type is stored as its numeric enum value written as text.
-        SetCellValue(sheet, rowIndex, 6, Convert.ToString(CInt(resource.Type)))
-        SetCellValue(sheet, rowIndex, 7, resource.Group)
-        SetCellValue(sheet, rowIndex, 8, email)
-        SetCellValue(sheet, rowIndex, 9, nowUtc)
+        SetCellValue(sheet, rowIndex, ColumnType, Convert.ToString(CInt(resource.Type)))
+        SetCellValue(sheet, rowIndex, ColumnGroup, resource.Group)
+        SetCellValue(sheet, rowIndex, ColumnEmail, email)
+        SetCellValue(sheet, rowIndex, ColumnLastSeenUtc, nowUtc)
     End Sub
 
     Private Function GetProjectEmails(project As MSProject.Project) As HashSet(Of String)

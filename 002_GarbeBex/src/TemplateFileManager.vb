@@ -52,11 +52,10 @@ Public Class TemplateFileManager
 
                 Dim ctx = New ClientContext(SharePointSiteUrl)
                 ctx.Credentials = New SharePointOnlineCredentials(UserName, securePassword)
-                Dim myContext = ctx
                 ' An ExecuteQuery with nothing loaded is a round trip that proves the credentials
                 ' before the context is handed back.
-                myContext.ExecuteQuery()
-                Return myContext
+                ctx.ExecuteQuery()
+                Return ctx
             Catch ex As ClientRequestException
                 ' No return here, so control falls through to the login form.
                 MessageBox.Show("Authentication failed. Please re-enter your credentials.", "Authentication Failed", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -89,11 +88,10 @@ Public Class TemplateFileManager
 
                 Dim ctx1 = New ClientContext(SharePointSiteUrl)
                 ctx1.Credentials = New SharePointOnlineCredentials(UserName, securePassword)
-                Dim myContext = ctx1
 
                 Try
-                    myContext.ExecuteQuery()
-                    Return myContext
+                    ctx1.ExecuteQuery()
+                    Return ctx1
                 Catch ex As Exception
                     MessageBox.Show("An unexpected error occurred: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return Nothing
@@ -114,7 +112,7 @@ Public Class TemplateFileManager
                 Return True
             End If
 
-            Dim apps = Globals.ThisAddIn.Application.Profiles.Count
+            Dim profileCount = Globals.ThisAddIn.Application.Profiles.Count
             If Add_dev_item.MyProject IsNot Nothing Then
                 Try
                     TemplateFileManager.SharePointSiteUrl = Add_dev_item.MyProject.ServerURL.ToString()
@@ -128,7 +126,7 @@ Public Class TemplateFileManager
 
             ' Even when the URL was just read, this call is decided by the profile count. The URL
             ' stays cached, so the next call returns True.
-            Return apps > 1
+            Return profileCount > 1
         Catch ex As NullReferenceException
             If Globals.ThisAddIn.Gdebug = True Then
                 MessageBox.Show("Null reference error: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -198,7 +196,6 @@ Public Class TemplateFileManager
                                  Dim retryCount As Integer = 5
                                  ' Allows 5 checks with 2000 ms between them, so at most 4 sleeps,
                                  ' about 8 seconds.
-                                 Dim retryDelay As Integer = RetryDelayMilliseconds
 
                                  For i As Integer = 1 To retryCount
                                      If IsFileWritable(localFilePath) Then
@@ -215,7 +212,7 @@ Public Class TemplateFileManager
                                              ' ExecuteWithRetry, so no further attempt follows.
                                              Return
                                          End If
-                                         Thread.Sleep(retryDelay)
+                                         Thread.Sleep(RetryDelayMilliseconds)
                                      End If
                                  Next
                              End Using

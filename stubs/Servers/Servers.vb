@@ -86,7 +86,7 @@ Module Servers
         Add("GET", "^/v1\.0/planner/plans/([^/]+)/(buckets|tasks)$", "graph", AddressOf GetPlanItems)
         Add("GET", "^/v1\.0/planner/tasks/([^/]+)$", "graph", AddressOf GetPlannerTask)
         Add("PATCH", "^/v1\.0/planner/tasks/([^/]+)$", "graph", AddressOf PatchPlannerTask)
-        ' Azure DevOps (Ribbon1.6 PushToAzureDevOpsAsync); {organization}/ is optional
+        ' Azure DevOps (Ribbon1.AzureDevOpsPush PushToAzureDevOpsAsync); {organization}/ is optional
         Add("GET", "^(?:/[^/]+)?/_apis/projects$", "azureDevOps", AddressOf GetProjects)
         Add("PATCH", "^(?:/[^/]+)?/([^/]+)/_apis/wit/workitems/(\d+)$", "azureDevOps", AddressOf UpdateWorkItem)
         Add("PATCH", "^(?:/[^/]+)?/([^/]+)/_apis/wit/workitems/\$([^/]+)$", "azureDevOps", AddressOf CreateWorkItem)

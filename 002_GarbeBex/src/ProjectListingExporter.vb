@@ -92,14 +92,7 @@ Public Class ProjectListingExporter
                     excelApp.Quit()
 
                 Catch
-                    Try
-                        If workbook IsNot Nothing Then workbook.Close(False)
-                    Catch
-                    End Try
-                    Try
-                        If excelApp IsNot Nothing Then excelApp.Quit()
-                    Catch
-                    End Try
+                    CloseWorkbookAndQuit(workbook, excelApp)
                     Throw
                 Finally
                     ' The release calls sit in Finally so the Excel process can exit even when
@@ -297,3 +290,20 @@ Friend NotInheritable Class RepositoryExportFileLock
         Return New IOException(message, innerException)
     End Function
 End Class
+
+''' <summary>
+''' Closes the workbook unsaved and quits Excel, each only if it was created and ignoring a failure
+''' of either, so an export that fails part way leaves no hidden Excel running.
+''' </summary>
+Friend Module ExcelExportCleanup
+    Friend Sub CloseWorkbookAndQuit(workbook As Excel.Workbook, excelApp As Excel.Application)
+        Try
+            If workbook IsNot Nothing Then workbook.Close(False)
+        Catch
+        End Try
+        Try
+            If excelApp IsNot Nothing Then excelApp.Quit()
+        Catch
+        End Try
+    End Sub
+End Module

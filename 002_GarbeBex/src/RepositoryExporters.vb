@@ -322,19 +322,7 @@ Public Class ResourceCapacityPlanExporter
 
             workbook.SaveAs(outputPath)
         Finally
-            If workbook IsNot Nothing Then
-                Try
-                    workbook.Close(False)
-                Catch
-                End Try
-            End If
-
-            If excelApp IsNot Nothing Then
-                Try
-                    excelApp.Quit()
-                Catch
-                End Try
-            End If
+            CloseWorkbookAndQuit(workbook, excelApp)
 
             ' References are released worksheet first, then workbook, then the application.
             If worksheet IsNot Nothing AndAlso Marshal.IsComObject(worksheet) Then

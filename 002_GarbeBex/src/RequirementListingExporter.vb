@@ -99,14 +99,7 @@ Public Class RequirementListingExporter
           workbook.Close(False)
           excelApp.Quit()
         Catch
-          Try
-            If workbook IsNot Nothing Then workbook.Close(False)
-          Catch
-          End Try
-          Try
-            If excelApp IsNot Nothing Then excelApp.Quit()
-          Catch
-          End Try
+          CloseWorkbookAndQuit(workbook, excelApp)
           Throw
         Finally
           ' Release runs whether or not the export succeeded.

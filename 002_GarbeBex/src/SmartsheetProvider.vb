@@ -93,7 +93,9 @@ Public Class SmartsheetProvider
         Dim json = JsonSerializer.Serialize(payload, _jsonOptions)
         Dim content As New StringContent(json, Encoding.UTF8, "application/json")
 
-        Dim response = If(HasRowId(json),
+        ' The payload carries "id" exactly when the row has one: an existing row is updated, a new
+        ' one added.
+        Dim response = If(Not String.IsNullOrEmpty(item.Id),
                           _client.PutAsync($"sheets/{containerId}/rows", content).Result,
                           _client.PostAsync($"sheets/{containerId}/rows", content).Result)
         response.EnsureSuccessStatusCode()
@@ -125,19 +127,6 @@ Public Class SmartsheetProvider
         Dim response = _client.PostAsync($"sheets/{containerId}/rows/{itemId}/attachments", content).Result
         response.EnsureSuccessStatusCode()
     End Sub
-
-    Private Shared Function HasRowId(json As String) As Boolean
-        Using doc = JsonDocument.Parse(json)
-            Dim root = doc.RootElement
-            If root.ValueKind = JsonValueKind.Array AndAlso root.GetArrayLength() > 0 Then root = root(0)
-            Dim idProp As JsonElement
-            If root.ValueKind <> JsonValueKind.Object OrElse Not root.TryGetProperty("id", idProp) Then Return False
-            If idProp.ValueKind = JsonValueKind.Null Then Return False
-            If idProp.ValueKind = JsonValueKind.Number Then Return idProp.GetInt64() <> 0
-            If idProp.ValueKind = JsonValueKind.String Then Return Not String.IsNullOrEmpty(idProp.GetString())
-            Return True
-        End Using
-    End Function
 
     Private Sub EnsureAuth()
         Dim token = _tokenProvider.GetAccessToken()

@@ -63,18 +63,6 @@ Public Class PlannerApiClient
         Return merged
     End Function
 
-    Private Function ComputePercentComplete(dist As List(Of AssignmentDistribution)) As Integer
-        Dim actual = dist.Sum(Function(d) d.ActualWorkHours)
-        Dim remaining = dist.Sum(Function(d) d.RemainingWorkHours)
-
-        ' With no hours at all, 0/0 would be NaN and the conversion would fail, so the result is 0
-        ' instead.
-        If actual + remaining = 0 Then Return 0
-        ' CInt rounds half to even, so 1 actual and 7 remaining hours gives 12.5, which becomes
-        ' 12; 6 actual and 2 remaining gives 75.
-        Return CInt(100.0 * actual / (actual + remaining))
-    End Function
-
 
     Private Function Serialize(obj As Object) As String
         Return JsonSerializer.Serialize(obj)

@@ -309,28 +309,6 @@ Public Class RoleManagementDialog
         Return value.Trim().ToLowerInvariant()
     End Function
 
-    Private Function ToDisplayIdentity(value As String) As String
-        Dim normalized = NormalizeIdentity(value)
-        ' Blank values and "*" pass through unchanged, and so do values already in "user@domain"
-        ' form.
-        If String.IsNullOrWhiteSpace(normalized) OrElse normalized = "*" Then Return normalized
-        If normalized.Contains("@") Then Return normalized
-
-        If normalized.Contains("\") Then
-            Dim idx As Integer = normalized.LastIndexOf("\"c)
-            ' A trailing backslash, as in "dom\", leaves the value whole.
-            If idx >= 0 AndAlso idx < normalized.Length - 1 Then
-                normalized = normalized.Substring(idx + 1)
-            End If
-        End If
-
-        ' The domain comes from the current machine, not from the identity, and concatenating ""
-        ' turns a missing variable into an empty string.
-        Dim domain = (Environment.GetEnvironmentVariable("USERDNSDOMAIN") & "").Trim().ToLowerInvariant()
-        If String.IsNullOrWhiteSpace(domain) Then Return normalized
-        Return String.Concat(normalized, "@", domain)
-    End Function
-
     ''' <summary>
     ''' Lists the names the current user could be entered as, lowercased and without
     ''' case-insensitive duplicates.

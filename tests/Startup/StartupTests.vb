@@ -182,14 +182,15 @@ Public Class StartupTests
         AddinSession.Ensure()
         Dim folder = NewFolder("project-profile")
         Dim pj = ProjectWithProfiles(folder, "First", "Second")
-        Dim second = New ConnectionProfileStore(New ConnectionManager(folder).ProfilesFilePath).Load().Profiles.Single(Function(p) p.ProfileName = "Second")
+        Dim store As New ConnectionProfileStore(New ConnectionManager(folder).ProfilesFilePath)
+        Dim second = store.Load().Profiles.Single(Function(p) p.ProfileName = "Second")
         CObj(pj).Properties("IBPMProfileId") = second.ProfileId
         CObj(pj).Properties("IBPMProviderMode") = "Standard"
         Dim lastProfileId = Settings.LastProfileId
         Try
             ResolveProfile(folder)
             Assert.Empty(Dialogs.Unexpected)
-            Assert.Equal(second.ProfileId, New ConnectionProfileStore(New ConnectionManager(folder).ProfilesFilePath).Load().TryGetMappedProfileId(pj.FullName))
+            Assert.Equal(second.ProfileId, store.Load().TryGetMappedProfileId(pj.FullName))
         Finally
             Settings.LastProfileId = lastProfileId
             AddinSession.App.FileCloseEx(MSProject.PjSaveType.pjDoNotSave)

@@ -111,9 +111,8 @@ Public Class ACS
         Next
 
         ' Objective: Minimize total lag
-        Dim min_total_lag = model.NewIntVar(-730, 730, "total_lag")
-        ' The sum must fit in -730..730, so minimum lags totalling over 730 leave no solution. Two
-        ' tasks at 400 is one such case.
+        ' Each lag lies in 0..730, so the sum stays within 730 times the number of tasks.
+        Dim min_total_lag = model.NewIntVar(-730, 730 * lags.Count, "total_lag")
         model.Add(min_total_lag = LinearExpr.Sum(lags.Values.ToArray()))
         model.Minimize(min_total_lag)
 

@@ -41,8 +41,9 @@ Module ImportMarginFile
             ' Data rows start at row 10 of the used range, so the heading rows above are never
             ' read as parts.
             For i = 10 To sheetRange.Rows.Count
-                ' Rows with a zero or empty part number are skipped without creating anything.
-                If sheetRange.Range("A1").Offset(i, 18).Value <> 0 Then
+                ' Rows with a zero or empty part number are skipped without creating anything. The
+                ' part number is compared as text, as it may hold letters.
+                If Not {"", "0"}.Contains(CStr(sheetRange.Range("A1").Offset(i, 18).Value)) Then
                     ' GetID reads myDataSource, so it must be set before every call. The standard
                     ' list is searched first and the custom list only when that finds nothing.
                     myDataSource = "Data Source=C:\Project Files\Component List.xlsx;Extended Properties=Excel 12.0;"
@@ -58,7 +59,7 @@ Module ImportMarginFile
                             If Globals.ThisAddIn.Gdebug Then AppendLog("Error Creating item when called from import margin file ")
                             ' A failed standard item stops the whole import, while a failed custom
                             ' item below is only reported and the loop goes on.
-                            Return False
+                            GoTo Proc_Err
                         End If
                     Else
                         myDataSource = "Data Source=C:\Project Files\CS Component List.xlsx;Extended Properties=Excel 12.0;"
@@ -87,10 +88,11 @@ Module ImportMarginFile
                 End If
             Next
         End If
-        ' MoveClin also runs when the dialog was cancelled.
+        ' MoveClin also runs when the dialog was cancelled, which reports False.
         MoveClin()
-' The normal path falls through to here too. Err.Number is then 0, so only the shared cleanup
-' runs.
+        ImportMargin = Response <> "False"
+' The normal path falls through to here too, and a failed standard item jumps here. Err.Number is
+' then 0, so only the shared cleanup runs.
 Proc_Err:
         If Err.Number <> 0 Then
             MessageBox.Show("Error: " & Err.Number & " Description: " & Err.Description)

@@ -154,7 +154,7 @@ error_handler_exit:
             dlvrb.OutlineLevel = 1
             dlvrb.Manual = False
         End If
-        If Not ExcelPath = "" Then
+        If oExcelApplication IsNot Nothing Then
             oExcelApplication.Quit()
             oExcelApplication = Nothing
         End If

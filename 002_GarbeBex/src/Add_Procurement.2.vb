@@ -163,7 +163,7 @@ Module Add_Procurement
         Next
 
 cleanup:
-        If Not ExcelPath = "" Then
+        If oExcelApplication IsNot Nothing Then
             oExcelApplication.Quit()
             oExcelApplication = Nothing
         End If

@@ -166,8 +166,8 @@ Module Add_Procurement
 
 ' Reached on success, on a missing header and from the error handler.
 Theend:
-        ' Excel is only quit when a file path was returned.
-        If Not ExcelPath = "" Then
+        ' Excel is quit whenever it was started, a cancelled file dialog included.
+        If oExcelApplication IsNot Nothing Then
             oExcelApplication.Quit()
             oExcelApplication = Nothing
         End If

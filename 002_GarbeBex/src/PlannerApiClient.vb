@@ -192,36 +192,41 @@ Public Class PlannerApiClient
         Dim url As String = $"planner/plans/{planId}/tasks"
         Dim result As New List(Of PlannerTask)
 
-        Using doc = Await _graph.GetAsync(url)
-            For Each el In doc.RootElement.GetProperty("value").EnumerateArray()
+        Do
+            Using doc = Await _graph.GetAsync(url)
+                For Each el In doc.RootElement.GetProperty("value").EnumerateArray()
 
-                Dim t As New PlannerTask()
-                t.Id = el.GetProperty("id").GetString()
-                t.Title = el.GetProperty("title").GetString()
-                t.PlanId = el.GetProperty("planId").GetString()
-                t.BucketId = el.GetProperty("bucketId").GetString()
-                t.PercentComplete = el.GetProperty("percentComplete").GetInt32()
-                t.OrderHint = el.GetProperty("orderHint").GetString()
-                t.ETag = el.GetProperty("@odata.etag").GetString()
+                    Dim t As New PlannerTask()
+                    t.Id = el.GetProperty("id").GetString()
+                    t.Title = el.GetProperty("title").GetString()
+                    t.PlanId = el.GetProperty("planId").GetString()
+                    t.BucketId = el.GetProperty("bucketId").GetString()
+                    t.PercentComplete = el.GetProperty("percentComplete").GetInt32()
+                    t.OrderHint = el.GetProperty("orderHint").GetString()
+                    t.ETag = el.GetProperty("@odata.etag").GetString()
 
-                If el.TryGetProperty("completedDateTime", Nothing) AndAlso
-                   el.GetProperty("completedDateTime").ValueKind <> JsonValueKind.Null Then
+                    If el.TryGetProperty("completedDateTime", Nothing) AndAlso
+                       el.GetProperty("completedDateTime").ValueKind <> JsonValueKind.Null Then
 
-                    ' DateTime.Parse converts a "Z"-suffixed UTC value to local time.
-                    t.CompletedDateTime = DateTime.Parse(el.GetProperty("completedDateTime").GetString())
-                End If
+                        ' DateTime.Parse converts a "Z"-suffixed UTC value to local time.
+                        t.CompletedDateTime = DateTime.Parse(el.GetProperty("completedDateTime").GetString())
+                    End If
 
-                ' When assignments are absent, the task still gets an empty case-insensitive
-                ' dictionary, so Assignments is never Nothing here.
-                If el.TryGetProperty("assignments", Nothing) Then
-                    t.Assignments = ExtractAssignments(el.GetProperty("assignments"))
-                Else
-                    t.Assignments = New Dictionary(Of String, PlannerAssignment)(StringComparer.OrdinalIgnoreCase)
-                End If
+                    ' When assignments are absent, the task still gets an empty case-insensitive
+                    ' dictionary, so Assignments is never Nothing here.
+                    If el.TryGetProperty("assignments", Nothing) Then
+                        t.Assignments = ExtractAssignments(el.GetProperty("assignments"))
+                    Else
+                        t.Assignments = New Dictionary(Of String, PlannerAssignment)(StringComparer.OrdinalIgnoreCase)
+                    End If
 
-                result.Add(t)
-            Next
-        End Using
+                    result.Add(t)
+                Next
+                ' A longer list comes a page at a time, and Graph gives the full address of the next one.
+                Dim nextLink As JsonElement
+                url = If(doc.RootElement.TryGetProperty("@odata.nextLink", nextLink), nextLink.GetString(), Nothing)
+            End Using
+        Loop While url IsNot Nothing
 
         Return result
     End Function

@@ -6,7 +6,7 @@
 '
 '   mono Servers.exe --port N --seed seed.json [--out state.json]
 '
-' The seed (see seed.example.json) holds the sections "graph" (tokens, plans, buckets, tasks),
+' The seed (see seed.example.json) holds the sections "graph" (tokens, plans, buckets, tasks; pageSize pages the lists),
 ' "azureDevOps" (pats, projects, workItems) and "jira" (users with email and token, projects, issues, fields,
 ' spaces). A wrong bearer token or Basic credential gets 401; a Planner PATCH whose If-Match differs from the
 ' task's current ETag gets 412. The server stops when its standard input closes, and then writes {"store":..., "requests":[...]} to the --out file.
@@ -252,9 +252,16 @@ Module Servers
         Return Ok(New JsonObject From {{"value", Matching(Items("graph", "plans"), "owner", Arg(m, 1))}})
     End Function
 
+    ''' <summary>A plan's buckets or tasks; with "pageSize" in the graph seed, that many at a time, the rest at "@odata.nextLink".</summary>
     Private Function GetPlanItems(req As HttpListenerRequest, body As String, m As Match) As Reply
         If Find(Items("graph", "plans"), "id", Arg(m, 1)) Is Nothing Then Return Failure("graph", 404, "The plan does not exist.")
-        Return Ok(New JsonObject From {{"value", Matching(Items("graph", m.Groups(2).Value), "planId", Arg(m, 1))}})
+        Dim all = Matching(Items("graph", m.Groups(2).Value), "planId", Arg(m, 1))
+        Dim pageSize = Child(_store, "graph")("pageSize")
+        If pageSize Is Nothing Then Return Ok(New JsonObject From {{"value", all}})
+        Dim skip = CInt(If(req.QueryString("$skiptoken"), "0")), size = pageSize.GetValue(Of Integer)()
+        Dim page As New JsonObject From {{"value", New JsonArray(all.Skip(skip).Take(size).Select(Function(i) i.DeepClone()).ToArray())}}
+        If skip + size < all.Count Then page("@odata.nextLink") = $"{req.Url.GetLeftPart(UriPartial.Path)}?$skiptoken={skip + size}"
+        Return Ok(page)
     End Function
 
     Private Function GetPlannerTask(req As HttpListenerRequest, body As String, m As Match) As Reply

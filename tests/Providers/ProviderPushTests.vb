@@ -26,7 +26,7 @@ Public Class ProviderPushTests
 
     <Fact>
     Public Sub Planner_LoadsThePlanThenPushesAssignmentsPercentAndOrder_RetryingAStaleETag()
-        Using server As New ReplacementServer("{'graph':{'tokens':['graph-token'],
+        Using server As New ReplacementServer("{'graph':{'tokens':['graph-token'],'pageSize':2,
             'plans':[{'id':'plan-1','title':'Website','owner':'group-1'}],
             'buckets':[{'id':'bucket-1','name':'To do','planId':'plan-1','orderHint':'8585 !'}],
             'tasks':[" & String.Join(",", {1, 2, 3}.Select(Function(n) $"{{'id':'task-{n}','planId':'plan-1','bucketId':'bucket-1','title':'T{n}',

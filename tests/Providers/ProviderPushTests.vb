@@ -103,18 +103,7 @@ Public Class ProviderPushTests
             pj.Tasks(2).Text27 = "PROJ-2"
             pj.Tasks(2).Text1 = "Test"
             UseProfile(PlanningProviderType.Jira, True)
-            Dialogs.Expect(Dialogs.TypeText("Jira Provider URL", server.Url),
-                           Dialogs.TypeText("Jira Account Email", "pm@example.test"),
-                           Dialogs.TypeText("Jira Account ID", "acc-1"),
-                           Dialogs.TypeText("Jira Password/API Token", "jira-token"),
-                           Dialogs.Use("Confluence Space", Sub(form)
-                                                               Dialogs.Click(form, "Create New Space")
-                                                               Dim boxes = Dialogs.Find(Of TextBox)(form)
-                                                               boxes(0).Text = "ROAD"
-                                                               boxes(1).Text = "Roadmap"
-                                                               Dialogs.Click(form, "OK")
-                                                           End Sub),
-                           Dialogs.Press("WorkType 'Design' is invalid", "OK"))
+            Dialogs.Expect(JiraSignInAndNewSpace(server).Append(Dialogs.Press("WorkType 'Design' is invalid", "OK")).ToArray())
             ClickPush()
             Dim jira = server.Finish()("store")("jira")
             Assert.Empty(Dialogs.Unexpected)
@@ -127,6 +116,45 @@ Public Class ProviderPushTests
             Assert.Equal("https://confluence.example.com/display/ROAD/Initiative", issues(2)("remotelinks")(0)("object")("url").GetValue(Of String)())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Jira_WithoutAWorkTypesFile_KeepsAWorkTypeJiraOffers()
+        Dim workTypes = Path.Combine(AddinSession.WorkingFolder, "WorkTypes.xml")
+        AddinSession.SeedDefault("WorkTypes.xml")
+        Using server As New ReplacementServer("{'jira':{'users':[{'email':'pm@example.test','token':'jira-token','accountId':'acc-1'}],
+            'projects':['PROJ'],'issues':[{'id':'10000','key':'PROJ-1','fields':{'summary':'Test'}}],
+            'fields':[{'id':'customfield_12345','values':[{'id':'1','value':'Build'},{'id':'2','value':'Test'}]}]}}")
+            File.Move(workTypes, workTypes & ".aside")
+            Try
+                Dim pj = TestProjects.NewProject("Test")
+                pj.Tasks(1).Text27 = "PROJ-1"
+                pj.Tasks(1).Text1 = "Test"
+                UseProfile(PlanningProviderType.Jira, True)
+                Dialogs.Expect(JiraSignInAndNewSpace(server))
+                ClickPush()
+                Dim issues = server.Finish()("store")("jira")("issues").AsArray()
+                Dialogs.AssertAllAnswered()
+                Assert.Equal("Test", issues(0)("fields")("customfield_12345").GetValue(Of String)())
+            Finally
+                File.Move(workTypes & ".aside", workTypes)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The Jira sign-in prompts, answered for the seeded user, and the Confluence space prompt, creating ROAD.</summary>
+    Private Shared Function JiraSignInAndNewSpace(server As ReplacementServer) As Dialogs.Answer()
+        Return {Dialogs.TypeText("Jira Provider URL", server.Url),
+                Dialogs.TypeText("Jira Account Email", "pm@example.test"),
+                Dialogs.TypeText("Jira Account ID", "acc-1"),
+                Dialogs.TypeText("Jira Password/API Token", "jira-token"),
+                Dialogs.Use("Confluence Space", Sub(form)
+                                                    Dialogs.Click(form, "Create New Space")
+                                                    Dim boxes = Dialogs.Find(Of TextBox)(form)
+                                                    boxes(0).Text = "ROAD"
+                                                    boxes(1).Text = "Roadmap"
+                                                    Dialogs.Click(form, "OK")
+                                                End Sub)}
+    End Function
 
     <Fact>
     Public Sub IBPM_CreatesTheRepositoryAndItsTimesheetFolder()

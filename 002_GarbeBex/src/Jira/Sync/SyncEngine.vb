@@ -260,9 +260,8 @@ Namespace Jira.Sync
                 Dim jiraKey = task.JiraKey
                 If String.IsNullOrWhiteSpace(jiraKey) Then Continue For
                 Dim msWorkType = task.WorkType
-                ' Both checks ignore case. If WorkTypes.xml is absent this set stays empty, so
-                ' every task gets the default.
-                Dim isValidInWorkTypesXml = validWorkTypeNames.Contains(msWorkType)
+                ' Both checks ignore case. If WorkTypes.xml is absent, only Jira's list is checked.
+                Dim isValidInWorkTypesXml = Not File.Exists(workTypesPath) OrElse validWorkTypeNames.Contains(msWorkType)
                 Dim isAllowedInJira = allowedWorkTypes.Contains(msWorkType, StringComparer.OrdinalIgnoreCase)
                 ' A blocking message box appears once per rejected task, before that task's write.
                 If Not isValidInWorkTypesXml OrElse Not isAllowedInJira Then
@@ -296,9 +295,8 @@ Namespace Jira.Sync
                     Dim resource = assignment.Resource
                     Dim jiraAccountId As String = Nothing
                     If resource IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(resource.HyperlinkAddress) Then
-                        ' HyperlinkAddress is passed unchanged here, without the last-segment
-                        ' extraction that GetJiraAccountIdFromResource applies.
-                        jiraAccountId = resource.HyperlinkAddress
+                        ' A profile URL is reduced to its last segment, the account id.
+                        jiraAccountId = GetJiraAccountIdFromResource(resource)
                     End If
                     Await _roadmaps.CreateSubTaskAsync(parentKey, projectKey, subTaskSummary, jiraAccountId, Nothing)
                 Next

@@ -205,9 +205,11 @@ Public Class TemplateFileManager
                                          Exit For
                                      Else
                                          If i = retryCount Then
+                                             siteContext.Load(spFile.CheckedOutByUser)
+                                             siteContext.ExecuteQuery()
                                              MessageBox.Show("The file is not writable after multiple attempts." & vbCr &
                              " Please check out the file from SharePoint before making changes." & vbCr &
-                             "It may be checked out to: " & spFile.CheckedOutByUser.ToString(), "File Not Writable", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                             "It may be checked out to: " & spFile.CheckedOutByUser.Title, "File Not Writable", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                                              ' Returning from the lambda counts as success in
                                              ' ExecuteWithRetry, so no further attempt follows.
                                              Return
@@ -257,8 +259,9 @@ Public Class TemplateFileManager
                                  siteContext.ExecuteQuery()
                                  ' The upload comes first so that the checked-in version holds the
                                  ' local changes. If the file is not checked out, the upload still
-                                 ' happens but no check-in follows.
-                                 UploadFile()
+                                 ' happens but no check-in follows; a failed upload (already shown)
+                                 ' leaves the file checked out.
+                                 If Not UploadFile() Then Return
                                  If spFile.CheckOutType <> CheckOutType.None Then
                                      If Not Globals.ThisAddIn.AdminMode Then
                                          spFile.CheckIn("Checked in by application with change to " & myComponentName &
@@ -377,19 +380,19 @@ Public Class TemplateFileManager
 
     ''' <summary>
     ''' Replaces the whole server file with the local bytes. A missing local file makes ReadAllBytes
-    ''' throw, which counts as a failed attempt.
+    ''' throw, which counts as a failed attempt. Returns whether the upload was made.
     ''' </summary>
-    Public Shared Sub UploadFile()
+    Public Shared Function UploadFile() As Boolean
         If Not IsProjectOnlineConnected() Then
             MessageBox.Show("No Project Online connection available.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-            Exit Sub
+            Return False
         End If
 
-        ExecuteWithRetry(Sub()
+        Return ExecuteWithRetry(Function() As Boolean
                              Using siteContext As ClientContext = GetSharePointContext()
                                  If siteContext Is Nothing Then
                                      MessageBox.Show("Failed to establish SharePoint context.", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                     Return
+                                     Return False
                                  End If
 
                                  Dim web As Web = siteContext.Web
@@ -404,9 +407,10 @@ Public Class TemplateFileManager
                                  Dim uploadedFile As Microsoft.SharePoint.Client.File = list.RootFolder.Files.Add(fileInfo)
                                  siteContext.Load(uploadedFile)
                                  siteContext.ExecuteQuery()
+                                 Return True
                              End Using
-                         End Sub, "UploadFile")
-    End Sub
+                         End Function, "UploadFile")
+    End Function
 
     Public Shared Sub ManageCustomSolutionsFile()
         If Not IsProjectOnlineConnected() Then

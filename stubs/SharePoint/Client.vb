@@ -191,11 +191,29 @@ Namespace Global.Microsoft.SharePoint.Client
         End Sub
     End Class
 
+    ''' <summary>The user holding a file's check-out; Title is Nothing when nobody does.</summary>
     Public Class User
-        Public ReadOnly Property Title As String
+        Inherits ClientObject
 
-        Friend Sub New(title As String)
-            Me.Title = title
+        Private ReadOnly _checkOutFile As String
+        Private _loaded As Boolean
+        Private _title As String
+
+        Friend Sub New(context As ClientContext, checkOutFile As String)
+            MyBase.New(context)
+            _checkOutFile = checkOutFile
+        End Sub
+
+        Public ReadOnly Property Title As String
+            Get
+                If Not _loaded Then Throw New InvalidOperationException("The property or field 'Title' has not been initialized. It has not been requested or the request has not been executed.")
+                Return _title
+            End Get
+        End Property
+
+        Friend Overrides Sub Fetch(names As IList(Of String))
+            _title = If(IO.File.Exists(_checkOutFile), IO.File.ReadAllText(_checkOutFile), Nothing)
+            _loaded = True
         End Sub
     End Class
 
@@ -204,6 +222,7 @@ Namespace Global.Microsoft.SharePoint.Client
 
         Private ReadOnly _url As String
         Private ReadOnly _loaded As New Dictionary(Of String, Object)
+        Private _checkedOutBy As User
 
         Friend Sub New(context As ClientContext, serverRelativeUrl As String)
             MyBase.New(context)
@@ -240,10 +259,11 @@ Namespace Global.Microsoft.SharePoint.Client
             End Get
         End Property
 
-        ''' <summary>The user holding the check-out; Title is Nothing when nobody does.</summary>
+        ''' <summary>The user holding the check-out, one object per file, read once loaded.</summary>
         Public ReadOnly Property CheckedOutByUser As User
             Get
-                Return New User(If(IO.File.Exists(CheckOutFile), IO.File.ReadAllText(CheckOutFile), Nothing))
+                If _checkedOutBy Is Nothing Then _checkedOutBy = New User(Context, CheckOutFile)
+                Return _checkedOutBy
             End Get
         End Property
 

@@ -120,6 +120,20 @@ Public Class CustomSolutionTemplateTests
             Assert.Equal("3", saved.CSTasks(3).TaskPredessors)
             Assert.Contains("<WorkTypeName>Commissioning</WorkTypeName>", File.ReadAllText(Path.Combine(AddinSession.WorkingFolder, "WorkTypes.xml")))
             Assert.Contains("<SkillName>Field Engineer</SkillName>", File.ReadAllText(Path.Combine(AddinSession.WorkingFolder, "Skills.xml")))
+
+            ' The working copy, just edited, held open by another program: the check-out names who holds the
+            ' file, and a check-in whose upload fails leaves it checked out, with no version published.
+            File.SetLastWriteTimeUtc(LocalSolutions, Date.UtcNow)
+            Dim checkIns = File.ReadAllLines(siteFile & ".history").Length
+            Using holder As New FileStream(LocalSolutions, FileMode.Open, FileAccess.Read, FileShare.None)
+                Dialogs.Expect(Dialogs.Press("It may be checked out to: pm@example.com", "OK"),
+                               Dialogs.Press("Operation UploadFile failed", "OK"))
+                TemplateFileManager.CheckOutFile()
+                TemplateFileManager.CheckInFile("Pump Skid", id)
+            End Using
+            Dialogs.AssertAllAnswered()
+            Assert.Equal("pm@example.com", File.ReadAllText(siteFile & ".checkout"))
+            Assert.Equal(checkIns, File.ReadAllLines(siteFile & ".history").Length)
         Finally
             DisposeForms()
             ' The site URL is kept for the whole Project session; this session goes back to local projects.

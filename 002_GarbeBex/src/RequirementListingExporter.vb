@@ -231,7 +231,9 @@ Public Class RequirementListingExporter
 
   Private Shared Function GetLastUsedRow(worksheet As Microsoft.Office.Interop.Excel.Worksheet) As Integer
     Try
-      Dim lastCell As Microsoft.Office.Interop.Excel.Range = worksheet.Cells.SpecialCells(Microsoft.Office.Interop.Excel.XlCellType.xlCellTypeLastCell)
+      ' Every row holds its project name in column A, which is searched up from the bottom: Excel's
+      ' last cell still counts rows just deleted until the workbook is saved.
+      Dim lastCell As Microsoft.Office.Interop.Excel.Range = worksheet.Cells(worksheet.Rows.Count, 1).End(Microsoft.Office.Interop.Excel.XlDirection.xlUp)
       ' The result is at least 1, so callers can add 1 to get the first free row. Any failure
       ' reading the last cell also returns 1.
       Return Math.Max(1, lastCell.Row)

@@ -139,8 +139,11 @@ Public Class SmartsheetProvider
     Public Function UpdateTask(containerId As String, task As ProjectTask) As RowData Implements IDmsProvider.UpdateTask
         EnsureAuth()
 
-        ' Fetch the existing row from Smartsheet so we can diff
-        Dim getResponse = _client.GetAsync($"sheets/{containerId}/rows?rowIds={task.UniqueId}").Result
+        ' Fetch the existing row from Smartsheet so we can diff. A task read from the sheet carries
+        ' its row ID; the project UID is tried for any other.
+        Dim rowId As Object = Nothing
+        task.ProviderMetadata.TryGetValue("RowId", rowId)
+        Dim getResponse = _client.GetAsync($"sheets/{containerId}/rows?rowIds={If(rowId, task.UniqueId)}").Result
         getResponse.EnsureSuccessStatusCode()
 
         Dim getJson = getResponse.Content.ReadAsStringAsync().Result

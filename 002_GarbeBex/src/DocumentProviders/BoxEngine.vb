@@ -41,11 +41,13 @@ Public Class BoxEngine
     Public Function UploadNewVersion(fileId As String,
                                  path As String) As Boolean
 
-        Dim url As String = $"{baseUrl}/files/{fileId}/content"
+        ' File content goes to Box's upload host, as a multipart form whose "file" part holds it.
+        Dim url As String = $"https://upload.box.com/api/2.0/files/{fileId}/content"
 
         Dim data As Byte() = File.ReadAllBytes(path)
 
-        Using content As New Net.Http.ByteArrayContent(data)
+        Using content As New Net.Http.MultipartFormDataContent()
+            content.Add(New Net.Http.ByteArrayContent(data), "file", IO.Path.GetFileName(path))
             Using response = http.Post(url, content)
 
                 Return response.IsSuccessStatusCode

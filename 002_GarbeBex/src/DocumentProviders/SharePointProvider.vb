@@ -28,7 +28,14 @@ Namespace DocumentProviders
 
             Me.graphEngine = New GraphEngine(token)
             Me.classicEngine = New ClassicEngine(token, siteUrl)
-            Me.capabilities = capabilities
+            ' Both engines carry every operation (Graph has no undo of a check-out); the preferences
+            ' pick the route each operation tries first.
+            Me.capabilities = New CapabilityMatrix With {
+                .GraphCheckoutSupported = True, .GraphCheckinSupported = True, .GraphUploadSupported = True,
+                .GraphVersionHistorySupported = True, .ClassicCheckoutSupported = True, .ClassicCheckinSupported = True,
+                .ClassicUndoCheckoutSupported = True, .ClassicUploadSupported = True, .ClassicVersionHistorySupported = True,
+                .PreferGraphForCheckout = True, .PreferGraphForUpload = True, .PreferGraphForVersionHistory = True,
+                .PreferClassicForCheckin = True}
         End Sub
 
         ' -------------------------------------------------------

@@ -232,7 +232,8 @@ Namespace Jira.Sync
             ' Read WorkTypes.xml once
             Dim validWorkTypeNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Dim workTypesPath = Path.Combine(Globals.ThisAddIn.WorkingFolder, "WorkTypes.xml")
-            If File.Exists(workTypesPath) Then
+            Dim hasWorkTypesFile = File.Exists(workTypesPath)
+            If hasWorkTypesFile Then
                 Dim xml = XDocument.Load(workTypesPath)
                 Dim ns = "http://www.example.com/WorkTypes.xsd"
                 For Each el In xml.Descendants(XName.Get("WorkType", ns))
@@ -261,7 +262,7 @@ Namespace Jira.Sync
                 If String.IsNullOrWhiteSpace(jiraKey) Then Continue For
                 Dim msWorkType = task.WorkType
                 ' Both checks ignore case. If WorkTypes.xml is absent, only Jira's list is checked.
-                Dim isValidInWorkTypesXml = Not File.Exists(workTypesPath) OrElse validWorkTypeNames.Contains(msWorkType)
+                Dim isValidInWorkTypesXml = Not hasWorkTypesFile OrElse validWorkTypeNames.Contains(msWorkType)
                 Dim isAllowedInJira = allowedWorkTypes.Contains(msWorkType, StringComparer.OrdinalIgnoreCase)
                 ' A blocking message box appears once per rejected task, before that task's write.
                 If Not isValidInWorkTypesXml OrElse Not isAllowedInJira Then

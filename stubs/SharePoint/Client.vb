@@ -116,6 +116,11 @@ Namespace Global.Microsoft.SharePoint.Client
         End Sub
 
         Friend MustOverride Sub Fetch(names As IList(Of String))
+
+        ''' <summary>What CSOM throws when a property is read before Load and ExecuteQuery fetched it.</summary>
+        Protected Shared Function NotLoaded(name As String) As InvalidOperationException
+            Return New InvalidOperationException("The property or field '" & name & "' has not been initialized. It has not been requested or the request has not been executed.")
+        End Function
     End Class
 
     Public Class Web
@@ -206,7 +211,7 @@ Namespace Global.Microsoft.SharePoint.Client
 
         Public ReadOnly Property Title As String
             Get
-                If Not _loaded Then Throw New InvalidOperationException("The property or field 'Title' has not been initialized. It has not been requested or the request has not been executed.")
+                If Not _loaded Then Throw NotLoaded(NameOf(Title))
                 Return _title
             End Get
         End Property
@@ -270,7 +275,7 @@ Namespace Global.Microsoft.SharePoint.Client
         Private Function Loaded(name As String) As Object
             Dim value As Object = Nothing
             If Not _loaded.TryGetValue(name, value) Then
-                Throw New InvalidOperationException("The property or field '" & name & "' has not been initialized. It has not been requested or the request has not been executed.")
+                Throw NotLoaded(name)
             End If
             Return value
         End Function
